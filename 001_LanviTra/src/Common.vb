@@ -55,6 +55,19 @@ Public Class Common
     End Structure
 
     ''' <summary>
+    ''' A server's figures, returned by HostWorker.GetServerStats across IPC remoting.
+    ''' </summary>
+    <Serializable()> _
+    Public Structure ServerStatStruct
+        Public Application As String
+        Public Status As Constants.ServerState
+        Public StartTimeUTC As Date
+        Public LastInvocationUTC As Date
+        Public SessionCount As Integer
+        Public CallCount As Integer
+    End Structure
+
+    ''' <summary>
     ''' The install folder, from the process environment variable CTSIPC_HOME.
     ''' </summary>
     Public Shared Function GetCTSIPCHome(ByRef sErrors As String) As String
@@ -104,6 +117,187 @@ Public Class Common
         Dim sRoot As String = GetRootDataDirectory(sErrors)
         If sRoot.Length = 0 Then Return String.Empty
         Return sRoot & Path.DirectorySeparatorChar & Constants.CONFIGSUBDIR
+    End Function
+
+    ''' <summary>
+    ''' The local group whose members may use the servers, CTSIPC_CliUsersGrp in CTGlobal.config.
+    ''' </summary>
+    Public Shared Function GetCTSIPCCliUsersGroup(ByRef sErrors As String) As String
+        Return GetGlobalConfigSetting(Constants.XMLCTCLIUSERSGRPTAG, sErrors)
+    End Function
+
+    ''' <summary>
+    ''' ShowServerConsole in CTGlobal.config: whether started servers get a console window.
+    ''' </summary>
+    Public Shared Function GetShowServerConsoleFlag(ByRef sErrors As String) As Boolean
+        Return StringIsBooleanTrue(GetGlobalConfigSetting(Constants.XMLSHOWSRVRCONSOLETAG, sErrors))
+    End Function
+
+    ''' <summary>
+    ''' Reads &lt;Config&gt;\MsgPeerSettings.config; a missing element leaves its field empty.
+    ''' </summary>
+    Public Shared Function GetMsgPeerConfigSettings(ByRef oSettings As MsgPeerSettingsStruct, ByRef sErrors As String) As Boolean
+        Dim sPath As String = GetConfigFilePath(sErrors)
+        If sPath.Length = 0 Then Return False
+        sPath &= Path.DirectorySeparatorChar & Constants.MSGPEERSETTINGSCONFIG
+        Try
+            Dim oXmlDoc As New XmlDocument
+            oXmlDoc.XmlResolver = Nothing
+            oXmlDoc.Load(sPath)
+            Dim GetTag = Function(sTag As String) As String
+                             Dim oNodes As XmlNodeList = oXmlDoc.GetElementsByTagName(sTag)
+                             Return If(oNodes.Count = 0, String.Empty, oNodes(0).InnerText.Trim)
+                         End Function
+            oSettings = New MsgPeerSettingsStruct
+            oSettings.BaseURL = GetTag(Constants.MSGPEERBASEURLTAG)
+            oSettings.ReqPullTimeout = GetTag(Constants.REQPULLTIMEOUTTAG)
+            oSettings.RespPushTimeout = GetTag(Constants.RESPPUSHTIMEOUTTAG)
+            oSettings.UploadChunkSize = GetTag(Constants.UPLOADCHUNKSIZETAG)
+            oSettings.LocalFileRetentionDays = GetTag(Constants.LOCALRETENTIONTAG)
+            oSettings.PeerClockDiffAllowanceSecs = GetTag(Constants.PEERCLOCKDIFFALLOWSECSTAG)
+            oSettings.VerifyPage = GetTag(Constants.VERIFYPAGETAG)
+            oSettings.RoutineSyncPage = GetTag(Constants.ROUTINESYNCPAGETAG)
+            Return True
+        Catch ex As Exception
+            sErrors = "Error reading " & sPath & "; " & ex.Message
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' yyyyMMddHHmmss, the sortable stamp of token and result file names.
+    ''' </summary>
+    Public Shared Function DateTime1ToString(ByVal dt As Date) As String
+        Return dt.ToString("yyyyMMddHHmmss", Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>
+    ''' The inverse of DateTime1ToString; Date.MinValue when the text is no such stamp.
+    ''' </summary>
+    Public Shared Function String1ToDateTime(ByVal sVal As String) As Date
+        Dim dt As Date
+        If sVal Is Nothing OrElse Not Date.TryParseExact(sVal.Trim, "yyyyMMddHHmmss", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dt) Then
+            Return Date.MinValue
+        End If
+        Return dt
+    End Function
+
+    ''' <summary>
+    ''' Left-pads the value with zeroes to iWidth characters.
+    ''' </summary>
+    Public Shared Function PrefixWithZeroes(ByVal oVal As Object, ByVal iWidth As Integer) As String
+        Return CStr(oVal).PadLeft(iWidth, "0"c)
+    End Function
+
+    ''' <summary>
+    ''' A file's name without its folder and extension: the pid of a marker file, the stamp_pid of a token.
+    ''' </summary>
+    Public Shared Function ParseTokenFileName(ByVal sPath As String) As String
+        Return Path.GetFileNameWithoutExtension(sPath)
+    End Function
+
+    ''' <summary>
+    ''' The last folder's name of a folder path, for example the yyyyMMdd of a dated log folder.
+    ''' </summary>
+    Public Shared Function ParseCurrentDirectoryFromPath(ByVal sPath As String) As String
+        Return Path.GetFileName(sPath.TrimEnd(Path.DirectorySeparatorChar))
+    End Function
+
+    Private Shared moRandom As New Random
+
+    ''' <summary>
+    ''' Three random capital letters that lead the sequence part of a session id.
+    ''' </summary>
+    Public Shared Function GetAlphaSequence1() As String
+        SyncLock moRandom
+            Return New String({ChrW(65 + moRandom.Next(26)), ChrW(65 + moRandom.Next(26)), ChrW(65 + moRandom.Next(26))})
+        End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' A session id is host+pid+instance+app+sequence: the instance and app are parts 2 and 3.
+    ''' </summary>
+    Public Shared Function GetInstAndAppFromSessionID(ByVal sSessionID As String, ByRef sInstance As String, ByRef sApp As String) As Boolean
+        Dim sParts As String() = If(sSessionID, String.Empty).Split("+"c)
+        If sParts.Length <> 5 Then Return False
+        sInstance = sParts(2)
+        sApp = sParts(3)
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' The file's bytes, gzip-compressed.
+    ''' </summary>
+    Public Shared Function GetCompressedFileBytes(ByVal sPath As String, ByRef oBytes As Byte(), ByRef sErrors As String) As Boolean
+        Try
+            Using oOut As New MemoryStream
+                Using oZip As New IO.Compression.GZipStream(oOut, IO.Compression.CompressionMode.Compress)
+                    Dim oIn As Byte() = File.ReadAllBytes(sPath)
+                    oZip.Write(oIn, 0, oIn.Length)
+                End Using
+                oBytes = oOut.ToArray
+            End Using
+            Return True
+        Catch ex As Exception
+            sErrors = "Error compressing " & sPath & "; " & ex.Message
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The folder tree under sStartPath as &lt;Dir Name Path&gt; elements holding their &lt;Dir&gt; and
+    ''' &lt;File Name Size&gt; children. Folders that cannot be read are left empty. bIcons asks for the
+    ''' shell's icons, which this platform has not: the tree comes without them.
+    ''' </summary>
+    Public Shared Function GetDirectoryTreeXML(ByVal sStartPath As String, ByVal bIcons As Boolean, ByRef sXml As String, ByRef sErrors As String) As Boolean
+        Try
+            Dim oXmlDoc As New XmlDocument
+            oXmlDoc.AppendChild(AddDirElement(oXmlDoc, New DirectoryInfo(sStartPath)))
+            sXml = oXmlDoc.OuterXml
+            Return True
+        Catch ex As Exception
+            sErrors = "Error listing " & sStartPath & "; " & ex.Message
+            Return False
+        End Try
+    End Function
+
+    Private Shared Function AddDirElement(ByVal oXmlDoc As XmlDocument, ByVal oDir As DirectoryInfo) As XmlElement
+        Dim oElem As XmlElement = oXmlDoc.CreateElement("Dir")
+        oElem.SetAttribute("Name", oDir.Name)
+        oElem.SetAttribute("Path", oDir.FullName)
+        Try
+            For Each oSub As DirectoryInfo In oDir.GetDirectories
+                oElem.AppendChild(AddDirElement(oXmlDoc, oSub))
+            Next
+            For Each oFile As FileInfo In oDir.GetFiles
+                Dim oFileElem As XmlElement = oXmlDoc.CreateElement("File")
+                oFileElem.SetAttribute("Name", oFile.Name)
+                oFileElem.SetAttribute("Size", CStr(oFile.Length))
+                oElem.AppendChild(oFileElem)
+            Next
+        Catch ex As UnauthorizedAccessException
+        End Try
+        Return oElem
+    End Function
+
+    ''' <summary>
+    ''' Process.GetProcessesByName, which also finds the programs that Mono runs: seen from another
+    ''' process those bear the runtime's name, so a process whose command line runs the program file
+    ''' sName.exe counts too.
+    ''' </summary>
+    Public Shared Function GetProcessesByName(ByVal sName As String) As Process()
+        Dim oFound As New List(Of Process)(Process.GetProcessesByName(sName))
+        For Each oProc As Process In Process.GetProcesses()
+            Try
+                Dim sCmdLine As String = "/proc/" & oProc.Id & "/cmdline"
+                If oFound.Exists(Function(p) p.Id = oProc.Id) OrElse Not File.Exists(sCmdLine) Then Continue For
+                If File.ReadAllText(sCmdLine).Split(ChrW(0)).Take(2).Any(Function(sArg) Path.GetFileName(sArg).Equals(sName & ".exe", StringComparison.OrdinalIgnoreCase)) Then
+                    oFound.Add(oProc)
+                End If
+            Catch ex As Exception
+            End Try
+        Next
+        Return oFound.ToArray
     End Function
 
     ''' <summary>

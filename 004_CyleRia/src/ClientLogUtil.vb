@@ -62,7 +62,7 @@ Public Class ClientLogUtil
     ''' </summary>
     Private Function GetLogLevel(ByVal sInstanceName As String, ByVal sAppName As String) As Constants.LogLevel
 
-        GetLogLevel = Constants.LogLevel.Error
+        GetLogLevel = Constants.LogLevel.Errors
 
         Dim oAppSettingsStruct As SessionEntry.AppSettingsStruct
 
@@ -80,11 +80,11 @@ Public Class ClientLogUtil
             If oAppSettingsStruct.ClientLogLevel > Constants.LogLevel.Verbose Then
                 GetLogLevel = Constants.LogLevel.Verbose
             End If
-            If oAppSettingsStruct.ClientLogLevel < Constants.LogLevel.Error Then
-                GetLogLevel = Constants.LogLevel.Error
+            If oAppSettingsStruct.ClientLogLevel < Constants.LogLevel.Errors Then
+                GetLogLevel = Constants.LogLevel.Errors
             End If
-            If oAppSettingsStruct.ClientLogLevel <> Constants.LogLevel.Warn And oAppSettingsStruct.ClientLogLevel <> Constants.LogLevel.Info And oAppSettingsStruct.ClientLogLevel <> Constants.LogLevel.Verbose Then
-                GetLogLevel = Constants.LogLevel.Error
+            If oAppSettingsStruct.ClientLogLevel <> Constants.LogLevel.Warnings And oAppSettingsStruct.ClientLogLevel <> Constants.LogLevel.Info And oAppSettingsStruct.ClientLogLevel <> Constants.LogLevel.Verbose Then
+                GetLogLevel = Constants.LogLevel.Errors
             End If
 
         End If
@@ -139,7 +139,7 @@ Public Class ClientLogUtil
             sProc = "Assembling message to be logged"
             sLevel = String.Empty
             If iLevel >= Constants.LogLevel.Verbose Then iLevel = Constants.LogLevel.Verbose
-            If iLevel <= Constants.LogLevel.Error Then iLevel = Constants.LogLevel.Error
+            If iLevel <= Constants.LogLevel.Errors Then iLevel = Constants.LogLevel.Errors
             Select Case iLevel
                 ' These literals must stay equal to the Constants.LogLevel values clamped to
                 ' above.

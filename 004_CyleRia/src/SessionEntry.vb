@@ -770,7 +770,7 @@ Public Class SessionEntry
             sStep = "Getting list of " & sTargetProcessName & " processes"
 
             'Get a listing of the server processes for this instance
-            oProcessList = Process.GetProcessesByName(sTargetProcessName)
+            oProcessList = Common.GetProcessesByName(sTargetProcessName)
 
             sStep = "Comparing process list and file list to determine processes that are accepting connections"
 
@@ -1251,7 +1251,7 @@ Public Class SessionEntry
 
                             sStep = "Confirming that DsktpInteract process is running"
                             Dim atDsktpIAProcesses() As Process 'Array to store existing desktop interact processes
-                            atDsktpIAProcesses = Process.GetProcessesByName("CTDsktpInteract")
+                            atDsktpIAProcesses = Common.GetProcessesByName("CTDsktpInteract")
 
                             'Only support a max of one DsktpInteract process right now
                             If atDsktpIAProcesses.Length > 0 Then
@@ -1327,6 +1327,8 @@ Public Class SessionEntry
                         newProcStartInfo.CreateNoWindow = Not bShowServerConsole
                         ' CreateNoWindow takes effect only when UseShellExecute is False.
                         newProcStartInfo.UseShellExecute = False
+                        ' The server gets input of its own, not the client's console.
+                        newProcStartInfo.RedirectStandardInput = True
                         ' The app name is passed as the sole command-line argument, so an app name
                         ' containing spaces reaches the server as several arguments.
                         newProcStartInfo.Arguments = sAppName
@@ -1703,7 +1705,7 @@ Public Class SessionEntry
                 Try
                     ReleaseSession(sSessionID)
                 Catch exInner As Exception
-                    oWarningsAL.Add(LanviTra.Constants.ObtainSessionRejectReason.CannotReleaseSession)
+                    oWarningsAL.Add(LanviTra.Constants.ObtainSessionRejectReason.ErrReleasingSession)
                     oWarningsAL.Add(exInner.Message)
                 End Try
             End If

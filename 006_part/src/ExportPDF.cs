@@ -202,7 +202,7 @@ public class ExportPDF : INeedEngine, CTSHost.IBasicRoutineRun1
 			LateBinding message = new LateBinding("Message");
 			message.obj = JSConvert.ToObject(ex, ((INeedEngine)this).GetEngine());
 			outputErrors.Add(message.GetNonMissingValue());
-			oLogger.LogOutput(LogLevel.Error, LogCategory.Routine, JSConvert.ToString(ex, true));
+			oLogger.LogOutput((int)Constants.LogLevel.Errors, (int)Constants.LogOpType.RoutineExecution, JSConvert.ToString(ex, true));
 		}
 		result = functionSucceeded;
 	return result;

@@ -253,7 +253,7 @@ Public Class HostContext
             If mbInitialized = False Then
 
                 sMsg = "Reading app name and instance from process-wide environmental variable"
-                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerLevel, sMsg)
+                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, sMsg)
 
                 If Environment.GetEnvironmentVariable("CT_APPName", EnvironmentVariableTarget.Process) IsNot Nothing Then msAppName = Environment.GetEnvironmentVariable("CT_APPName", EnvironmentVariableTarget.Process)
                 If Environment.GetEnvironmentVariable("CT_Instance", EnvironmentVariableTarget.Process) IsNot Nothing Then msInstance = Environment.GetEnvironmentVariable("CT_Instance", EnvironmentVariableTarget.Process)
@@ -304,7 +304,7 @@ Public Class HostContext
                 '*******Now read the system settings from the configuration file
                 '***************************************************************
                 sMsg = "Reading system setting configuration file information for instance " & moServerContext.InstanceName & "; app " & moServerContext.AppName
-                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerLevel, sMsg)
+                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, sMsg)
                 ' Settings, event routine names and routine definitions must all be loaded before
                 ' the init routine is queued, because RunServerInitRoutine looks up both its name
                 ' and its definition.
@@ -314,7 +314,7 @@ Public Class HostContext
                 '*******Now read the event routine entries from the configuration file
                 '***************************************************************
                 sMsg = "Reading event configuration file information for instance " & moServerContext.InstanceName & "; app " & moServerContext.AppName
-                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerLevel, sMsg)
+                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, sMsg)
                 ReadEventRoutineEntries()
 
                 '***************************************************************
@@ -327,7 +327,7 @@ Public Class HostContext
                 '*******Spawn a thread to call initialization routine
                 '***************************************************************
                 sMsg = "Spawning a new thread to run the server initialization routine"
-                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerLevel, sMsg)
+                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, sMsg)
                 Threading.ThreadPool.QueueUserWorkItem(AddressOf RunServerInitRoutine)
 
                 '***********************************************************
@@ -339,13 +339,13 @@ Public Class HostContext
                     ' name, compared without case, runs maintenance. Otherwise nothing in this
                     ' class recycles the process, cleans files or reacts to the shutdown flag.
                     sMsg = "Starting worker thread for file cleanup"
-                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerLevel, sMsg)
+                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, sMsg)
                     moFileMonitorThread = New Threading.Thread(AddressOf ServerStateMaintenance)
                     moFileMonitorThread.Start()
                 End If
 
             Else
-                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerLevel, "Server initialization called, but server already initialized, so ignoring.")
+                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, "Server initialization called, but server already initialized, so ignoring.")
 
             End If
 
@@ -428,7 +428,7 @@ Public Class HostContext
                 iNdx = iNdx + 1
             Loop
         Catch oEx As Exception
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerLevel, "Error reading routine information from config file: " & sErrors & "; " & oEx.Message)
+            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "Error reading routine information from config file: " & sErrors & "; " & oEx.Message)
         End Try
     End Sub
 
@@ -549,7 +549,7 @@ Public Class HostContext
             Loop
 
         Catch oEx As Exception
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerLevel, "Error reading event information from config file: " & sErrors & "; " & oEx.Message)
+            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "Error reading event information from config file: " & sErrors & "; " & oEx.Message)
 
         End Try
     End Sub
@@ -659,7 +659,7 @@ Public Class HostContext
                 iNdx = iNdx + 1
             Loop
         Catch oEx As Exception
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerLevel, "Error reading system configuration settings: " & sErrors & "; " & oEx.Message)
+            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "Error reading system configuration settings: " & sErrors & "; " & oEx.Message)
         End Try
 
     End Sub
@@ -676,16 +676,16 @@ Public Class HostContext
             sErrors = "Checking if a server initialization routine has been specified"
             If msServerInitRoutine.Length > 0 Then
                 sErrors = "Beginning process of running server initialization routine " & msServerInitRoutine
-                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.SessionProcess, "RunServerInitRoutine: Beginning procedure of evaluating and executing server initialization routine " & msServerInitRoutine)
+                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.SessionMgmt, "RunServerInitRoutine: Beginning procedure of evaluating and executing server initialization routine " & msServerInitRoutine)
 
                 If Not BasicRoutineCallServer1(msServerInitRoutine) Then
-                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.SessionProcess, "RunServerInitRoutine: Server initialization routine " & msServerInitRoutine & " returned false")
+                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.SessionMgmt, "RunServerInitRoutine: Server initialization routine " & msServerInitRoutine & " returned false")
                 Else
-                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.SessionProcess, "RunServerInitRoutine: Server initialization routine " & msServerInitRoutine & " successfully completed")
+                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.SessionMgmt, "RunServerInitRoutine: Server initialization routine " & msServerInitRoutine & " successfully completed")
                 End If
             End If
             sErrors = "Setting server state to accepting connections"
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerLevel, sErrors)
+            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, sErrors)
             ' The server is marked as accepting connections, and mbInitialized is set, only after
             ' the init routine returns, whatever its result. A routine that returns False still
             ' opens the server.
@@ -693,7 +693,7 @@ Public Class HostContext
             mbInitialized = True
 
         Catch oEx As Exception
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.SessionProcess, "RunServerInitRoutine: Exception thrown: " & sErrors & "; " & oEx.Message)
+            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.SessionMgmt, "RunServerInitRoutine: Exception thrown: " & sErrors & "; " & oEx.Message)
         End Try
 
     End Sub
@@ -707,17 +707,17 @@ Public Class HostContext
             sErrors = "Checking if a server exit routine has been specified"
             If msServerExitRoutine.Length > 0 Then
                 sErrors = "Beginning process of running server exit routine " & msServerExitRoutine
-                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.SessionProcess, "RunServerExitRoutine: Beginning procedure of evaluating and executing server initialization routine " & msServerExitRoutine)
+                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.SessionMgmt, "RunServerExitRoutine: Beginning procedure of evaluating and executing server initialization routine " & msServerExitRoutine)
 
                 If Not BasicRoutineCallServer1(msServerExitRoutine) Then
-                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.SessionProcess, "RunServerExitRoutine: Server initialization routine " & msServerExitRoutine & " returned false")
+                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.SessionMgmt, "RunServerExitRoutine: Server initialization routine " & msServerExitRoutine & " returned false")
                 Else
-                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.SessionProcess, "RunServerExitRoutine: Server initialization routine " & msServerExitRoutine & " successfully completed")
+                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.SessionMgmt, "RunServerExitRoutine: Server initialization routine " & msServerExitRoutine & " successfully completed")
                 End If
             End If
 
         Catch oEx As Exception
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.SessionProcess, "RunServerExitRoutine: Exception thrown: " & sErrors & "; " & oEx.Message)
+            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.SessionMgmt, "RunServerExitRoutine: Exception thrown: " & sErrors & "; " & oEx.Message)
         End Try
     End Sub
 
@@ -735,7 +735,7 @@ Public Class HostContext
         Try
 
 
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.SessionProcess, "BasicRoutineCallSession1: Beginning procedure of evaluating and executing routine " & sRoutine)
+            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.SessionMgmt, "BasicRoutineCallSession1: Beginning procedure of evaluating and executing routine " & sRoutine)
 
             'Make sure the strings aren't nothing
             sErrors = "Making sure the method parameters are not null"
@@ -757,11 +757,11 @@ Public Class HostContext
                 If oObj Is Nothing Then Throw New Exception("Unable to create instance of class")
 
                 sErrors = "Invoking the interface method of the " & oInterfaceClassValue.ClassName & " class"
-                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.SessionProcess, "BasicRoutineCallServer1: Executing routine " & sRoutine)
+                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.SessionMgmt, "BasicRoutineCallServer1: Executing routine " & sRoutine)
                 Try
                     bTemp = oObj.RunRoutine(moServerContextAccessor)
                 Catch oMemberEx As Exception
-                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.SessionProcess, "BasicRoutineCallServer1: Exception thrown in routine " & sRoutine & "; " & oMemberEx.Message)
+                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.SessionMgmt, "BasicRoutineCallServer1: Exception thrown in routine " & sRoutine & "; " & oMemberEx.Message)
                 End Try
             Else
                 Throw New Exception("No appropriate interface found for routine")
@@ -770,7 +770,7 @@ Public Class HostContext
             bRes = bTemp
 
         Catch oEx As Exception
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.SessionProcess, "BasicRoutineCallServer1: Routine " & sRoutine & "; " & sErrors & "; " & oEx.Message)
+            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.SessionMgmt, "BasicRoutineCallServer1: Routine " & sRoutine & "; " & sErrors & "; " & oEx.Message)
         End Try
 
         Return bRes
@@ -818,7 +818,7 @@ Public Class HostContext
             ' msRoutineDirectory ends with a separator, so the configured file name is appended as
             ' it stands.
             If Not IO.File.Exists(msRoutineDirectory & oInterfaceClassValue.FileName) Then
-                iErrCode = LanviTra.Constants.RoutineLoadErrors.FileNotFound
+                iErrCode = LanviTra.Constants.RoutineLoadErrors.FileDoesNotExist
                 Throw New Exception("File " & msRoutineDirectory & oInterfaceClassValue.FileName & " does not exist")
             End If
 
@@ -830,11 +830,11 @@ Public Class HostContext
             Try
                 oInterfaceAssembly = Reflection.Assembly.LoadFrom(msRoutineDirectory & oInterfaceClassValue.FileName)
                 If oInterfaceAssembly Is Nothing Then
-                    iErrCode = LanviTra.Constants.RoutineLoadErrors.AssemblyLoadError
+                    iErrCode = LanviTra.Constants.RoutineLoadErrors.ErrLoadAssemFromFile
                     Throw New Exception("Unable to load assembly")
                 End If
             Catch oEx As Exception
-                iErrCode = LanviTra.Constants.RoutineLoadErrors.AssemblyLoadError
+                iErrCode = LanviTra.Constants.RoutineLoadErrors.ErrLoadAssemFromFile
                 Throw New Exception("Unable to load assembly")
             End Try
 
@@ -847,7 +847,7 @@ Public Class HostContext
             ' Nothing. The second True makes the class name match without regard to case.
             oInterfaceClassType = oInterfaceAssembly.GetType(oInterfaceClassValue.ClassName, True, True)
             If oInterfaceClassType Is Nothing Then
-                iErrCode = LanviTra.Constants.RoutineLoadErrors.ClassLoadError
+                iErrCode = LanviTra.Constants.RoutineLoadErrors.ErrLoadClassFromAssem
                 Throw New Exception("Unable to load type")
             Else
                 oInterfaceClassValue.ClassType = oInterfaceClassType
@@ -860,7 +860,7 @@ Public Class HostContext
             Dim oTypeInterfaceType As Type
             oTypeInterfaceType = oInterfaceClassType.GetInterface(oInterfaceClassValue.InterfaceName)
             If oTypeInterfaceType Is Nothing Then
-                iErrCode = LanviTra.Constants.RoutineLoadErrors.InterfaceLoadError
+                iErrCode = LanviTra.Constants.RoutineLoadErrors.ErrGetInterfaceFromClass
                 Throw New Exception("Unable to load interface")
             End If
 
@@ -897,7 +897,7 @@ Public Class HostContext
 
         Catch oEx As Exception
             sErrors = sMsg & "; " & oEx.Message
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.SessionProcess, "LoadInterfaceType: Routine " & sRoutine & "; " & sMsg & "; " & oEx.Message)
+            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.SessionMgmt, "LoadInterfaceType: Routine " & sRoutine & "; " & sMsg & "; " & oEx.Message)
         End Try
         Return bRes
 
@@ -1008,7 +1008,7 @@ Public Class HostContext
                 Environment.SetEnvironmentVariable("CT_APPName", sAppName, EnvironmentVariableTarget.Process)
 
                 moLogUtil = LogUtil.Instance()
-                moLogUtil.LogLevel = LanviTra.Constants.LogLevel.DetailedInfo
+                moLogUtil.LogLevel = LanviTra.Constants.LogLevel.Verbose
 
 
                 ' msDataDirectory is not set yet at this point. This builds the same
@@ -1025,7 +1025,7 @@ Public Class HostContext
                     ' A failure to create the folder is swallowed. The marker create below then
                     ' fails too and is swallowed as well, and startup continues.
                     If Not IO.Directory.Exists(sDataDirectory & IO.Path.DirectorySeparatorChar & "nac") Then
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerLevel, sMsg)
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, sMsg)
                         IO.Directory.CreateDirectory(sDataDirectory & IO.Path.DirectorySeparatorChar & "nac")
                     End If
                 Catch oDirCreateEx As Exception
@@ -1035,7 +1035,7 @@ Public Class HostContext
                 '****** Create not accepting connections file manually
                 '********************************************************************
                 sMsg = "Creating the not accepting connections file"
-                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerLevel, sMsg)
+                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, sMsg)
                 Try
                     Dim oFileStream As IO.FileStream
                     ' The process shows as not accepting connections before the channel exists.
@@ -1058,14 +1058,14 @@ Public Class HostContext
                     ' does not depend on the file.
                     Runtime.Remoting.RemotingConfiguration.Configure(sConfigFile, True)
                 Catch oEx As Exception
-                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerLevel, "Error calling RemotingConfiguration.Configure on " & sConfigFile & " (it may have already been called) " & oEx.Message)
+                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "Error calling RemotingConfiguration.Configure on " & sConfigFile & " (it may have already been called) " & oEx.Message)
                 End Try
 
                 ' The port name joins process id, instance and app with "+". Process 4120 serving
                 ' instance A for app B listens on "4120+A+B".
                 sServerChannelPort = System.Diagnostics.Process.GetCurrentProcess().Id & "+" & msInstance & "+" & sAppName
                 sMsg = "Instantiating new IpcServerChannel " & sServerChannelPort & "; authorized group specified is " & sIPCGroup & "; server exit immediately after this point might indicate a security issue with the authorized group"
-                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerLevel, sMsg)
+                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, sMsg)
                 Dim oChannelProps As New Hashtable()
                 ' The channel name includes the process id, giving each process a distinct
                 ' registered channel name.
@@ -1078,12 +1078,10 @@ Public Class HostContext
                 oChannelProps.Item("tokenImpersonationLevel") = Security.Principal.TokenImpersonationLevel.Impersonation
 
                 moChannel = New Channels.Ipc.IpcServerChannel(oChannelProps, Nothing)
-                moChannel.IsSecured = True
                 sMsg = "Registering IpcServerChannel"
-                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerLevel, sMsg)
-                ' Passing True asks remoting to enforce security on this channel, matching
-                ' "secure" and IsSecured above.
-                Channels.ChannelServices.RegisterChannel(moChannel, True)
+                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, sMsg)
+                ' Mono's IPC channel (a Unix socket) cannot enforce security and refuses True.
+                Channels.ChannelServices.RegisterChannel(moChannel, False)
 
 
                 '***************************************************************
@@ -1092,11 +1090,11 @@ Public Class HostContext
                 System.Environment.SetEnvironmentVariable("CT_InitWorker", "1", EnvironmentVariableTarget.Process)
 
                 sMsg = "Instantiating remoting object to be hosted by this server"
-                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerLevel, sMsg)
+                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, sMsg)
                 Dim oWorker As New HostWorker()
 
                 sMsg = "Registering remoting object"
-                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerLevel, sMsg)
+                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, sMsg)
                 ' Only oWorker's type is registered. In Singleton mode remoting activates its own
                 ' instance on the first client call.
                 Runtime.Remoting.RemotingConfiguration.RegisterWellKnownServiceType(oWorker.GetType(), "CTREMOTEOBJLOC", Runtime.Remoting.WellKnownObjectMode.Singleton)
@@ -1122,9 +1120,9 @@ Public Class HostContext
                 ' moLogUtil still Nothing.
                 If moLogUtil Is Nothing Then
                     moLogUtil = LogUtil.Instance()
-                    moLogUtil.LogLevel = LanviTra.Constants.LogLevel.DetailedInfo
+                    moLogUtil.LogLevel = LanviTra.Constants.LogLevel.Verbose
                 End If
-                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerLevel, sMsg & "; " & oEx.Message)
+                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, sMsg & "; " & oEx.Message)
             End Try
 
         End If 'Check if already invoked
@@ -1160,7 +1158,7 @@ Public Class HostContext
                     Try
                         If Not IO.Directory.Exists(sDir) Then IO.Directory.CreateDirectory(sDir)
                     Catch oDirCreateEx As Exception
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "SetServerState: " & sMsg & "; " & oDirCreateEx.Message)
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "SetServerState: " & sMsg & "; " & oDirCreateEx.Message)
                     End Try
 
                     '********************************************************************
@@ -1176,7 +1174,7 @@ Public Class HostContext
                             oFileStream.Dispose()
                         End If
                     Catch oCreateFileEx As Exception
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "SetServerState: " & sMsg & "; " & oCreateFileEx.Message)
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "SetServerState: " & sMsg & "; " & oCreateFileEx.Message)
                     End Try
 
                     '********************************************************************
@@ -1191,7 +1189,7 @@ Public Class HostContext
                             IO.File.Delete(sFile)
                         End If
                     Catch oDeleteFUileEx As Exception
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "SetServerState: " & sMsg & "; " & oDeleteFUileEx.Message)
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "SetServerState: " & sMsg & "; " & oDeleteFUileEx.Message)
                     End Try
 
                 Case LanviTra.Constants.ServerState.NotAcceptingConnections
@@ -1201,7 +1199,7 @@ Public Class HostContext
                     Try
                         If Not IO.Directory.Exists(sDir) Then IO.Directory.CreateDirectory(sDir)
                     Catch oDirCreateEx As Exception
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "SetServerState: " & sMsg & "; " & oDirCreateEx.Message)
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "SetServerState: " & sMsg & "; " & oDirCreateEx.Message)
                     End Try
 
                     '********************************************************************
@@ -1215,7 +1213,7 @@ Public Class HostContext
                             oFileStream.Dispose()
                         End If
                     Catch oCreateFileEx As Exception
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "SetServerState: " & sMsg & "; " & oCreateFileEx.Message)
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "SetServerState: " & sMsg & "; " & oCreateFileEx.Message)
                     End Try
 
                     '********************************************************************
@@ -1228,7 +1226,7 @@ Public Class HostContext
                             IO.File.Delete(sFile)
                         End If
                     Catch oDeleteFileEx As Exception
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "SetServerState: " & sMsg & "; " & oDeleteFileEx.Message)
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "SetServerState: " & sMsg & "; " & oDeleteFileEx.Message)
                     End Try
 
                 Case LanviTra.Constants.ServerState.DuetoRecycle
@@ -1238,7 +1236,7 @@ Public Class HostContext
                     Try
                         If Not IO.Directory.Exists(sDir) Then IO.Directory.CreateDirectory(sDir)
                     Catch oDirCreateEx As Exception
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "SetServerState: " & sMsg & "; " & oDirCreateEx.Message)
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "SetServerState: " & sMsg & "; " & oDirCreateEx.Message)
                     End Try
 
                     '********************************************************************
@@ -1252,7 +1250,7 @@ Public Class HostContext
                             oFileStream.Dispose()
                         End If
                     Catch oCreateFileEx As Exception
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "SetServerState: " & sMsg & "; " & oCreateFileEx.Message)
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "SetServerState: " & sMsg & "; " & oCreateFileEx.Message)
                     End Try
 
                     '********************************************************************
@@ -1265,7 +1263,7 @@ Public Class HostContext
                             IO.File.Delete(sFile)
                         End If
                     Catch oDeleteFileEx As Exception
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "SetServerState: " & sMsg & "; " & oDeleteFileEx.Message)
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "SetServerState: " & sMsg & "; " & oDeleteFileEx.Message)
                     End Try
                     '********************************************************************
                     '****** Delete not accepting connections file, if it exists
@@ -1277,7 +1275,7 @@ Public Class HostContext
                             IO.File.Delete(sFile)
                         End If
                     Catch oDeleteFileEx As Exception
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "SetServerState: " & sMsg & "; " & oDeleteFileEx.Message)
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "SetServerState: " & sMsg & "; " & oDeleteFileEx.Message)
                     End Try
                 ' No other state has a marker file.
                 Case Else
@@ -1285,7 +1283,7 @@ Public Class HostContext
             End Select
 
         Catch oEx As Exception
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "SetServerState: " & sMsg & "; " & oEx.Message)
+            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "SetServerState: " & sMsg & "; " & oEx.Message)
         End Try
 
     End Sub
@@ -1337,7 +1335,7 @@ Public Class HostContext
                         bStartMaintenance = True
 
                     Catch oExCDI As Exception
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "ServerStateMaintenance: " & sMsg & "; " & oExCDI.Message)
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "ServerStateMaintenance: " & sMsg & "; " & oExCDI.Message)
                     End Try
                 End If
 
@@ -1347,7 +1345,7 @@ Public Class HostContext
                 If Me.miServerState = LanviTra.Constants.ServerState.DuetoRecycle Then
                     sMsg = "Checking if there are any connected sessions, otherwise terminating the server"
                     If moSessionHT.Count = 0 Then
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerHeartbeat, "ServerStateMaintenance: Server is due to recycle and there are no connected sessions, so terminating")
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, "ServerStateMaintenance: Server is due to recycle and there are no connected sessions, so terminating")
                         OnProcessEnd()
                     End If
                 End If
@@ -1365,7 +1363,7 @@ Public Class HostContext
                     ' zero or less. With the default limit of 300, the server becomes due to
                     ' recycle on the first pulse that sees 300 or more calls.
                     If iCallCount > 0 AndAlso iCallCount >= Me.miServerMaxCalls And Me.miServerMaxCalls > 0 Then
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerHeartbeat, "ServerStateMaintenance: Call count is " & iCallCount & ", which exceeds threshold of " & Me.miServerMaxCalls & " so setting server status to due to recycle")
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, "ServerStateMaintenance: Call count is " & iCallCount & ", which exceeds threshold of " & Me.miServerMaxCalls & " so setting server status to due to recycle")
                         SetServerState(LanviTra.Constants.ServerState.DuetoRecycle)
                     End If
                 End If
@@ -1382,7 +1380,7 @@ Public Class HostContext
                         ' server waits 1800 s of idle before recycling. Idle sessions are usually
                         ' gone by the time the server becomes due to recycle.
                         If iIdleTime > Me.miServerIdleTimeout And Me.miServerIdleTimeout > 0 Then
-                            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerHeartbeat, "ServerStateMaintenance: Server idle for " & iIdleTime & " seconds, which exceeds threshold of " & Me.miServerIdleTimeout & " seconds so setting server status to due to recycle")
+                            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, "ServerStateMaintenance: Server idle for " & iIdleTime & " seconds, which exceeds threshold of " & Me.miServerIdleTimeout & " seconds so setting server status to due to recycle")
                             SetServerState(LanviTra.Constants.ServerState.DuetoRecycle)
                         End If
                     End If
@@ -1397,7 +1395,7 @@ Public Class HostContext
                     If Me.mdServerStartTime > Date.MinValue Then
                         iOperatingTime = DateDiff(DateInterval.Second, mdServerStartTime, Now.ToUniversalTime)
                         If iOperatingTime > Me.miServerMaxOperatingTime And Me.miServerMaxOperatingTime > 0 Then
-                            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerHeartbeat, "ServerStateMaintenance: Server has been running for " & iOperatingTime & " seconds, which exceeds threshold of " & Me.miServerMaxOperatingTime & " seconds so setting server status to due to recycle")
+                            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, "ServerStateMaintenance: Server has been running for " & iOperatingTime & " seconds, which exceeds threshold of " & Me.miServerMaxOperatingTime & " seconds so setting server status to due to recycle")
                             SetServerState(LanviTra.Constants.ServerState.DuetoRecycle)
                         End If
                     End If
@@ -1434,7 +1432,7 @@ Public Class HostContext
                         oFileStream.Dispose()
 
                     Catch oExfile As Exception
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "ServerStateMaintenance: " & sMsg & "; " & oExfile.Message)
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "ServerStateMaintenance: " & sMsg & "; " & oExfile.Message)
                     End Try
                 ElseIf DateDiff(DateInterval.Second, dCleanupFileTime, Now.ToUniversalTime) > (iCleanupInterval * iPulseInterval) And sCleanupFileProcessID = CStr(System.Diagnostics.Process.GetCurrentProcess().Id) Then
                     ' This branch runs only in the process that owns the newest token. A token is
@@ -1484,7 +1482,7 @@ Public Class HostContext
                         oFileStream = IO.File.Create(msDataDirectory & IO.Path.DirectorySeparatorChar & "cleanup" & IO.Path.DirectorySeparatorChar & LanviTra.Common.DateTime1ToString(dMyStart) & "_" & System.Diagnostics.Process.GetCurrentProcess().Id & ".txt")
                         oFileStream.Dispose()
                     Catch oFilecleanupEx As Exception
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "ServerStateMaintenance: " & sMsg & "; " & oFilecleanupEx.Message)
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "ServerStateMaintenance: " & sMsg & "; " & oFilecleanupEx.Message)
                     End Try
 
                 End If
@@ -1501,14 +1499,14 @@ Public Class HostContext
                     sTempFileName = System.Environment.GetEnvironmentVariable("CT_ShutDownWorker", EnvironmentVariableTarget.Process)
 
                     SetServerState(LanviTra.Constants.ServerState.DuetoRecycle)
-                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerHeartbeat, "ServerStateMaintenance: Terminating server")
+                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, "ServerStateMaintenance: Terminating server")
 
                     OnProcessEnd()
                 End If
 
             Catch oExLoop As Exception
 
-                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "ServerStateMaintenance: " & sMsg & "; " & oExLoop.Message)
+                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "ServerStateMaintenance: " & sMsg & "; " & oExLoop.Message)
             End Try
             ' The pulse interval also sets the cleanup thresholds above, so changing it changes
             ' both the 60 s and the 15 s windows.
@@ -1517,7 +1515,7 @@ Public Class HostContext
         Loop     'Master server loop
 
         ' This is reached only if OnProcessEnd returns without ending the process.
-        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerHeartbeat, "ServerStateMaintenance: Terminating server")
+        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, "ServerStateMaintenance: Terminating server")
         Me.OnProcessEnd()
 
     End Sub  'FileMonitor thread
@@ -1565,7 +1563,7 @@ Public Class HostContext
                                 oSession.Expiring = True
                                 moSessionHT.Item(sTempSessionID) = oSession
 
-                                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerMonitor, "Session " & sTempSessionID & " has been idle for " & iTimeDiff & " which exceeds the threshold of " & Me.miSessionIdleTimeout & " seconds, so removing it")
+                                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, "Session " & sTempSessionID & " has been idle for " & iTimeDiff & " which exceeds the threshold of " & Me.miSessionIdleTimeout & " seconds, so removing it")
                             End If
                         End If
                     Next
@@ -1581,7 +1579,7 @@ Public Class HostContext
             End If
 
         Catch oEx As Exception
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerMonitor, "RemoveIdleSessions: " & sMsg & "; " & oEx.Message)
+            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "RemoveIdleSessions: " & sMsg & "; " & oEx.Message)
         End Try
 
     End Sub
@@ -1628,7 +1626,7 @@ Public Class HostContext
                 '**************************************************************
                 If msSessionExitRoutine.Length > 0 AndAlso moSessionHT.ContainsKey(sSessionID) Then
                     sMsg = "Calling session exit routine"
-                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerMonitor, "RemoveSession: preparing to call on-session-exit routine " & msSessionExitRoutine)
+                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, "RemoveSession: preparing to call on-session-exit routine " & msSessionExitRoutine)
 
                     ' The exit routine must run while the session is still in moSessionHT, because
                     ' BasicRoutineCallSession1 refuses unknown sessions. Its Finally block also
@@ -1637,9 +1635,9 @@ Public Class HostContext
                     bRes = BasicRoutineCallSession1(sSessionID, msSessionExitRoutine)
 
                     If bRes = True Then
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerMonitor, "RemoveSession: on-session-exit routine " & msSessionExitRoutine & " completed successfully")
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, "RemoveSession: on-session-exit routine " & msSessionExitRoutine & " completed successfully")
                     Else
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerMonitor, "RemoveSession: on-session-exit routine " & msSessionExitRoutine & " returned false")
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "RemoveSession: on-session-exit routine " & msSessionExitRoutine & " returned false")
                     End If
 
                 End If
@@ -1653,11 +1651,11 @@ Public Class HostContext
                         moSessionHT.Remove(sSessionID)
                         bSessionRemovedFromServerSessions = True
                     Else
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.WarningCondition, LanviTra.Constants.LogTypes.ServerMonitor, "RemoveSession: Received request to remove Session " & sSessionID & ", but session not present in server collection")
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Warnings, LanviTra.Constants.LogOpType.ServerOperation, "RemoveSession: Received request to remove Session " & sSessionID & ", but session not present in server collection")
                     End If
                 End SyncLock
                 If bSessionRemovedFromServerSessions Then
-                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerMonitor, "RemoveSession: Session " & sSessionID & " removed from server collection")
+                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, "RemoveSession: Session " & sSessionID & " removed from server collection")
                     sMsg = "Checking if the removal of this session should change the server status"
                     ' The state returns to AcceptingConnections only from NotAcceptingConnections,
                     ' and only when the count falls below MaxClients; a due-to-recycle server
@@ -1672,14 +1670,14 @@ Public Class HostContext
                     ' Pooled objects are released only after the session is out of the collection,
                     ' so a routine for this session can no longer hold them.
                     If Not FreePooledObjsFromExitingSession(sSessionID, sTempErrMsg) Then
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerMonitor, "RemoveSession: Error freeing pooled objects for session " & sSessionID & "; " & sTempErrMsg)
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "RemoveSession: Error freeing pooled objects for session " & sSessionID & "; " & sTempErrMsg)
                     End If
                 End If
 
             End If
 
         Catch oEx As Exception
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerMonitor, "RemoveSession: " & sMsg & "; " & oEx.Message)
+            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "RemoveSession: " & sMsg & "; " & oEx.Message)
         End Try
 
     End Sub
@@ -1702,7 +1700,7 @@ Public Class HostContext
         Try
 
 
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.SessionProcess, "BasicRoutineCallSession1: Beginning procedure of evaluating and executing routine " & sRoutine)
+            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.SessionMgmt, "BasicRoutineCallSession1: Beginning procedure of evaluating and executing routine " & sRoutine)
 
             'Make sure the strings aren't nothing
             sErrors = "Making sure the method parameters are not null"
@@ -1749,13 +1747,13 @@ Public Class HostContext
                     If oObj Is Nothing Then Throw New Exception("Unable to create instance of class")
 
                     sErrors = "Invoking the interface method of the " & oInterfaceClassValue.ClassName & " class"
-                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.SessionProcess, "BasicRoutineCallSession1: Executing routine " & sRoutine)
+                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.SessionMgmt, "BasicRoutineCallSession1: Executing routine " & sRoutine)
                     ' An exception from the routine itself is only logged. bTemp stays False, so
                     ' the caller sees False.
                     Try
                         bTemp = oObj.RunRoutine(oSessCA, oSCA)
                     Catch oMemberEx As Exception
-                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.SessionProcess, "BasicRoutineCallSession1: Exception thrown in routine " & sRoutine & "; " & oMemberEx.Message)
+                        moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.SessionMgmt, "BasicRoutineCallSession1: Exception thrown in routine " & sRoutine & "; " & oMemberEx.Message)
                     End Try
                 Else
                     Throw New Exception("No appropriate interface found for routine")
@@ -1764,12 +1762,12 @@ Public Class HostContext
                 bRes = bTemp 'Retun the value to the proper variable
             Else
                 bRes = False
-                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.SessionProcess, "BasicRoutineCallSession1: Session " & sSessionID & " was not found in the server's session cache.  The session may have timed out.")
+                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.SessionMgmt, "BasicRoutineCallSession1: Session " & sSessionID & " was not found in the server's session cache.  The session may have timed out.")
             End If
 
 
         Catch oEx As Exception
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.SessionProcess, "BasicRoutineCallSession1: Session " & sSessionID & ", Routine " & sRoutine & "; " & sErrors & "; " & oEx.Message)
+            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.SessionMgmt, "BasicRoutineCallSession1: Session " & sSessionID & ", Routine " & sRoutine & "; " & sErrors & "; " & oEx.Message)
         Finally
             Try
 
@@ -1788,7 +1786,7 @@ Public Class HostContext
                 End If
 
             Catch oEx As Exception
-                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.SessionProcess, "BasicRoutineCallSession1: Session " & sSessionID & ", Routine " & sRoutine & "; " & sErrors & "; " & oEx.Message)
+                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.SessionMgmt, "BasicRoutineCallSession1: Session " & sSessionID & ", Routine " & sRoutine & "; " & sErrors & "; " & oEx.Message)
             End Try
         End Try
 
@@ -1818,7 +1816,7 @@ Public Class HostContext
             If IO.Directory.Exists(sDirectory) Then
                 aFileNames = IO.Directory.GetFiles(sDirectory)
 
-                aProcs = System.Diagnostics.Process.GetProcessesByName(Me.msProcessName)
+                aProcs = Common.GetProcessesByName(Me.msProcessName)
                 For Each oProc In aProcs
                     aProcessIDs.Add(CStr(oProc.Id))
                 Next
@@ -1841,7 +1839,7 @@ Public Class HostContext
             bRes = True
         Catch oEx As Exception
             sErrors = sMsg & "; " & oEx.Message
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "PerformFileCleanup: " & sMsg & "; " & oEx.Message)
+            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "PerformFileCleanup: " & sMsg & "; " & oEx.Message)
         End Try
 
         Return bRes
@@ -1869,7 +1867,7 @@ Public Class HostContext
             If IO.Directory.Exists(sDirectory) Then
                 aFileNames = IO.Directory.GetFiles(sDirectory)
 
-                aProcs = System.Diagnostics.Process.GetProcessesByName(Me.msProcessName)
+                aProcs = Common.GetProcessesByName(Me.msProcessName)
                 For Each oProc In aProcs
                     aProcessIDs.Add(CStr(oProc.Id))
                 Next
@@ -1895,7 +1893,7 @@ Public Class HostContext
 
         Catch oEx As Exception
             sErrors = sMsg & "; " & oEx.Message
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "PerformCleanupTokenFileCleanup: " & sMsg & "; " & oEx.Message)
+            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "PerformCleanupTokenFileCleanup: " & sMsg & "; " & oEx.Message)
         End Try
 
         Return bRes
@@ -1940,7 +1938,7 @@ Public Class HostContext
 
         Catch oEx As Exception
             sErrors = sMsg & "; " & oEx.Message
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "PerformSessionQFileCleanup: " & sMsg & "; " & oEx.Message)
+            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "PerformSessionQFileCleanup: " & sMsg & "; " & oEx.Message)
         End Try
 
         Return bRes
@@ -2000,7 +1998,7 @@ Public Class HostContext
 
         Catch oEx As Exception
             sErrors = sMsg & "; " & oEx.Message
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "PerformLogDirectoryCleanup: " & sMsg & "; " & oEx.Message)
+            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "PerformLogDirectoryCleanup: " & sMsg & "; " & oEx.Message)
         End Try
 
         Return bRes
@@ -2038,7 +2036,7 @@ Public Class HostContext
 
         Catch oEx As Exception
             sErrors = sMsg & "; " & oEx.Message
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "RemoveSelfFromCleanupQueue: " & sMsg & "; " & oEx.Message)
+            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "RemoveSelfFromCleanupQueue: " & sMsg & "; " & oEx.Message)
         End Try
 
         Return bRes
@@ -2105,7 +2103,7 @@ Public Class HostContext
             End If
 
         Catch oEx As Exception
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "GetNewestCleanupFileTime: " & sMsg & "; " & oEx.Message)
+            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "GetNewestCleanupFileTime: " & sMsg & "; " & oEx.Message)
         End Try
 
         Return dRes
@@ -2178,14 +2176,14 @@ Public Class HostContext
         '**************************************************************
         Try
             If msServerExitRoutine.Length > 0 Then
-                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerHeartbeat, "OnProcessEnd: preparing to call on-server-exit routine " & msServerExitRoutine)
+                moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, "OnProcessEnd: preparing to call on-server-exit routine " & msServerExitRoutine)
 
                 Dim bRes As Boolean = BasicRoutineCallServer1(msServerExitRoutine)
 
                 If bRes = True Then
-                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.DetailedInfo, LanviTra.Constants.LogTypes.ServerHeartbeat, "OnProcessEnd: on-server-exit routine " & msServerExitRoutine & " completed successfully")
+                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Verbose, LanviTra.Constants.LogOpType.ServerOperation, "OnProcessEnd: on-server-exit routine " & msServerExitRoutine & " completed successfully")
                 Else
-                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.ErrorCondition, LanviTra.Constants.LogTypes.ServerHeartbeat, "OnProcessEnd: on-server-exit routine " & msServerExitRoutine & " returned false")
+                    moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "OnProcessEnd: on-server-exit routine " & msServerExitRoutine & " returned false")
                 End If
             End If
         Catch

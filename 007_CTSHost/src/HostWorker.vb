@@ -1,6 +1,5 @@
 Imports LanviTra
 Imports LanviTra.Constants
-Imports LanviTra.LogUtil
 Imports LanviTra.Common
 Imports System.Net
 Imports System.Reflection
@@ -56,11 +55,11 @@ Public Class HostWorker
 
                 'Perform initialization of context objects
                 sMsg = "Invoking server initialization routine"
-                moLogUtil.LogOutput(LogLevel.Info, LogLogicLevel.Level3, "Remoting object calling server initialization")
+                moLogUtil.LogOutput(LogLevel.Info, LogOpType.ServerOperation, "Remoting object calling server initialization")
                 moHostContext.Initialize()
             End If
         Catch ex As System.Exception
-            moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level3, "Remoting Object Instantiation: " & sMsg & "; " & ex.Message)
+            moLogUtil.LogOutput(LogLevel.Errors, LogOpType.ServerOperation, "Remoting Object Instantiation: " & sMsg & "; " & ex.Message)
         End Try  'We are blindly swallowing exceptions here
     End Sub
 
@@ -150,7 +149,7 @@ Public Class HostWorker
             ' below decides.
             dtWaitUntil = DateAdd(DateInterval.Second, moHostContext.ObtainSessionTimeout, dtWaitUntil)
             sMsg = "Determining if server initialization is complete, and entering wait loop if not"
-            moLogUtil.LogOutput(LogLevel.Info, LogLogicLevel.Level4, "ObtainSession: " & sMsg)
+            moLogUtil.LogOutput(LogLevel.Info, LogOpType.SessionMgmt, "ObtainSession: " & sMsg)
             While Date.Now.ToUniversalTime < dtWaitUntil
                 If moHostContext.IsInitialized Then
                     Exit While
@@ -161,14 +160,14 @@ Public Class HostWorker
 
             'If still not initialized after the timeout, reject the session
             If moHostContext.IsInitialized = False Then
-                moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level4, "ObtainSession: server initialization apparently did not complete in the allotted time so not accepting session")
+                moLogUtil.LogOutput(LogLevel.Errors, LogOpType.SessionMgmt, "ObtainSession: server initialization apparently did not complete in the allotted time so not accepting session")
                 iRejectionCode = 10006
                 ObtainSession = False
                 Exit Function
             End If
 
             sMsg = "Server initialization status checked - complete; determining if the server can accept another connection"
-            moLogUtil.LogOutput(LogLevel.Info, LogLogicLevel.Level4, "ObtainSession: " & sMsg)
+            moLogUtil.LogOutput(LogLevel.Info, LogOpType.SessionMgmt, "ObtainSession: " & sMsg)
 
             'Obtain a lock on the sessions collection in preparation for inserting 
             'another entry
@@ -184,20 +183,20 @@ Public Class HostWorker
                     'Reject the new session if we already have the 
                     'max # of allowable clients connected
                     If moHostContext.SessionHT.Count >= moHostContext.MaxClients Then
-                        moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level4, "ObtainSession: max number of sessions are already active, so request for new session cannot be granted")
+                        moLogUtil.LogOutput(LogLevel.Errors, LogOpType.SessionMgmt, "ObtainSession: max number of sessions are already active, so request for new session cannot be granted")
                         iRejectionCode = 10002
                         sMsg = "Setting server state to not accepting connections"
-                        moHostContext.SetServerState(ServerState.sSERV_NOTACCEPTINGCONNECTIONS)
+                        moHostContext.SetServerState(ServerState.NotAcceptingConnections)
                         ObtainSession = False
                         Exit Try
                     End If
 
                     'Reject the new session if the server is due to recycle
-                    If moHostContext.miServerState = ServerState.sSERV_DUETORECYCLE Then
-                        moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level4, "ObtainSession: server status is due to recycle, so request for new session cannot be granted")
+                    If moHostContext.miServerState = ServerState.DueToRecycle Then
+                        moLogUtil.LogOutput(LogLevel.Errors, LogOpType.SessionMgmt, "ObtainSession: server status is due to recycle, so request for new session cannot be granted")
                         iRejectionCode = 10003
                         sMsg = "Setting server state to due to recycle"
-                        moHostContext.SetServerState(ServerState.sSERV_DUETORECYCLE)
+                        moHostContext.SetServerState(ServerState.DueToRecycle)
                         ObtainSession = False
                         Exit Try
                     End If
@@ -205,7 +204,7 @@ Public Class HostWorker
                     'Create the new session context object (placed within this try-catch block
                     'so that we can report the message if its constructor throws an exception)
                     sMsg = "Server can accept a new session, so constructing session id and adding new session to collection"
-                    moLogUtil.LogOutput(LogLevel.Info, LogLogicLevel.Level4, "ObtainSession: " & sMsg)
+                    moLogUtil.LogOutput(LogLevel.Info, LogOpType.SessionMgmt, "ObtainSession: " & sMsg)
 
                     'Increment the sequential cumulative count of connections hosted by this server
                     sMsg = "Incrementing cumulative count of sessions hosted by this server"
@@ -222,13 +221,13 @@ Public Class HostWorker
                     'server sequence # (the sequence portion is held stationary during this lock section), and a
                     'random part so that one session id cannot be derived from another
                     sMsg = "Constructing multi-part session id"
-                    ' The id has the shape host+pid+instance+app+<prefix><count>+<32 hex
+                    ' The id has the shape host+pid+instance+app+<prefix><count><32 hex
                     ' characters>. Because the parts are joined with "+", code that splits an id
                     ' depends on the host, instance and app names not containing "+". The count
                     ' alone keeps ids distinct within this server.
                     sSessionID = Dns.GetHostName & "+" & System.Diagnostics.Process.GetCurrentProcess.Id & "+" & _
                     moHostContext.InstanceName & "+" & moHostContext.AppName & "+" & _
-                    GetAlphaSequence1() & lSessionCount & "+" & CreateSessionRandomPart()
+                    GetAlphaSequence1() & lSessionCount & CreateSessionRandomPart()
 
                     'Create a new session entry in the session collection
                     sMsg = "Creating new session object and adding it to the server's session collection"
@@ -249,21 +248,21 @@ Public Class HostWorker
                     sErrors = String.Empty
                     ' A pooled-object failure is only logged; the session is still granted.
                     If AssignPooledObjsToNewSession(sSessionID, sErrors) = False Then
-                        moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level4, _
+                        moLogUtil.LogOutput(LogLevel.Errors, LogOpType.SessionMgmt, _
                                             "ObtainSession: Error allocating pooled objects to new session " & sSessionID & "; " & sErrors)
                     End If
 
                     'If there is a session-enter routine, invoke it now
                     If moHostContext.SessionInitRoutine.Length > 0 Then
                         sMsg = "Calling session init routine"
-                        moLogUtil.LogOutput(LogLevel.Info, LogLogicLevel.Level4, "RemoveSession: preparing to call on-session-enter routine " & moHostContext.SessionInitRoutine)
+                        moLogUtil.LogOutput(LogLevel.Info, LogOpType.SessionMgmt, "RemoveSession: preparing to call on-session-enter routine " & moHostContext.SessionInitRoutine)
                         ' A False result removes the session again and rejects the request with
                         ' 10007.
                         bResult = moHostContext.BasicRoutineCallSession1(sSessionID, moHostContext.SessionInitRoutine)
                         If bResult = False Then
                             moHostContext.RemoveSession(sSessionID)
                             iRejectionCode = 10007
-                            moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level4, "ObtainSession: session init routine failed ")
+                            moLogUtil.LogOutput(LogLevel.Errors, LogOpType.SessionMgmt, "ObtainSession: session init routine failed ")
                             ObtainSession = False
                             Exit Function
                         End If
@@ -273,7 +272,7 @@ Public Class HostWorker
                     'loadbalancer know that no more sessions are currently being accepted
                     If moHostContext.SessionHT.Count >= moHostContext.MaxClients Then
                         sMsg = "Setting server state to not accepting connections"
-                        moHostContext.SetServerState(ServerState.sSERV_NOTACCEPTINGCONNECTIONS)
+                        moHostContext.SetServerState(ServerState.NotAcceptingConnections)
                     End If
 
                     ' bLockSet marks the success path, so the success message is logged after the
@@ -282,7 +281,7 @@ Public Class HostWorker
                     ObtainSession = True
                     Exit Try
                 Catch ex As System.Exception
-                    moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level4, "ObtainSession: " & sMsg & "; " & ex.Message)
+                    moLogUtil.LogOutput(LogLevel.Errors, LogOpType.SessionMgmt, "ObtainSession: " & sMsg & "; " & ex.Message)
                     'We need to alert host administrator that this is an error condition that needs to be resolved
                     'At this point, there is not much to do other than to reset the thread manager and log parameters
                     'to their default states
@@ -295,10 +294,10 @@ Public Class HostWorker
             End SyncLock  'SessionHT
 
             If bLockSet = True Then
-                moLogUtil.LogOutput(LogLevel.Info, LogLogicLevel.Level4, "ObtainSession: session " & sSessionID & " added to server's session collection")
+                moLogUtil.LogOutput(LogLevel.Info, LogOpType.SessionMgmt, "ObtainSession: session " & sSessionID & " added to server's session collection")
             End If
         Catch exOuter As System.Exception
-            moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level4, "ObtainSession: " & sMsg & "; " & exOuter.Message)
+            moLogUtil.LogOutput(LogLevel.Errors, LogOpType.SessionMgmt, "ObtainSession: " & sMsg & "; " & exOuter.Message)
             'We need to alert host administrator that this is an error condition that needs to be resolved
             'At this point, there is not much to do other than to reset the thread manager and log parameters
             'to their default states
@@ -319,16 +318,16 @@ Public Class HostWorker
             sMsg = "Checking if a session init routine has been specified"
             If moHostContext.SessionInitRoutine.Length > 0 Then
                 sMsg = "Beginning process of running session init routine " & moHostContext.SessionInitRoutine
-                moLogUtil.LogOutput(LogLevel.Info, LogLogicLevel.Level5, "RunSessionInitRoutine: Beginning procedure of evaluating and executing session initialization routine " & moHostContext.SessionInitRoutine)
+                moLogUtil.LogOutput(LogLevel.Info, LogOpType.RoutineExecution, "RunSessionInitRoutine: Beginning procedure of evaluating and executing session initialization routine " & moHostContext.SessionInitRoutine)
                 Dim bResult As Boolean = moHostContext.BasicRoutineCallSession1(sSessionID, moHostContext.SessionInitRoutine)
                 If bResult = False Then
-                    moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level5, "RunSessionInitRoutine: Server initialization routine " & moHostContext.SessionInitRoutine & " returned false")
+                    moLogUtil.LogOutput(LogLevel.Errors, LogOpType.RoutineExecution, "RunSessionInitRoutine: Server initialization routine " & moHostContext.SessionInitRoutine & " returned false")
                 Else
-                    moLogUtil.LogOutput(LogLevel.Info, LogLogicLevel.Level5, "RunSessionInitRoutine: Server initialization routine " & moHostContext.SessionInitRoutine & " successfully completed")
+                    moLogUtil.LogOutput(LogLevel.Info, LogOpType.RoutineExecution, "RunSessionInitRoutine: Server initialization routine " & moHostContext.SessionInitRoutine & " successfully completed")
                 End If
             End If
         Catch ex As System.Exception
-            moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level5, "RunSessionInitRoutine: Exception thrown: " & sMsg & "; " & ex.Message)
+            moLogUtil.LogOutput(LogLevel.Errors, LogOpType.RoutineExecution, "RunSessionInitRoutine: Exception thrown: " & sMsg & "; " & ex.Message)
         End Try
     End Sub
 
@@ -369,7 +368,7 @@ Public Class HostWorker
                 End If
             End SyncLock 'SessionHT
         Catch ex As System.Exception
-            moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level4, "ResumeSession: " & ex.Message)
+            moLogUtil.LogOutput(LogLevel.Errors, LogOpType.SessionMgmt, "ResumeSession: " & ex.Message)
         End Try
     End Function
 
@@ -389,7 +388,7 @@ Public Class HostWorker
             End If
             moHostContext.RemoveSession(sSessionID)
         Catch ex As System.Exception
-            moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level4, "ReleaseSession: " & ex.Message)
+            moLogUtil.LogOutput(LogLevel.Errors, LogOpType.SessionMgmt, "ReleaseSession: " & ex.Message)
         End Try
     End Sub
 
@@ -425,7 +424,7 @@ Public Class HostWorker
         Dim sMsg As String = String.Empty
         Dim oSession As SessionContext = Nothing
         Try
-            moLogUtil.LogOutput(LogLevel.Info, LogLogicLevel.Level5, "BasicRoutineCall1: Beginning procedure of evaluating and executing routine " & sRoutine)
+            moLogUtil.LogOutput(LogLevel.Info, LogOpType.RoutineExecution, "BasicRoutineCall1: Beginning procedure of evaluating and executing routine " & sRoutine)
             Dim sTemp1 As String = String.Empty
             Dim sTemp2 As String = String.Empty
             Dim sRoutineErrors As String = String.Empty
@@ -522,7 +521,7 @@ Public Class HostWorker
 
                 'Check if there is a pre-run routine; if so invoke it before proceeding
                 If moHostContext.PreRunRoutine.Length > 0 Then
-                    moLogUtil.LogOutput(LogLevel.Info, LogLogicLevel.Level5, _
+                    moLogUtil.LogOutput(LogLevel.Info, LogOpType.RoutineExecution, _
                     "BasicRoutineCall1: Beginning procedure of evaluating and executing pre-run-routine " & moHostContext.PreRunRoutine)
                     ' The Output* members are passed ByRef, so lists created in
                     ' BasicRoutineCall1Internal end up in oCallParams. The pre-run, main and
@@ -540,7 +539,7 @@ Public Class HostWorker
                         oErrorsAL.Add(CStr(12003))
                         sTemp2 = "Pre-run routine " & moHostContext.PreRunRoutine & " returned false before invoking routine " & sRoutine
                         oErrorsAL.Add(sTemp2)
-                        moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level5, "BasicRoutineCall1: " & sTemp2)
+                        moLogUtil.LogOutput(LogLevel.Errors, LogOpType.RoutineExecution, "BasicRoutineCall1: " & sTemp2)
                         'Copy call parameters over to the return arraylists and exit out
                         sMsg = "Adding errors and warnings to return arrays"
                         ' The pre-run routine's errors and warnings are returned the same way as
@@ -590,17 +589,17 @@ Public Class HostWorker
                 End If
 
                 sMsg = "Invoking the interface method of the " & oRoutineInterface.ClassName & " class"
-                moLogUtil.LogOutput(LogLevel.Info, LogLogicLevel.Level5, "BasicRoutineCall1: Executing routine " & sRoutine)
+                moLogUtil.LogOutput(LogLevel.Info, LogOpType.RoutineExecution, "BasicRoutineCall1: Executing routine " & sRoutine)
                 Try
                     Dim oCallParamsAccessor As New CallParamsAccessor(oCallParams)
                     bResult = oRoutineRef.RunRoutine(moHostContext.ServerContextAccessor, oSessionAccessor, oCallParamsAccessor)
                 Catch ex As System.Exception
-                    moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level5, "BasicRoutineCall1: Exception thrown in routine " & sRoutine & "; " & ex.Message)
+                    moLogUtil.LogOutput(LogLevel.Errors, LogOpType.RoutineExecution, "BasicRoutineCall1: Exception thrown in routine " & sRoutine & "; " & ex.Message)
                 End Try
 
                 'Check if there is a post-run routine; if so invoke it before completing processing
                 If moHostContext.PostRunRoutine.Length > 0 And bResult = True Then
-                    moLogUtil.LogOutput(LogLevel.Info, LogLogicLevel.Level5, _
+                    moLogUtil.LogOutput(LogLevel.Info, LogOpType.RoutineExecution, _
                     "BasicRoutineCall1: Beginning procedure of evaluating and executing post-run-routine " & moHostContext.PostRunRoutine)
                     sMsg = "Calling post-routine-run-routine"
                     bResult = BasicRoutineCall1Internal(sSessionID, moHostContext.PostRunRoutine, _
@@ -610,7 +609,7 @@ Public Class HostWorker
                         oErrorsAL.Add(CStr(12003))
                         sTemp2 = "Post-run routine " & moHostContext.PostRunRoutine & " returned false after invoking routine " & sRoutine
                         oErrorsAL.Add(sTemp2)
-                        moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level5, "BasicRoutineCall1: " & sTemp2)
+                        moLogUtil.LogOutput(LogLevel.Errors, LogOpType.RoutineExecution, "BasicRoutineCall1: " & sTemp2)
                     End If
                 End If
 
@@ -618,7 +617,7 @@ Public Class HostWorker
                     oErrorsAL.Add(CStr(12003))
                     sTemp2 = "Routine " & sRoutine & " returned false"
                     oErrorsAL.Add(sTemp2)
-                    moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level5, "BasicRoutineCall1: " & sTemp2)
+                    moLogUtil.LogOutput(LogLevel.Errors, LogOpType.RoutineExecution, "BasicRoutineCall1: " & sTemp2)
                 End If
 
                 sMsg = "Adding errors and warnings and output values to return arrays"
@@ -665,7 +664,7 @@ Public Class HostWorker
                     Catch ex As System.Exception
                         sTemp2 = "Output arg " & i & " could not be added to the return array after calling routine " & sRoutine
                         oWarningsAL.Add(sTemp2)
-                        moLogUtil.LogOutput(LogLevel.Warnings, LogLogicLevel.Level5, "BasicRoutineCall1: " & sTemp2)
+                        moLogUtil.LogOutput(LogLevel.Warnings, LogOpType.RoutineExecution, "BasicRoutineCall1: " & sTemp2)
                     End Try
                     i += 1
                 End While
@@ -678,14 +677,14 @@ Public Class HostWorker
                 oErrorsAL.Add(CStr(12001))
                 oErrorsAL.Add("The specified session was not found in the server's session cache.  " & _
                 "The session may have timed out.")
-                moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level5, _
+                moLogUtil.LogOutput(LogLevel.Errors, LogOpType.RoutineExecution, _
                     "BasicRoutineCall1: Session " & sSessionID & " was not found in the server's session cache.  " & _
                     "The session may have timed out.")
             End If
         Catch ex As System.Exception
             oErrorsAL.Add(CStr(12002))
             oErrorsAL.Add(sMsg & "; " & ex.Message)
-            moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level5, _
+            moLogUtil.LogOutput(LogLevel.Errors, LogOpType.RoutineExecution, _
                 "BasicRoutineCall1: Session " & sSessionID & ", Routine " & sRoutine & "; " & sMsg & "; " & ex.Message)
         Finally
             Try
@@ -711,7 +710,7 @@ Public Class HostWorker
                     moHostContext.mdLastServerInvocation = dLastInvocationUTC
                 End If
             Catch ex As System.Exception
-                moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level5, _
+                moLogUtil.LogOutput(LogLevel.Errors, LogOpType.RoutineExecution, _
                     "BasicRoutineCall1: Session " & sSessionID & ", Routine " & sRoutine & "; " & sMsg & "; " & ex.Message)
             End Try
         End Try
@@ -736,7 +735,7 @@ Public Class HostWorker
         Dim dLastInvocation As Date = Date.Now
         Dim dLastInvocationUTC As Date = dLastInvocation.ToUniversalTime
         Try
-            moLogUtil.LogOutput(LogLevel.Info, LogLogicLevel.Level5, "BasicRoutineCall1Internal: Beginning procedure of evaluating and executing routine " & sRoutine)
+            moLogUtil.LogOutput(LogLevel.Info, LogOpType.RoutineExecution, "BasicRoutineCall1Internal: Beginning procedure of evaluating and executing routine " & sRoutine)
             Dim bResult As Boolean
             Dim oCallParams As CallParams
 
@@ -791,14 +790,14 @@ Public Class HostWorker
 
                 sMsg = "Invoking the interface method of the " & oRoutineInterface.ClassName & " class"
 
-                moLogUtil.LogOutput(LogLevel.Info, LogLogicLevel.Level5, "BasicRoutineCall1Internal: Executing routine " & sRoutine)
+                moLogUtil.LogOutput(LogLevel.Info, LogOpType.RoutineExecution, "BasicRoutineCall1Internal: Executing routine " & sRoutine)
                 ' An exception from the routine is logged but not added to oErrorsAL. bResult is
                 ' then still False, so the method returns False.
                 Try
                     Dim oCallParamsAccessor As New CallParamsAccessor(oCallParams)
                     bResult = oRoutineRef.RunRoutine(moHostContext.ServerContextAccessor, oSessionAccessor, oCallParamsAccessor)
                 Catch ex As System.Exception
-                    moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level5, "BasicRoutineCall1Internal: Exception thrown in routine " & sRoutine & "; " & ex.Message)
+                    moLogUtil.LogOutput(LogLevel.Errors, LogOpType.RoutineExecution, "BasicRoutineCall1Internal: Exception thrown in routine " & sRoutine & "; " & ex.Message)
                 End Try
             Else
                 'Currently, we throw an exception here; for older deprecated interfaces, however we could
@@ -810,7 +809,7 @@ Public Class HostWorker
         Catch ex As System.Exception
             oErrorsAL.Add(CStr(12002))
             oErrorsAL.Add(sMsg & "; " & ex.Message)
-            moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level5, _
+            moLogUtil.LogOutput(LogLevel.Errors, LogOpType.RoutineExecution, _
                 "BasicRoutineCall1Internal: Session " & sSessionID & ", Routine " & sRoutine & "; " & sMsg & "; " & ex.Message)
         Finally
             Try
@@ -827,7 +826,7 @@ Public Class HostWorker
                     moHostContext.mdLastServerInvocation = dLastInvocationUTC
                 End If
             Catch ex As System.Exception
-                moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level5, _
+                moLogUtil.LogOutput(LogLevel.Errors, LogOpType.RoutineExecution, _
                     "BasicRoutineCall1Internal: Session " & sSessionID & ", Routine " & sRoutine & "; " & sMsg & "; " & ex.Message)
             End Try
         End Try
@@ -881,7 +880,7 @@ Public Class HostWorker
             End If
             uStatus.CallCount = iCount
         Catch exOuter As System.Exception
-            moLogUtil.LogOutput(LogLevel.Info, LogLogicLevel.Level5, "Error getting server statistics: " & sMsg & "; " & exOuter.Message)
+            moLogUtil.LogOutput(LogLevel.Info, LogOpType.RoutineExecution, "Error getting server statistics: " & sMsg & "; " & exOuter.Message)
         End Try
         Return uStatus
     End Function
@@ -916,21 +915,21 @@ Public Class HostWorker
             ' An empty configured token refuses every request, so an empty or Nothing sToken can
             ' never trigger a shutdown.
             If sInternalToken.Length = 0 Then
-                moLogUtil.LogOutput(LogLevel.Info, LogLogicLevel.Level3, "Unable to obtain server shutdown token from registry: " & sErrors)
+                moLogUtil.LogOutput(LogLevel.Info, LogOpType.ServerOperation, "Unable to obtain server shutdown token from registry: " & sErrors)
             Else
                 If sToken Is Nothing Then sToken = String.Empty
                 If sToken = sInternalToken Then
                     sMsg = "Initiating server shutdown"
                     System.Environment.SetEnvironmentVariable("CT_ShutDownWorker", "1", EnvironmentVariableTarget.Process)
-                    moLogUtil.LogOutput(LogLevel.Info, LogLogicLevel.Level3, "Received valid shutdown request via remoting call to InitShutdown()")
+                    moLogUtil.LogOutput(LogLevel.Info, LogOpType.ServerOperation, "Received valid shutdown request via remoting call to InitShutdown()")
                     Return True
                 Else
-                    moLogUtil.LogOutput(LogLevel.Info, LogLogicLevel.Level3, _
+                    moLogUtil.LogOutput(LogLevel.Info, LogOpType.ServerOperation, _
                         "The received token does not match the server shutdown token from the registry, so ignoring request to shut down")
                 End If
             End If
         Catch ex As System.Exception
-            moLogUtil.LogOutput(LogLevel.Errors, LogLogicLevel.Level3, _
+            moLogUtil.LogOutput(LogLevel.Errors, LogOpType.ServerOperation, _
                 "Error processing server shutdown request: " & sMsg & "; " & ex.Message)
         End Try
     End Function

@@ -263,7 +263,7 @@ Public Class ServerContextAccessor
            'puts the object values in the specified array list into the named pool
            Dim iPtr As Integer
            Dim iLen As Integer
-           Dim iRetVal As Constants.SetPooledObjectsReturn = Constants.SetPooledObjectsReturn.GeneralFailure
+           Dim iRetVal As Constants.SetPooledObjectsReturn = Constants.SetPooledObjectsReturn.UnspecifiedError
            Dim oAL2 As ArrayList
            Dim oValueEntry As ServerContext.PooledObjectEntry
 
@@ -275,15 +275,15 @@ Public Class ServerContextAccessor
                iLen = oAL.Count
                ' Or evaluates both sides, so a blank name and an empty list are both logged.
                If sPoolName.Length = 0 Or iLen = 0 Then
-                   iRetVal = Constants.SetPooledObjectsReturn.InputParametersInvalid
-                   If sPoolName.Length = 0 Then moLogUtil.LogOutput(LogUtil.LogType.ERROR_EVENT, 3, _
+                   iRetVal = Constants.SetPooledObjectsReturn.InvalidArguments
+                   If sPoolName.Length = 0 Then moLogUtil.LogOutput(Constants.LogLevel.Errors, 3, _
                       "ServerContextAccessor.SetPooledObjects(): Pool name cannot be blank")
-                   If iLen = 0 Then moLogUtil.LogOutput(LogUtil.LogType.ERROR_EVENT, 3, _
+                   If iLen = 0 Then moLogUtil.LogOutput(Constants.LogLevel.Errors, 3, _
                      "ServerContextAccessor.SetPooledObjects(): Arraylist to assign to pool cannot be empty")
                Else
                    If iLen <> moHostContext.MaxClients Then
-                       iRetVal = Constants.SetPooledObjectsReturn.VerifyLengthInputsFailed
-                       moLogUtil.LogOutput(LogUtil.LogType.ERROR_EVENT, 3, "ServerContextAccessor.SetPooledObjects(): " & _
+                       iRetVal = Constants.SetPooledObjectsReturn.InvalidCollectionLength
+                       moLogUtil.LogOutput(Constants.LogLevel.Errors, 3, "ServerContextAccessor.SetPooledObjects(): " & _
                           "Length of arraylist of objects to assign to pool must match server max clients setting")
                    Else
                        ' Pool operations lock the PooledObjects collection, not the ServerContext
@@ -291,7 +291,7 @@ Public Class ServerContextAccessor
                        SyncLock moServerContext.PooledObjects
                            'do we have the pool already?
                            If moServerContext.PooledObjects.ContainsKey(sPoolName) Then
-                               iRetVal = Constants.SetPooledObjectsReturn.PoolExists
+                               iRetVal = Constants.SetPooledObjectsReturn.PoolAlreadyExists
                                ' Leaving by Exit Try also releases the lock and returns
                                ' PoolExists.
                                Exit Try
@@ -317,7 +317,7 @@ Public Class ServerContextAccessor
                End If
 
            Catch ex As Exception
-               moLogUtil.LogOutput(LogUtil.LogType.ERROR_EVENT, 3, "ServerContextAccessor.SetPooledObjects(): " + ex.Message)
+               moLogUtil.LogOutput(Constants.LogLevel.Errors, 3, "ServerContextAccessor.SetPooledObjects(): " + ex.Message)
            End Try
            Return iRetVal
        End Function
@@ -337,7 +337,7 @@ Public Class ServerContextAccessor
                End If
 
            Catch ex As Exception
-               moLogUtil.LogOutput(LogUtil.LogType.ERROR_EVENT, 3, "ServerContextAccessor.PooledObjsPoolNameExists(): " & ex.Message)
+               moLogUtil.LogOutput(Constants.LogLevel.Errors, 3, "ServerContextAccessor.PooledObjsPoolNameExists(): " & ex.Message)
            End Try
            Return False
        End Function
@@ -355,7 +355,7 @@ Public Class ServerContextAccessor
                    If moServerContext.PooledObjects.ContainsKey(sPoolName) Then
                        moServerContext.PooledObjects.Remove(sPoolName)
                    Else
-                       moLogUtil.LogOutput(LogUtil.LogType.WARNING_EVENT, 3, _
+                       moLogUtil.LogOutput(Constants.LogLevel.Warnings, 3, _
                         "ServerContextAccessor.ClearNamedObjectPool(): Pool " & sPoolName & _
                         " does not exist in collection")
                        Return True
@@ -364,7 +364,7 @@ Public Class ServerContextAccessor
 
 
            Catch ex As Exception
-               moLogUtil.LogOutput(LogUtil.LogType.ERROR_EVENT, 3, "ServerContextAccessor.ClearNamedObjectPool(): " & ex.Message)
+               moLogUtil.LogOutput(Constants.LogLevel.Errors, 3, "ServerContextAccessor.ClearNamedObjectPool(): " & ex.Message)
            End Try
        End Function
 
@@ -391,13 +391,13 @@ Public Class ServerContextAccessor
                            oReturnAL.Add(oValueEntry.EntryValue)
                        Next
                    Else
-                       moLogUtil.LogOutput(LogUtil.LogType.ERROR_EVENT, 3, "ServerContextAccessor.GetAllObjectsFromPool(): " & _
+                       moLogUtil.LogOutput(Constants.LogLevel.Errors, 3, "ServerContextAccessor.GetAllObjectsFromPool(): " & _
                          "named pool " & sPoolName & " does not exist")
                    End If
                End SyncLock
 
            Catch ex As Exception
-               moLogUtil.LogOutput(LogUtil.LogType.ERROR_EVENT, 3, "ServerContextAccessor.GetAllObjectsFromPool(): " & ex.Message)
+               moLogUtil.LogOutput(Constants.LogLevel.Errors, 3, "ServerContextAccessor.GetAllObjectsFromPool(): " & ex.Message)
            End Try
            Return oReturnAL
        End Function
@@ -421,11 +421,11 @@ Public Class ServerContextAccessor
                sSessionID = sSessionID.ToUpper
                'log if either are blank
                If sPoolName.Length = 0 Then
-                   moLogUtil.LogOutput(LogUtil.LogType.ERROR_EVENT, 3, "ServerContextAccessor.GetPooledObject(): " & _
+                   moLogUtil.LogOutput(Constants.LogLevel.Errors, 3, "ServerContextAccessor.GetPooledObject(): " & _
                       "Pool name cannot be blank")
                End If
                If sSessionID.Length = 0 Then
-                   moLogUtil.LogOutput(LogUtil.LogType.ERROR_EVENT, 3, "ServerContextAccessor.GetPooledObject(): " & _
+                   moLogUtil.LogOutput(Constants.LogLevel.Errors, 3, "ServerContextAccessor.GetPooledObject(): " & _
                       "Session ID cannot be blank")
                End If
                SyncLock moServerContext.PooledObjects
@@ -444,16 +444,16 @@ Public Class ServerContextAccessor
                        Next
 
                        If Not bFoundObj Then
-                           moLogUtil.LogOutput(LogUtil.LogType.ERROR_EVENT, 3, "ServerContextAccessor.GetPooledObject(): " & _
+                           moLogUtil.LogOutput(Constants.LogLevel.Errors, 3, "ServerContextAccessor.GetPooledObject(): " & _
                              "object from named pool " & sPoolName & " assigned to session " & sSessionID & " not found")
                        End If
                    Else
-                       moLogUtil.LogOutput(LogUtil.LogType.ERROR_EVENT, 3, "ServerContextAccessor.GetPooledObject(): named pool " & sPoolName & " does not exist")
+                       moLogUtil.LogOutput(Constants.LogLevel.Errors, 3, "ServerContextAccessor.GetPooledObject(): named pool " & sPoolName & " does not exist")
                    End If
                End SyncLock
 
            Catch ex As Exception
-               moLogUtil.LogOutput(LogUtil.LogType.ERROR_EVENT, 3, "ServerContextAccessor.GetPooledObject(): " + ex.Message)
+               moLogUtil.LogOutput(Constants.LogLevel.Errors, 3, "ServerContextAccessor.GetPooledObject(): " + ex.Message)
            End Try
            Return oReturnObj
        End Function
@@ -466,10 +466,10 @@ Public Class ServerContextAccessor
            Dim sErrors As String = String.Empty
            Try
                If Not Common.EmailNotifySelf(moMsgPeerSettingsStruct, moMsgPeerSecureSettingsStruct, sSubject, sMsgBody, sErrors) Then
-                   moLogUtil.LogOutput(LogUtil.LogType.ERROR_EVENT, 5, "Error in EmailNotifySelf: " & sErrors)
+                   moLogUtil.LogOutput(Constants.LogLevel.Errors, 5, "Error in EmailNotifySelf: " & sErrors)
                End If
            Catch ex As Exception
-               moLogUtil.LogOutput(LogUtil.LogType.ERROR_EVENT, 5, "Error in EmailNotifySelf: " & ex.Message)
+               moLogUtil.LogOutput(Constants.LogLevel.Errors, 5, "Error in EmailNotifySelf: " & ex.Message)
            End Try
        End Function
 
@@ -482,10 +482,10 @@ Public Class ServerContextAccessor
            Dim sErrs As String = String.Empty
            Try
                If Common.GetCompressedFileBytes(sFilePath, oRetVal, sErrs) = False Then
-                   moLogUtil.LogOutput(LogUtil.LogType.ERROR_EVENT, 5, "Error in GetCompressedFileBytes: " & sErrs)
+                   moLogUtil.LogOutput(Constants.LogLevel.Errors, 5, "Error in GetCompressedFileBytes: " & sErrs)
                End If
            Catch ex As Exception
-               moLogUtil.LogOutput(LogUtil.LogType.ERROR_EVENT, 5, "Error in GetCompressedFileBytes: " & ex.Message)
+               moLogUtil.LogOutput(Constants.LogLevel.Errors, 5, "Error in GetCompressedFileBytes: " & ex.Message)
            End Try
            Return oRetVal
        End Function

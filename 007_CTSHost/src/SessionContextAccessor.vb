@@ -44,7 +44,7 @@ Public Class SessionContextAccessor
                 moSessionContext = CType(moHostContext.SessionHT.Item(sSessionID), SessionContext)
             Else
                 moLogUtil.LogOutput( _
-                    LogUtil.LogLevel.Error, LogUtil.LogDestination.Log, _
+                    Constants.LogLevel.Errors, Constants.LogOpType.SessionMgmt, _
                     "SessionContextAccessor instantiation: Session " & sSessionID & " not found in the server's collection")
             End If
 
@@ -52,7 +52,7 @@ Public Class SessionContextAccessor
             ' The logger is fetched first, so if fetching it threw there is nothing to log with.
             If Not (moLogUtil Is Nothing) Then
                 moLogUtil.LogOutput( _
-                    LogUtil.LogLevel.Error, LogUtil.LogDestination.Log, _
+                    Constants.LogLevel.Errors, Constants.LogOpType.SessionMgmt, _
                     "SessionContextAccessor instantiation: Exception thrown; Session " & sSessionID & "; " & sMethodName & "; " & oException.Message)
             End If
 

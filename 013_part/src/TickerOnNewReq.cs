@@ -1,6 +1,7 @@
 using System;
 using LanviTra;
 using Microsoft.JScript;
+using System.Runtime.CompilerServices;
 
 [assembly: System.Reflection.AssemblyVersion("1.0.0.0")]
 

@@ -1,0 +1,106 @@
+// Stand-in for the Office programs that ExportPDF drives through ActiveXObject ("Word.Application",
+// "Excel.Application", "PowerPoint.Application"), which do not exist here. Each opens the document
+// and exports it as a PDF whose pages hold the document's text: the paragraphs, cells or slide
+// texts of an Office Open XML file (a binary .doc/.xls/.ppt gives a page naming the file only).
+// Layout, fonts and pictures are not rendered.
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.IO.Compression;
+using System.Linq;
+using System.Runtime.InteropServices;
+using System.Xml.Linq;
+using UglyToad.PdfPig.Content;
+using UglyToad.PdfPig.Core;
+using UglyToad.PdfPig.Fonts.Standard14Fonts;
+using UglyToad.PdfPig.Writer;
+
+namespace OfficeAutomation
+{
+    public class OfficeDocument
+    {
+        private readonly string path;
+        public OfficeDocument(string path) { this.path = path; }
+
+        /// <summary>Word's form: the output file comes first.</summary>
+        public void ExportAsFixedFormat(object outputFile, object format, object openAfterExport, object optimizeFor, object range)
+        {
+            WritePdf(Convert.ToString(outputFile));
+        }
+
+        /// <summary>Excel's form: the output file comes second.</summary>
+        public void ExportAsFixedFormat(object type, object fileName, object quality, object includeDocProperties, object ignorePrintAreas,
+                                        object from, object to, object openAfterPublish, object fixedFormatExtClassPtr)
+        {
+            WritePdf(Convert.ToString(fileName));
+        }
+
+        /// <summary>PowerPoint's form.</summary>
+        public void SaveAs(object fileName, object fileFormat, object embedFonts)
+        {
+            WritePdf(Convert.ToString(fileName));
+        }
+
+        public void Close(object saveChanges) { }
+
+        private void WritePdf(string outputFile)
+        {
+            List<string> lines = new List<string> { Path.GetFileName(path) };
+            try
+            {
+                using (ZipArchive zip = ZipFile.OpenRead(path))
+                {
+                    foreach (ZipArchiveEntry entry in zip.Entries.Where(e => e.FullName.EndsWith(".xml") && !e.FullName.StartsWith("docProps") && !e.FullName.Contains("_rels")))
+                    {
+                        using (Stream stream = entry.Open())
+                        {
+                            // w:p (Word), a:p (slides) and si/c (sheet strings and cells) hold a line each.
+                            foreach (XElement para in XDocument.Load(stream).Descendants().Where(e => e.Name.LocalName == "p" || e.Name.LocalName == "si"))
+                            {
+                                string text = string.Concat(para.Descendants().Where(e => e.Name.LocalName == "t").Select(e => e.Value));
+                                if (text.Trim().Length > 0) lines.Add(text);
+                            }
+                        }
+                    }
+                }
+            }
+            catch (InvalidDataException) { }
+            PdfDocumentBuilder builder = new PdfDocumentBuilder();
+            PdfDocumentBuilder.AddedFont font = builder.AddStandard14Font(Standard14Font.Helvetica);
+            foreach (string[] pageLines in lines.Select((l, i) => new { l, i }).GroupBy(x => x.i / 50, x => x.l).Select(g => g.ToArray()))
+            {
+                PdfPageBuilder page = builder.AddPage(PageSize.A4);
+                for (int i = 0; i < pageLines.Length; i++)
+                {
+                    string line = new string(pageLines[i].Where(c => c >= ' ' && c < 127).ToArray());
+                    page.AddText(line.Length > 95 ? line.Substring(0, 95) : line, 10, new PdfPoint(40, 800 - 15 * i), font);
+                }
+            }
+            File.WriteAllBytes(outputFile, builder.Build());
+        }
+    }
+
+    public class DocumentCollection
+    {
+        public OfficeDocument Open(object fileName) { return new OfficeDocument(Convert.ToString(fileName)); }
+        public OfficeDocument Open(object fileName, object readOnly, object untitled, object withWindow) { return Open(fileName); }
+    }
+
+    public class OfficeApplication
+    {
+        private readonly DocumentCollection documents = new DocumentCollection();
+        public DocumentCollection Documents { get { return documents; } }
+        public DocumentCollection Workbooks { get { return documents; } }
+        public DocumentCollection Presentations { get { return documents; } }
+        public void Quit() { }
+    }
+
+    [ProgId("Word.Application")]
+    public class WordApplication : OfficeApplication { }
+
+    [ProgId("Excel.Application")]
+    public class ExcelApplication : OfficeApplication { }
+
+    [ProgId("PowerPoint.Application")]
+    public class PowerPointApplication : OfficeApplication { }
+}

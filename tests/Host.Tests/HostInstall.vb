@@ -1,0 +1,78 @@
+Imports System.Xml
+
+''' <summary>
+''' An install laid out by layout.sh from the Release build in a temporary folder, CTSIPC_HOME
+''' pointing at it. Inst1 keeps the shipped settings; Inst2's App1 runs the test routines of
+''' HostRoutines on its events and drops sessions idle for 4 seconds. Servers left running are
+''' ended at the close.
+''' </summary>
+Public Class HostInstall
+    Implements IDisposable
+
+    Public ReadOnly Home As String = Path.Combine(Path.GetTempPath(), "ctsipc-host-" & Guid.NewGuid.ToString("N"))
+    Public ReadOnly Data As String = Path.Combine(Home, "Data")
+
+    Public Sub New()
+        Dim sRoot As String = AppDomain.CurrentDomain.BaseDirectory
+        While Not File.Exists(Path.Combine(sRoot, "layout.sh"))
+            sRoot = Path.GetDirectoryName(sRoot.TrimEnd("/"c))
+        End While
+        Dim oLayout As Process = Process.Start(New ProcessStartInfo("bash", String.Join(" ", {Path.Combine(sRoot, "layout.sh"), Home, Data})) With {.UseShellExecute = False})
+        oLayout.WaitForExit()
+        Assert.Equal(0, oLayout.ExitCode)
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HostRoutines.dll"), Path.Combine(Data, "Inst2", "Routines", "HostRoutines.dll"))
+        EditConfig("ManageRoutines", Sub(oDoc)
+                                         For Each sClass In {"PoolSetup|IBasicServerOp1", "SessionMarker|IBasicSessionOp1", "Probe|IBasicRoutineRun1"}
+                                             Dim oRoutine = oDoc.DocumentElement("Routines").AppendChild(oDoc.CreateElement(sClass.Split("|"c)(0).ToUpper))
+                                             oRoutine.AppendChild(oDoc.CreateElement("File")).InnerText = "HostRoutines.dll"
+                                             oRoutine.AppendChild(oDoc.CreateElement("Class")).InnerText = "HostRoutines." & sClass.Split("|"c)(0)
+                                             oRoutine.AppendChild(oDoc.CreateElement("Interface")).InnerText = sClass.Split("|"c)(1)
+                                         Next
+                                     End Sub)
+        EditConfig("ManageEvents", Sub(oDoc)
+                                       Dim oApp = oDoc.SelectSingleNode("//Instances/Inst2/App1")
+                                       oApp("OnServerStart").InnerText = "POOLSETUP"
+                                       oApp("OnSessionStart").InnerText = "SESSIONMARKER"
+                                       oApp("BeforeClientInvoke").InnerText = "HELLOWORLD"
+                                       oApp("AfterClientInvoke").InnerText = "HELLOWORLD"
+                                   End Sub)
+        EditConfig("LogicSettings", Sub(oDoc) oDoc.SelectSingleNode("//Instances/Inst2/App1").AppendChild(oDoc.CreateElement("Greeting")).InnerText = "hi")
+        EditConfig("SystemSettings", Sub(oDoc) oDoc.SelectSingleNode("//Instances/Inst2/App1/SessionIdleThresh").InnerText = "4")
+        Environment.SetEnvironmentVariable("CTSIPC_HOME", Home)
+    End Sub
+
+    Private Sub EditConfig(ByVal sName As String, ByVal oEdit As Action(Of XmlDocument))
+        Dim sPath As String = Path.Combine(Data, "Config", sName & ".config")
+        Dim oDoc As New XmlDocument
+        oDoc.Load(sPath)
+        oEdit(oDoc)
+        oDoc.Save(sPath)
+    End Sub
+
+    ''' <summary>The process ids of the running servers of an instance's App1 (their ac markers).</summary>
+    Public Function ServerPids(ByVal sInstance As String) As List(Of Integer)
+        Dim sDir As String = Path.Combine(Data, sInstance, "ServerState", "App1", "ac")
+        If Not Directory.Exists(sDir) Then Return New List(Of Integer)
+        Return Directory.GetFiles(sDir).Select(Function(f) CInt(Path.GetFileNameWithoutExtension(f))).ToList
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each sInstance In {"Inst1", "Inst2"}
+            For Each sMarker In {"ac", "nac", "dtr"}
+                Dim sDir As String = Path.Combine(Data, sInstance, "ServerState", "App1", sMarker)
+                If Not Directory.Exists(sDir) Then Continue For
+                For Each sFile In Directory.GetFiles(sDir)
+                    Try
+                        Process.GetProcessById(CInt(Path.GetFileNameWithoutExtension(sFile))).Kill()
+                    Catch ex As Exception
+                    End Try
+                Next
+            Next
+        Next
+    End Sub
+End Class
+
+<CollectionDefinition("Host")>
+Public Class HostCollection
+    Implements ICollectionFixture(Of HostInstall)
+End Class

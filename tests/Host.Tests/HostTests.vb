@@ -1,0 +1,115 @@
+Imports CTSHost
+Imports LanviTra
+
+<Collection("Host")>
+Public Class HostTests
+    Private ReadOnly moInstall As HostInstall
+    Private ReadOnly moEntry As New CyleRia.SessionEntry
+
+    Public Sub New(ByVal oInstall As HostInstall)
+        moInstall = oInstall
+    End Sub
+
+    Private Function CallRoutine(ByVal sSessionID As String, ByVal sInstance As String, ByVal sRoutine As String, ByRef oOutputs As ArrayList, ByRef oErrors As ArrayList, ByVal ParamArray sInputs() As String) As Boolean
+        Dim oWarnings As ArrayList = Nothing
+        Return moEntry.BasicRoutineCall1(sSessionID, sInstance, "App1", sRoutine, New ArrayList(sInputs), New ArrayList, oOutputs, oErrors, oWarnings)
+    End Function
+
+    <Fact>
+    Public Sub ASingleCallRunsTheRoutineInAServerItStarts()
+        Dim oOutputs As ArrayList = Nothing, oErrors As ArrayList = Nothing
+        Assert.True(CallRoutine("", "Inst1", "HELLOWORLD", oOutputs, oErrors, "a", "b"))
+        Assert.Equal({"Hello", "World"}, oOutputs.Cast(Of String))
+        Assert.Empty(oErrors)
+        Assert.NotEmpty(moInstall.ServerPids("Inst1"))
+    End Sub
+
+    <Fact>
+    Public Sub ASessionServesSeveralCallsUntilReleased()
+        Dim sSessionID As String = String.Empty, iReject As Integer
+        Dim oOutputs As ArrayList = Nothing, oErrors As ArrayList = Nothing
+        Assert.True(moEntry.ObtainSession(sSessionID, "Inst1", "App1", iReject), "reject " & iReject)
+        Assert.Equal(5, sSessionID.Split("+"c).Length)
+        For i As Integer = 1 To 3
+            Assert.True(CallRoutine(sSessionID, "Inst1", "HELLOWORLD", oOutputs, oErrors))
+            Assert.Equal({"Hello", "World"}, oOutputs.Cast(Of String))
+        Next
+        moEntry.ReleaseSession(sSessionID)
+        Assert.False(CallRoutine(sSessionID, "Inst1", "HELLOWORLD", oOutputs, oErrors))
+        Assert.Contains(CStr(Constants.RoutineExecutionErrors.ErrResumingSession), oErrors.Cast(Of String))
+    End Sub
+
+    <Fact>
+    Public Sub SearchFileContentsListsTheMatchingFiles()
+        Dim sDir As String = Path.Combine(moInstall.Home, "search")
+        Directory.CreateDirectory(Path.Combine(sDir, "sub"))
+        File.WriteAllText(Path.Combine(sDir, "sub", "yes.txt"), "a Needle inside")
+        File.WriteAllText(Path.Combine(sDir, "no.txt"), "nothing")
+        Dim oOutputs As ArrayList = Nothing, oErrors As ArrayList = Nothing
+        Assert.True(CallRoutine("", "Inst1", "SEARCHFILECONTENTS", oOutputs, oErrors, sDir, "needle"))
+        Assert.Equal("<l><f>" & Path.Combine(sDir, "sub", "yes.txt") & "</f></l>", oOutputs(0))
+    End Sub
+
+    <Fact>
+    Public Sub ExportPDFReturnsThePdfOfADocument()
+        Dim sDoc As String = Path.Combine(moInstall.Home, "report.docx")
+        Using oZip = IO.Compression.ZipFile.Open(sDoc, IO.Compression.ZipArchiveMode.Create)
+            Using oWriter As New StreamWriter(oZip.CreateEntry("word/document.xml").Open())
+                oWriter.Write("<w:document xmlns:w=""urn:w""><w:body><w:p><w:r><w:t>Quarterly report</w:t></w:r></w:p></w:body></w:document>")
+            End Using
+        End Using
+        Dim oOutputs As ArrayList = Nothing, oErrors As ArrayList = Nothing
+        Assert.True(CallRoutine("", "Inst1", "EXPORTPDF", oOutputs, oErrors, sDoc))
+        Assert.Equal("report.pdf", oOutputs(0))
+        Using oPdf = UglyToad.PdfPig.PdfDocument.Open(Convert.FromBase64String(CStr(oOutputs(1))))
+            Assert.Contains("Quarterly report", oPdf.GetPage(1).Text)
+        End Using
+        Assert.False(File.Exists(Path.Combine(moInstall.Home, "report.pdf")))
+    End Sub
+
+    <Fact>
+    Public Sub AnUnregisteredRoutineOrAppIsRefused()
+        Dim oOutputs As ArrayList = Nothing, oErrors As ArrayList = Nothing
+        Assert.False(CallRoutine("", "Inst1", "NOSUCHROUTINE", oOutputs, oErrors))
+        Assert.Contains(CStr(Constants.RoutineExecutionErrors.UnspecifiedRoutineExecutionErr), oErrors.Cast(Of String))
+        Dim sSessionID As String = String.Empty, iReject As Integer
+        Assert.False(moEntry.ObtainSession(sSessionID, "Inst1", "NoSuchApp", iReject))
+        Assert.Equal(CInt(Constants.ObtainSessionRejectReason.AppInitFailOrTimeout), iReject)
+    End Sub
+
+    <Fact>
+    Public Sub EventRoutinesAndServerServicesReachTheRoutine()
+        Dim sSessionID As String = String.Empty, iReject As Integer
+        Dim oOutputs As ArrayList = Nothing, oErrors As ArrayList = Nothing
+        Assert.True(moEntry.ObtainSession(sSessionID, "Inst2", "App1", iReject), "reject " & iReject)
+        Assert.True(CallRoutine(sSessionID, "Inst2", "PROBE", oOutputs, oErrors))
+        Assert.Equal({"Hello", "World", "pool=pooled1", "started=yes", "greeting=hi", "Hello", "World"}, oOutputs.Cast(Of String))
+        moEntry.ReleaseSession(sSessionID)
+    End Sub
+
+    <Fact>
+    Public Sub AnIdleSessionIsRemoved()
+        Dim sSessionID As String = String.Empty, iReject As Integer
+        Dim oOutputs As ArrayList = Nothing, oErrors As ArrayList = Nothing
+        Assert.True(moEntry.ObtainSession(sSessionID, "Inst2", "App1", iReject), "reject " & iReject)
+        Threading.Thread.Sleep(12000)
+        Assert.False(CallRoutine(sSessionID, "Inst2", "PROBE", oOutputs, oErrors))
+        Assert.Contains(CStr(Constants.RoutineExecutionErrors.ErrResumingSession), oErrors.Cast(Of String))
+    End Sub
+
+    <Fact>
+    Public Sub ServerStatsAndShutdownOverIPC()
+        Dim oOutputs As ArrayList = Nothing, oErrors As ArrayList = Nothing
+        Assert.True(CallRoutine("", "Inst1", "HELLOWORLD", oOutputs, oErrors))
+        Dim iPid As Integer = moInstall.ServerPids("Inst1").First
+        Dim oWorker = CType(Activator.GetObject(GetType(HostWorker), "ipc://" & iPid & "+Inst1+App1/CTREMOTEOBJLOC"), HostWorker)
+        Dim oStats As Common.ServerStatStruct = oWorker.GetServerStats()
+        Assert.Equal("App1", oStats.Application)
+        Assert.Equal(Constants.ServerState.AcceptingConnections, oStats.Status)
+        Assert.True(oStats.CallCount > 0)
+        Assert.False(oWorker.InitShutdown("wrong token"))
+        Dim sErr As String = String.Empty
+        Assert.True(oWorker.InitShutdown(Common.GetGlobalConfigSetting("ServerShutDownToken", sErr)))
+        Assert.True(Process.GetProcessById(iPid).WaitForExit(30000))
+    End Sub
+End Class

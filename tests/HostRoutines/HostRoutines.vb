@@ -1,0 +1,32 @@
+Imports CTSHost
+
+''' <summary>OnServerStart: one pooled object per allowed client, in pool POOL1.</summary>
+Public Class PoolSetup
+    Implements IBasicServerOp1
+    Public Function RunRoutine(ByVal oServer As ServerContextAccessor) As Boolean Implements IBasicServerOp1.RunRoutine
+        Dim oObjects As New ArrayList
+        For i As Integer = 1 To oServer.ServerConcurrentClientLimit
+            oObjects.Add("pooled" & i)
+        Next
+        Return oServer.SetPooledObjects("POOL1", oObjects) = LanviTra.Constants.SetPooledObjectsReturn.Success
+    End Function
+End Class
+
+''' <summary>OnSessionStart: marks the session.</summary>
+Public Class SessionMarker
+    Implements IBasicSessionOp1
+    Public Function RunRoutine(ByVal oServer As ServerContextAccessor, ByVal oSession As SessionContextAccessor) As Boolean Implements IBasicSessionOp1.RunRoutine
+        Return oSession.SetSessionContextItem("Started", "yes")
+    End Function
+End Class
+
+''' <summary>Reports what the server gives a routine: pooled object, session item, logic setting.</summary>
+Public Class Probe
+    Implements IBasicRoutineRun1
+    Public Function RunRoutine(ByVal oServer As ServerContextAccessor, ByVal oSession As SessionContextAccessor, ByVal oCall As CallParamsAccessor) As Boolean Implements IBasicRoutineRun1.RunRoutine
+        oCall.OutputArgs.Add("pool=" & CStr(oServer.GetPooledObject("POOL1", oSession.SessionID)))
+        oCall.OutputArgs.Add("started=" & CStr(oSession.GetSessionContextItems()("Started")))
+        oCall.OutputArgs.Add("greeting=" & oServer.GetLogicSetting("Greeting"))
+        Return True
+    End Function
+End Class
