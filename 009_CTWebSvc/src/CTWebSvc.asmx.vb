@@ -54,7 +54,7 @@ Public Class CTWebSvc
           ' This CLSID must be the one registered for the instance 1 out-of-process server. The
           ' cast fails if the created object is not a CTSessionComp1.
           Dim oGuid As New Guid("130C8031-FAD3-4A2A-B590-A8100067BA7E")
-          oSession = CType(Activator.CreateInstance(Type.GetTypeFromCLSID(oGuid)), CTOutProcCOMInst1Lib.CTSessionComp1)
+          oSession = New CTOutProcCOMInst1Lib.CTSessionComp1
           ' The flag is True only while the COM object is held. The catch block therefore releases
           ' it only if the release below was not reached.
           bInstance1 = True
@@ -65,19 +65,19 @@ Public Class CTWebSvc
           ' ReleaseComObject is repeated until the count reaches zero, so the out-of-process
           ' server is let go now rather than when the garbage collector runs.
           Do
-          Loop While System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession) > 0
+          Loop While System.Runtime.InteropServices.Marshal.IsComObject(oSession) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession) > 0
           bInstance1 = False
         Else
           sStep = "Instantiating out-of-proc COM object for instance 2"
           Dim oGuid As New Guid("24D7B61F-3EF4-4B51-80E3-E91EDC35962C")
-          oSession2 = CType(Activator.CreateInstance(Type.GetTypeFromCLSID(oGuid)), CTOutProcCOMInst2Lib.CTSessionComp2)
+          oSession2 = New CTOutProcCOMInst2Lib.CTSessionComp2
           bInstance2 = True
           sStep = "Making call to ObtainSession"
           cRet.ReturnValue = oSession2.ObtainSession( _
             cRet.SessionID, sAppName, cRet.RejectCode)
           sStep = "Releasing COM object"
           Do
-          Loop While System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession2) > 0
+          Loop While System.Runtime.InteropServices.Marshal.IsComObject(oSession2) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession2) > 0
           bInstance2 = False
         End If
       Else
@@ -89,11 +89,11 @@ Public Class CTWebSvc
       oLN.LogOutput(1, 6, "WSJSObtainSession: " & sStep & "; " & erexcep.Message)
       If bInstance1 = True Then
         Do
-        Loop While System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession) > 0
+        Loop While System.Runtime.InteropServices.Marshal.IsComObject(oSession) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession) > 0
       End If
       If bInstance2 = True Then
         Do
-        Loop While System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession2) > 0
+        Loop While System.Runtime.InteropServices.Marshal.IsComObject(oSession2) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession2) > 0
       End If
     End Try
     Return cRet
@@ -171,8 +171,7 @@ Public Class CTWebSvc
         If (sInstanceName.ToUpper = "Inst1".ToUpper) Then
           sStep = "Instantiating out-of-proc COM object for instance 1"
           Dim oGuid As New Guid("130C8031-FAD3-4A2A-B590-A8100067BA7E")
-          oSession = CType(Activator.CreateInstance(Type.GetTypeFromCLSID(oGuid)), _
-                  CTOutProcCOMInst1Lib.CTSessionComp1)
+          oSession = New CTOutProcCOMInst1Lib.CTSessionComp1
           bInstance1 = True
           sStep = "Making call to BasicRoutineCall1"
           cRet.ReturnValue = oSession.BasicRoutineCall1( _
@@ -244,13 +243,12 @@ Public Class CTWebSvc
           End If
           sStep = "Releasing COM object"
           Do
-          Loop While System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession) > 0
+          Loop While System.Runtime.InteropServices.Marshal.IsComObject(oSession) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession) > 0
           bInstance1 = False
         Else
           sStep = "Instantiating out-of-proc COM object for instance 2"
           Dim oGuid As New Guid("24D7B61F-3EF4-4B51-80E3-E91EDC35962C")
-          oSession2 = CType(Activator.CreateInstance(Type.GetTypeFromCLSID(oGuid)), _
-                  CTOutProcCOMInst2Lib.CTSessionComp2)
+          oSession2 = New CTOutProcCOMInst2Lib.CTSessionComp2
           bInstance2 = True
           sStep = "Making call to BasicRoutineCall1"
           cRet.ReturnValue = oSession2.BasicRoutineCall1( _
@@ -313,7 +311,7 @@ Public Class CTWebSvc
           End If
           sStep = "Releasing COM object"
           Do
-          Loop While System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession2) > 0
+          Loop While System.Runtime.InteropServices.Marshal.IsComObject(oSession2) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession2) > 0
           bInstance2 = False
         End If
       Else
@@ -345,8 +343,7 @@ Public Class CTWebSvc
                     If (sInstanceName.ToUpper = "Inst1".ToUpper) Then
                       sStep = "Instantiating out-of-proc COM object for instance 1"
                       Dim oGuid As New Guid("130C8031-FAD3-4A2A-B590-A8100067BA7E")
-                      oSession = CType(Activator.CreateInstance(Type.GetTypeFromCLSID(oGuid)), _
-                              CTOutProcCOMInst1Lib.CTSessionComp1)
+                      oSession = New CTOutProcCOMInst1Lib.CTSessionComp1
                       bInstance1 = True
                       If (oSession.ObtainSession( _
                         cSessionRet.SessionID, sAppName, cSessionRet.RejectCode) = True) Then
@@ -354,13 +351,12 @@ Public Class CTWebSvc
                       End If
                       sStep = "Releasing COM object"
                       Do
-                      Loop While System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession) > 0
+                      Loop While System.Runtime.InteropServices.Marshal.IsComObject(oSession) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession) > 0
                       bInstance1 = False
                     Else
                       sStep = "Instantiating out-of-proc COM object for instance 2"
                       Dim oGuid As New Guid("24D7B61F-3EF4-4B51-80E3-E91EDC35962C")
-                      oSession2 = CType(Activator.CreateInstance(Type.GetTypeFromCLSID(oGuid)), _
-                              CTOutProcCOMInst2Lib.CTSessionComp2)
+                      oSession2 = New CTOutProcCOMInst2Lib.CTSessionComp2
                       bInstance2 = True
                       If (oSession2.ObtainSession( _
                         cSessionRet.SessionID, sAppName, cSessionRet.RejectCode) = True) Then
@@ -368,7 +364,7 @@ Public Class CTWebSvc
                       End If
                       sStep = "Releasing COM object"
                       Do
-                      Loop While System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession2) > 0
+                      Loop While System.Runtime.InteropServices.Marshal.IsComObject(oSession2) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession2) > 0
                       bInstance2 = False
                     End If
                   Else
@@ -426,11 +422,11 @@ Public Class CTWebSvc
       oLN.LogOutput(1, 6, "WSJSBasicRoutineCall1: " & sStep & "; " & erexcep.Message)
       If bInstance1 = True Then
         Do
-        Loop While System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession) > 0
+        Loop While System.Runtime.InteropServices.Marshal.IsComObject(oSession) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession) > 0
       End If
       If bInstance2 = True Then
         Do
-        Loop While System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession2) > 0
+        Loop While System.Runtime.InteropServices.Marshal.IsComObject(oSession2) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession2) > 0
       End If
     End Try
     Return cRet
@@ -478,26 +474,24 @@ Public Class CTWebSvc
           If (sInstanceName.ToUpper = "Inst1".ToUpper) Then
             sStep = "Instantiating out-of-proc COM object for instance 1"
             Dim oGuid As New Guid("130C8031-FAD3-4A2A-B590-A8100067BA7E")
-            oSession = CType(Activator.CreateInstance(Type.GetTypeFromCLSID(oGuid)), _
-                    CTOutProcCOMInst1Lib.CTSessionComp1)
+            oSession = New CTOutProcCOMInst1Lib.CTSessionComp1
             bInstance1 = True
             sStep = "Making call to ReleaseSession"
             oSession.ReleaseSession(sSessionID)
             sStep = "Releasing COM object"
             Do
-            Loop While System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession) > 0
+            Loop While System.Runtime.InteropServices.Marshal.IsComObject(oSession) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession) > 0
             bInstance1 = False
           Else
             sStep = "Instantiating out-of-proc COM object for instance 2"
             Dim oGuid As New Guid("24D7B61F-3EF4-4B51-80E3-E91EDC35962C")
-            oSession2 = CType(Activator.CreateInstance(Type.GetTypeFromCLSID(oGuid)), _
-                    CTOutProcCOMInst2Lib.CTSessionComp2)
+            oSession2 = New CTOutProcCOMInst2Lib.CTSessionComp2
             bInstance2 = True
             sStep = "Making call to ReleaseSession"
             oSession2.ReleaseSession(sSessionID)
             sStep = "Releasing COM object"
             Do
-            Loop While System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession2) > 0
+            Loop While System.Runtime.InteropServices.Marshal.IsComObject(oSession2) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession2) > 0
             bInstance2 = False
           End If
         Else
@@ -510,11 +504,11 @@ Public Class CTWebSvc
       oLN.LogOutput(1, 6, "WSReleaseSession: " & sStep & "; " & erexcep.Message)
       If bInstance1 = True Then
         Do
-        Loop While System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession) > 0
+        Loop While System.Runtime.InteropServices.Marshal.IsComObject(oSession) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession) > 0
       End If
       If bInstance2 = True Then
         Do
-        Loop While System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession2) > 0
+        Loop While System.Runtime.InteropServices.Marshal.IsComObject(oSession2) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession2) > 0
       End If
     End Try
     '--------

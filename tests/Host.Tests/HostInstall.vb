@@ -11,12 +11,15 @@ Public Class HostInstall
 
     Public ReadOnly Home As String = Path.Combine(Path.GetTempPath(), "ctsipc-host-" & Guid.NewGuid.ToString("N"))
     Public ReadOnly Data As String = Path.Combine(Home, "Data")
+    Private ReadOnly msRoot As String
+    Private ReadOnly moWebHosts As New List(Of Process)
 
     Public Sub New()
         Dim sRoot As String = AppDomain.CurrentDomain.BaseDirectory
         While Not File.Exists(Path.Combine(sRoot, "layout.sh"))
             sRoot = Path.GetDirectoryName(sRoot.TrimEnd("/"c))
         End While
+        msRoot = sRoot
         Dim oLayout As Process = Process.Start(New ProcessStartInfo("bash", String.Join(" ", {Path.Combine(sRoot, "layout.sh"), Home, Data})) With {.UseShellExecute = False})
         oLayout.WaitForExit()
         Assert.Equal(0, oLayout.ExitCode)
@@ -56,7 +59,37 @@ Public Class HostInstall
         Return Directory.GetFiles(sDir).Select(Function(f) CInt(Path.GetFileNameWithoutExtension(f))).ToList
     End Function
 
+    ''' <summary>
+    ''' Serves a copy of the web service (009_CTWebSvc/src) through CTWebSvcHost on the port, its
+    ''' three ...ViaCOM keys set to bViaCOM, and gives back the service's URL once it answers.
+    ''' </summary>
+    Public Function StartWebService(ByVal iPort As Integer, ByVal bViaCOM As Boolean) As String
+        Dim sSource As String = Path.Combine(msRoot, "009_CTWebSvc", "src")
+        Dim sDir As String = Path.Combine(Home, "web" & iPort)
+        Directory.CreateDirectory(Path.Combine(sDir, "bin"))
+        For Each sFile In Directory.GetFiles(Path.Combine(sSource, "bin"))
+            File.Copy(sFile, Path.Combine(sDir, "bin", Path.GetFileName(sFile)))
+        Next
+        File.Copy(Path.Combine(sSource, "CTWebSvc.asmx"), Path.Combine(sDir, "CTWebSvc.asmx"))
+        File.WriteAllText(Path.Combine(sDir, "web.config"), File.ReadAllText(Path.Combine(sSource, "web.config")).Replace("value=""false""", "value=""" & bViaCOM.ToString.ToLower & """"))
+        moWebHosts.Add(Process.Start(New ProcessStartInfo("mono", String.Join(" ", {Path.Combine(sDir, "bin", "CTWebSvcHost.exe"), sDir, CStr(iPort)})) With {.UseShellExecute = False}))
+        Dim sURL As String = "http://127.0.0.1:" & iPort & "/CTWebSvc.asmx"
+        For i As Integer = 1 To 60
+            Try
+                Using oClient As New Net.WebClient
+                    If oClient.DownloadString(sURL & "?WSDL").Contains("WSJSObtainSession") Then Return sURL
+                End Using
+            Catch ex As Net.WebException
+                Threading.Thread.Sleep(500)
+            End Try
+        Next
+        Throw New Exception("The web service did not answer at " & sURL)
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
+        For Each oHost In moWebHosts
+            oHost.Kill()
+        Next
         For Each sInstance In {"Inst1", "Inst2"}
             For Each sMarker In {"ac", "nac", "dtr"}
                 Dim sDir As String = Path.Combine(Data, sInstance, "ServerState", "App1", sMarker)
