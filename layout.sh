@@ -7,7 +7,7 @@ set -euo pipefail
 root=$(cd "$(dirname "$0")" && pwd)
 home=$(realpath -m "$1"); data=$(realpath -m "$2"); out=bin/Release/net48
 mkdir -p "$home/Bin" "$data/Config"
-for p in CTRServer/src/Inst1 CTRServer/src/Inst2 CyleRiaExample/src; do cp -f "$root/$p/$out/"* "$home/Bin/"; done
+for p in CTRServer/src/Inst1 CTRServer/src/Inst2 CyleRiaExample/src 003_CTMsgWorker/src; do cp -f "$root/$p/$out/"* "$home/Bin/"; done
 for f in "$root"/005_CTUtils/src/Resources/*.config; do
   case "$(basename "$f")" in
     CTGlobal.config) sed "s#<CogDataHome></CogDataHome>#<CogDataHome>$data</CogDataHome>#" "$f" > "$home/Bin/CTGlobal.config" ;;

@@ -67,6 +67,26 @@ Public Class Common
         Public CallCount As Integer
     End Structure
 
+    Public Structure PublishedArgStruct
+        Public Name As String
+        Public Description As String
+    End Structure
+
+    ''' <summary>
+    ''' A routine published to the message peer (PublishRoutines.config). Status is "1" (enabled) or
+    ''' "0"; Privacy is "priv", "shared" or "pub".
+    ''' </summary>
+    Public Structure PublishedRoutineStruct
+        Public Name As String
+        Public Description As String
+        Public Status As String
+        Public Privacy As String
+        Public RendersFile As Boolean
+        Public EmailsFile As Boolean
+        Public InArgs As List(Of PublishedArgStruct)
+        Public OutArgs As List(Of PublishedArgStruct)
+    End Structure
+
     ''' <summary>
     ''' The install folder, from the process environment variable CTSIPC_HOME.
     ''' </summary>
@@ -162,6 +182,64 @@ Public Class Common
             sErrors = "Error reading " & sPath & "; " & ex.Message
             Return False
         End Try
+    End Function
+
+    ''' <summary>
+    ''' The local group of the product's actors, CTSIPC_ActorsGrp in CTGlobal.config.
+    ''' </summary>
+    Public Shared Function GetCTSIPCActorsGroup(ByRef sErrors As String) As String
+        Return GetGlobalConfigSetting(Constants.XMLCTACTORSGRPTAG, sErrors)
+    End Function
+
+    ''' <summary>
+    ''' The routine sName of &lt;Config&gt;\PublishRoutines.config
+    ''' (//Routines/&lt;name&gt;/{Descr, Status, Privacy, BFile, EFile, InArgs/InArg, OutArgs/OutArg}).
+    ''' </summary>
+    Public Shared Function GetPublishedRoutineDetails(ByVal sName As String, ByRef oRoutine As PublishedRoutineStruct, ByRef sErrors As String) As Boolean
+        Dim sPath As String = GetConfigFilePath(sErrors)
+        If sPath.Length = 0 Then Return False
+        sPath &= Path.DirectorySeparatorChar & "PublishRoutines.config"
+        Try
+            Dim oXmlDoc As New XmlDocument
+            oXmlDoc.XmlResolver = Nothing
+            oXmlDoc.Load(sPath)
+            Dim oNode As XmlNode = oXmlDoc.SelectSingleNode("//Routines/" & sName)
+            If oNode Is Nothing Then
+                sErrors = "Routine " & sName & " is not published"
+                Return False
+            End If
+            oRoutine = New PublishedRoutineStruct
+            oRoutine.Name = oNode.Name
+            oRoutine.Description = If(oNode("Descr") Is Nothing, String.Empty, oNode("Descr").InnerText)
+            oRoutine.Status = If(oNode("Status") Is Nothing, String.Empty, oNode("Status").InnerText.Trim)
+            oRoutine.Privacy = If(oNode("Privacy") Is Nothing, String.Empty, oNode("Privacy").InnerText.Trim)
+            oRoutine.RendersFile = oNode("BFile") IsNot Nothing AndAlso StringIsBooleanTrue(oNode("BFile").InnerText)
+            oRoutine.EmailsFile = oNode("EFile") IsNot Nothing AndAlso StringIsBooleanTrue(oNode("EFile").InnerText)
+            oRoutine.InArgs = GetPublishedArgs(oNode.SelectNodes("InArgs/InArg"))
+            oRoutine.OutArgs = GetPublishedArgs(oNode.SelectNodes("OutArgs/OutArg"))
+            Return True
+        Catch ex As Exception
+            sErrors = "Error reading " & sPath & "; " & ex.Message
+            Return False
+        End Try
+    End Function
+
+    Private Shared Function GetPublishedArgs(ByVal oNodes As XmlNodeList) As List(Of PublishedArgStruct)
+        Dim oArgs As New List(Of PublishedArgStruct)
+        For Each oArg As XmlNode In oNodes
+            Dim oArgStruct As New PublishedArgStruct
+            oArgStruct.Name = If(oArg("Name") Is Nothing, String.Empty, oArg("Name").InnerText)
+            oArgStruct.Description = If(oArg("Descr") Is Nothing, String.Empty, oArg("Descr").InnerText)
+            oArgs.Add(oArgStruct)
+        Next
+        Return oArgs
+    End Function
+
+    ''' <summary>
+    ''' A file's name with its extension, without its folder.
+    ''' </summary>
+    Public Shared Function ParseFileNameFromPath(ByVal sPath As String) As String
+        Return Path.GetFileName(sPath)
     End Function
 
     ''' <summary>

@@ -1016,13 +1016,13 @@ Public Class MsgWorker
 
                 sProcessStatusMsg = String.Concat("Making call to BasicRoutineCall1 for request ", oRequestAssignment.RequestID)
                 bCallSucceeded = moSessionEntry.BasicRoutineCall1(oRoutineStruct.SessionID, oRoutineStruct.Inst, oRoutineStruct.App, oRoutineStruct.Routine, oRoutineStruct.InputArgs, alClientInfo, alReturnVals, alReturnTypes, alSkipEncrypt)
-                ' A failed call whose first return value is the string "12001" drops this session
+                ' A failed call whose first error is the string "12001" drops this session
                 ' and falls through to ObtainSession below. Any other failure retries once with
                 ' the same session.
                 If bCallSucceeded = False Then
                     bDBChangeRequired = True
-                    If alReturnVals.Count > 0 AndAlso
-                        alReturnVals(0) = CStr(12001) Then
+                    If alReturnTypes.Count > 0 AndAlso
+                        alReturnTypes(0) = CStr(12001) Then
                         bPerformNewSessionReq = True
                         bDBChangeRequired = False
                     End If

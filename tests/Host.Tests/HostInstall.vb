@@ -13,6 +13,10 @@ Public Class HostInstall
     Public ReadOnly Data As String = Path.Combine(Home, "Data")
     Private ReadOnly msRoot As String
     Private ReadOnly moWebHosts As New List(Of Process)
+    Public ReadOnly PeerFolder As String = Path.Combine(Home, "peer")
+    Public Const PIN As String = "2468"
+    Private ReadOnly moPeer As Process
+    Private moMsgWorker As Process
 
     Public Sub New()
         Dim sRoot As String = AppDomain.CurrentDomain.BaseDirectory
@@ -42,6 +46,15 @@ Public Class HostInstall
         EditConfig("LogicSettings", Sub(oDoc) oDoc.SelectSingleNode("//Instances/Inst2/App1").AppendChild(oDoc.CreateElement("Greeting")).InnerText = "hi")
         EditConfig("SystemSettings", Sub(oDoc) oDoc.SelectSingleNode("//Instances/Inst2/App1/SessionIdleThresh").InnerText = "4")
         Environment.SetEnvironmentVariable("CTSIPC_HOME", Home)
+        Dim iPeerPort As Integer = WebSvcTests.FreePort()
+        moPeer = StartMono(Path.Combine(sRoot, "stubs", "MsgPeerSite", "bin", "Release", "net48", "MsgPeerSite.exe"), PeerFolder, CStr(iPeerPort))
+        EditConfig("MsgPeerSettings", Sub(oDoc)
+                                          oDoc.SelectSingleNode("//BaseURL").InnerText = "http://127.0.0.1:" & iPeerPort
+                                          oDoc.SelectSingleNode("//UploadChunkSize").InnerText = "100"
+                                      End Sub)
+        Dim sErrors As String = String.Empty
+        Assert.True(LanviTra.FileCryptUtil.SetEncryptedMsgPeerSettings(Path.Combine(Data, "Config", "MsgPeerSecureSettings.config"), _
+            New LanviTra.Common.MsgPeerSecureSettingsStruct With {.OrgCode = "org1", .MachineCode = "machine1", .UserName = "user", .Password = "pwd", .PIN = PIN}, sErrors), sErrors)
     End Sub
 
     Private Sub EditConfig(ByVal sName As String, ByVal oEdit As Action(Of XmlDocument))
@@ -72,7 +85,7 @@ Public Class HostInstall
         Next
         File.Copy(Path.Combine(sSource, "CTWebSvc.asmx"), Path.Combine(sDir, "CTWebSvc.asmx"))
         File.WriteAllText(Path.Combine(sDir, "web.config"), File.ReadAllText(Path.Combine(sSource, "web.config")).Replace("value=""false""", "value=""" & bViaCOM.ToString.ToLower & """"))
-        moWebHosts.Add(Process.Start(New ProcessStartInfo("mono", String.Join(" ", {Path.Combine(sDir, "bin", "CTWebSvcHost.exe"), sDir, CStr(iPort)})) With {.UseShellExecute = False}))
+        moWebHosts.Add(StartMono(Path.Combine(sDir, "bin", "CTWebSvcHost.exe"), sDir, CStr(iPort)))
         Dim sURL As String = "http://127.0.0.1:" & iPort & "/CTWebSvc.asmx"
         For i As Integer = 1 To 60
             Try
@@ -86,9 +99,37 @@ Public Class HostInstall
         Throw New Exception("The web service did not answer at " & sURL)
     End Function
 
+    ''' <summary>
+    ''' The message worker (Bin/CTMsgWorker.exe) of this install, started once; it talks to the
+    ''' peer stand-in started with the install.
+    ''' </summary>
+    Public Function StartMsgWorker() As Process
+        If moMsgWorker Is Nothing OrElse moMsgWorker.HasExited Then
+            moMsgWorker = StartMono(Path.Combine(Home, "Bin", "CTMsgWorker.exe"))
+        End If
+        Return moMsgWorker
+    End Function
+
+    ''' <summary>A program under Mono whose output is read and dropped, so it holds none of the runner's.</summary>
+    Private Shared Function StartMono(ByVal ParamArray sArgs() As String) As Process
+        Dim oProcess As Process = Process.Start(New ProcessStartInfo("mono", String.Join(" ", sArgs)) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+        oProcess.BeginOutputReadLine()
+        oProcess.BeginErrorReadLine()
+        Return oProcess
+    End Function
+
+    ''' <summary>Waits up to a minute for a file to appear.</summary>
+    Public Shared Function WaitForFile(ByVal sPath As String) As Boolean
+        For i As Integer = 1 To 300
+            If File.Exists(sPath) Then Return True
+            Threading.Thread.Sleep(200)
+        Next
+        Return False
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
-        For Each oHost In moWebHosts
-            oHost.Kill()
+        For Each oProcess In moWebHosts.Concat({moPeer, moMsgWorker})
+            If oProcess IsNot Nothing AndAlso Not oProcess.HasExited Then oProcess.Kill()
         Next
         For Each sInstance In {"Inst1", "Inst2"}
             For Each sMarker In {"ac", "nac", "dtr"}

@@ -8,12 +8,12 @@ Public Class WebSvcTests
     Public Sub New(ByVal oInstall As HostInstall)
         moInstall = oInstall
         If msViaSessionEntry Is Nothing Then
-            msViaSessionEntry = oInstall.StartWebService(FreePort(0), False)
-            msViaCOM = oInstall.StartWebService(FreePort(1), True)
+            msViaSessionEntry = oInstall.StartWebService(FreePort(), False)
+            msViaCOM = oInstall.StartWebService(FreePort(), True)
         End If
     End Sub
 
-    Private Shared Function FreePort(ByVal i As Integer) As Integer
+    Friend Shared Function FreePort() As Integer
         Dim oListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         oListener.Start()
         Dim iPort As Integer = CType(oListener.LocalEndpoint, Net.IPEndPoint).Port

@@ -20,13 +20,14 @@ Public Class SessionMarker
     End Function
 End Class
 
-''' <summary>Reports what the server gives a routine: pooled object, session item, logic setting.</summary>
+''' <summary>Reports what the server gives a routine: pooled object, session item, logic setting; sends a notification.</summary>
 Public Class Probe
     Implements IBasicRoutineRun1
     Public Function RunRoutine(ByVal oServer As ServerContextAccessor, ByVal oSession As SessionContextAccessor, ByVal oCall As CallParamsAccessor) As Boolean Implements IBasicRoutineRun1.RunRoutine
         oCall.OutputArgs.Add("pool=" & CStr(oServer.GetPooledObject("POOL1", oSession.SessionID)))
         oCall.OutputArgs.Add("started=" & CStr(oSession.GetSessionContextItems()("Started")))
         oCall.OutputArgs.Add("greeting=" & oServer.GetLogicSetting("Greeting"))
+        oServer.EmailNotifySelf("probe", "sent by " & oSession.SessionID)
         Return True
     End Function
 End Class

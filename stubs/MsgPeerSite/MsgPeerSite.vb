@@ -1,0 +1,159 @@
+Imports System.Net
+Imports System.Security.Cryptography
+Imports LanviTra
+
+''' <summary>
+''' Stand-in for the message peer's web site (the vendor's PHP pages) on 127.0.0.1, for
+''' BaseURL = http://127.0.0.1:&lt;port&gt;; it serves any OrgCode/MachineCode path.
+'''   MsgPeerSite &lt;folder&gt; [port]      (default port 8090)
+''' Requests for this machine: a plain &lt;Req&gt; XML file dropped in &lt;folder&gt;/requests/&lt;DName&gt;/
+''' (new_priv, new_shared or new_pub) is encrypted the way the peer does it (a fresh Rijndael
+''' 256/256 key and IV, wrapped with the public key of the machine's CTSIPCKeyContainer1) and
+''' handed out by CTRetrieveRequests2.php until the worker acknowledges it; the file then moves
+''' to &lt;folder&gt;/delivered/. Responses posted to CTAcceptResponse2.php are joined, decrypted
+''' and stored as &lt;folder&gt;/responses/&lt;request file name&gt;. Notifications posted to
+''' CTEmailNotifySelf.php are stored in &lt;folder&gt;/notify/.
+''' </summary>
+Module MsgPeerSite
+    Private msFolder As String
+    Private ReadOnly moServed As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly moChunks As New Dictionary(Of String, SortedDictionary(Of Integer, String))
+
+    Sub Main(ByVal sArgs() As String)
+        msFolder = Path.GetFullPath(If(sArgs.Length > 0, sArgs(0), "."))
+        For Each sDir In {"requests/new_priv", "requests/new_shared", "requests/new_pub", "delivered", "responses", "notify"}
+            Directory.CreateDirectory(Path.Combine(msFolder, sDir))
+        Next
+        Dim oListener As New HttpListener
+        oListener.Prefixes.Add("http://127.0.0.1:" & If(sArgs.Length > 1, sArgs(1), "8090") & "/")
+        oListener.Start()
+        Console.WriteLine("Message peer stand-in on " & oListener.Prefixes.First & " over " & msFolder)
+        Do
+            Dim oContext As HttpListenerContext = oListener.GetContext()
+            Threading.ThreadPool.QueueUserWorkItem(Sub() Serve(oContext))
+        Loop
+    End Sub
+
+    Private Sub Serve(ByVal oContext As HttpListenerContext)
+        Dim sAnswer As String
+        Try
+            Dim sBody As String = New StreamReader(oContext.Request.InputStream).ReadToEnd()
+            Select Case Path.GetFileName(oContext.Request.Url.AbsolutePath).ToLower
+                Case "ctretrieverequests2.php" : sAnswer = RetrieveRequests(sBody)
+                Case "ctacceptresponse2.php" : sAnswer = AcceptResponse(sBody)
+                Case "ctemailnotifyself.php"
+                    File.WriteAllText(Path.Combine(msFolder, "notify", Date.UtcNow.ToString("yyyyMMddHHmmssfff") & ".xml"), sBody)
+                    sAnswer = "true"
+                Case Else
+                    oContext.Response.StatusCode = 404
+                    sAnswer = "no such page"
+            End Select
+        Catch ex As Exception
+            oContext.Response.StatusCode = 500
+            sAnswer = ex.Message
+        End Try
+        Try
+            Dim oBytes As Byte() = Text.Encoding.UTF8.GetBytes(sAnswer)
+            oContext.Response.OutputStream.Write(oBytes, 0, oBytes.Length)
+            oContext.Response.Close()
+        Catch ex As Exception
+            ' the worker gave up waiting (or stopped) before the answer came
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Confirms the acks received, then hands out the requests not yet acknowledged, waiting up to
+    ''' 5 seconds (or the worker's Timeout, if shorter) for one to arrive.
+    ''' </summary>
+    Private Function RetrieveRequests(ByVal sBody As String) As String
+        Dim oAckMsg As New XmlDocument
+        oAckMsg.LoadXml(sBody)
+        Dim sAcks As String = oAckMsg.SelectSingleNode("//AckMsg/Acks").InnerText
+        SyncLock moServed
+            For Each sAck In sAcks.Split({"|"c}, StringSplitOptions.RemoveEmptyEntries)
+                Dim sOriginal As String = Nothing
+                If (moServed.TryGetValue(sAck, sOriginal) OrElse moServed.TryGetValue(sAck & ".xml", sOriginal)) AndAlso File.Exists(sOriginal) Then
+                    File.Move(sOriginal, Path.Combine(msFolder, "delivered", Path.GetFileName(sOriginal)))
+                End If
+            Next
+        End SyncLock
+        Dim dUntil As Date = Date.UtcNow.AddSeconds(Math.Min(5, Math.Max(0, Val(oAckMsg.SelectSingleNode("//AckMsg/Timeout").InnerText))))
+        Dim oReply As New XmlDocument
+        oReply.LoadXml("<ReqRet><Errs /><AckAcks /><NewRequests /></ReqRet>")
+        oReply.SelectSingleNode("//AckAcks").InnerText = sAcks
+        Do
+            For Each sFile In Directory.GetFiles(Path.Combine(msFolder, "requests"), "*.xml", SearchOption.AllDirectories)
+                Dim oNewReq As XmlNode = oReply.SelectSingleNode("//NewRequests").AppendChild(oReply.CreateElement("NewReq"))
+                oNewReq.AppendChild(oReply.CreateElement("FName")).InnerText = ServedName(sFile)
+                oNewReq.AppendChild(oReply.CreateElement("DName")).InnerText = Path.GetFileName(Path.GetDirectoryName(sFile))
+                oNewReq.AppendChild(oReply.CreateElement("Content")).InnerText = EncryptRequest(File.ReadAllText(sFile))
+            Next
+            If oReply.SelectSingleNode("//NewReq") IsNot Nothing OrElse Date.UtcNow >= dUntil Then Return oReply.OuterXml
+            Threading.Thread.Sleep(200)
+        Loop
+    End Function
+
+    ''' <summary>The name a request goes by: &lt;epoch ms&gt;_1_60.xml, an hour to answer it.</summary>
+    Private Function ServedName(ByVal sFile As String) As String
+        SyncLock moServed
+            Dim sName As String = moServed.FirstOrDefault(Function(kv) kv.Value = sFile).Key
+            If sName Is Nothing Then
+                sName = CLng((Date.UtcNow - New Date(1970, 1, 1)).TotalMilliseconds) + moServed.Count & "_1_3600.xml"
+                moServed(sName) = sFile
+            End If
+            Return sName
+        End SyncLock
+    End Function
+
+    Private Function EncryptRequest(ByVal sReq As String) As String
+        Dim oKey(31) As Byte, oIV(31) As Byte
+        Using oRandom As New RNGCryptoServiceProvider
+            oRandom.GetBytes(oKey)
+            oRandom.GetBytes(oIV)
+        End Using
+        Dim oPublicKey As RSAParameters
+        Using oContainer As New RSACryptoServiceProvider(2048, New CspParameters With {.KeyContainerName = "CTSIPCKeyContainer1", .Flags = CspProviderFlags.UseMachineKeyStore})
+            oPublicKey = oContainer.ExportParameters(False)
+        End Using
+        Dim sEncrypted As String = Nothing, sErrors As String = Nothing
+        If Not FileCryptUtil.AESEncryptString(sReq, oKey, oIV, sEncrypted, sErrors) Then Throw New Exception(sErrors)
+        Using oRSA As New RSACryptoServiceProvider
+            oRSA.ImportParameters(oPublicKey)
+            Return "<msg><aeskey>" & Convert.ToBase64String(oRSA.Encrypt(oKey, False)) & "</aeskey><aesiv>" & _
+                   Convert.ToBase64String(oRSA.Encrypt(oIV, False)) & "</aesiv><encryptstr>" & sEncrypted & "</encryptstr></msg>"
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Keeps each chunk; once all have come, decrypts the joined contents with the plain key and IV
+    ''' the worker sends along and stores the response under the request's file name.
+    ''' </summary>
+    Private Function AcceptResponse(ByVal sBody As String) As String
+        Dim oResp As New XmlDocument
+        oResp.LoadXml(sBody)
+        Dim sReqID As String = oResp.SelectSingleNode("//Resp/ReqID").InnerText
+        Dim iTotal As Integer = CInt(Val(oResp.SelectSingleNode("//Resp/TotalChunks").InnerText))
+        Dim sContents As String = Nothing
+        SyncLock moChunks
+            If Not moChunks.ContainsKey(sReqID) Then moChunks(sReqID) = New SortedDictionary(Of Integer, String)
+            moChunks(sReqID)(CInt(Val(oResp.SelectSingleNode("//Resp/ChunkNum").InnerText))) = oResp.SelectSingleNode("//Resp/Contents").InnerText
+            If moChunks(sReqID).Count >= Math.Max(iTotal, 1) Then
+                sContents = String.Concat(moChunks(sReqID).Values)
+                moChunks.Remove(sReqID)
+            End If
+        End SyncLock
+        If sContents IsNot Nothing Then
+            Dim sPlain As String = Nothing, sErrors As String = Nothing
+            If Not FileCryptUtil.AESDecryptStr(sContents, Convert.FromBase64String(oResp.SelectSingleNode("//Resp/KeyStr").InnerText), _
+                                               Convert.FromBase64String(oResp.SelectSingleNode("//Resp/IVStr").InnerText), sPlain, sErrors) Then
+                Return "<AcRespRet><Ret>false</Ret><Errs>" & Global.System.Security.SecurityElement.Escape(sErrors) & "</Errs></AcRespRet>"
+            End If
+            Dim sOriginal As String = Nothing
+            SyncLock moServed
+                moServed.TryGetValue(sReqID & ".xml", sOriginal)
+            End SyncLock
+            File.WriteAllText(Path.Combine(msFolder, "responses", If(sOriginal Is Nothing, sReqID & ".xml", Path.GetFileName(sOriginal))), sPlain)
+        End If
+        Return "<AcRespRet><Ret>true</Ret><Errs /></AcRespRet>"
+    End Function
+End Module

@@ -1,0 +1,51 @@
+<Collection("Host")>
+Public Class MsgWorkerTests
+    Private ReadOnly moInstall As HostInstall
+
+    Public Sub New(ByVal oInstall As HostInstall)
+        moInstall = oInstall
+    End Sub
+
+    Private Sub DropRequest(ByVal sName As String, ByVal sLevel As String, ByVal sRoutine As String, ByVal sPIN As String)
+        File.WriteAllText(Path.Combine(moInstall.PeerFolder, "requests", "new_" & sLevel, sName & ".xml"), _
+            "<Req><Stateless>true</Stateless><SessionID></SessionID><Inst>Inst1</Inst><App>App1</App><Rtn>" & sRoutine & "</Rtn><ConvID>1</ConvID>" & _
+            "<PIN>" & sPIN & "</PIN><CBDir></CBDir><Source>s</Source><Dest>d</Dest><RUser>u</RUser><InArgs><InArg>a</InArg></InArgs></Req>")
+    End Sub
+
+    <Fact>
+    Public Sub RequestsFromThePeerAreRunAndAnsweredInChunks()
+        moInstall.StartMsgWorker()
+        DropRequest("wrongpin", "priv", "HELLOWORLD", "0000")
+        DropRequest("public", "pub", "HELLOWORLD", HostInstall.PIN)
+        DropRequest("good", "priv", "HELLOWORLD", HostInstall.PIN)
+        Dim sResponse As String = Path.Combine(moInstall.PeerFolder, "responses", "good.xml")
+        Assert.True(HostInstall.WaitForFile(sResponse), "no response")
+        Dim oResp As New Xml.XmlDocument
+        oResp.Load(sResponse)
+        Assert.Equal("true", oResp.SelectSingleNode("//Resp/Ret").InnerText)
+        Assert.Equal({"Hello", "World"}, oResp.SelectNodes("//OutputArgs/OutArg").Cast(Of Xml.XmlNode).Select(Function(n) n.InnerText))
+        Assert.True(File.Exists(Path.Combine(moInstall.PeerFolder, "delivered", "good.xml")))
+        Dim sArchive As String = Path.Combine(moInstall.Data, "outq", "resparch")
+        Assert.Single(Directory.GetFiles(sArchive, "*.xml"))
+        Assert.False(File.Exists(Path.Combine(moInstall.PeerFolder, "responses", "wrongpin.xml")))
+        Assert.False(File.Exists(Path.Combine(moInstall.PeerFolder, "responses", "public.xml")))
+    End Sub
+
+    <Fact>
+    Public Sub RoutinesNotifyThroughThePeer()
+        Dim oEntry As New CyleRia.SessionEntry
+        Dim oOutputs As ArrayList = Nothing, oErrors As ArrayList = Nothing, oWarnings As ArrayList = Nothing
+        Assert.True(oEntry.BasicRoutineCall1("", "Inst2", "App1", "PROBE", New ArrayList, New ArrayList, oOutputs, oErrors, oWarnings))
+        Dim sNotify As String = Path.Combine(moInstall.PeerFolder, "notify")
+        Assert.Contains(Directory.GetFiles(sNotify).Select(Function(f) File.ReadAllText(f)), Function(s) s.StartsWith("<Notify><Subj>probe</Subj>"))
+    End Sub
+
+    <Fact>
+    Public Sub TheWorkerStopsOnSIGTERM()
+        Dim oWorker As Process = moInstall.StartMsgWorker()
+        Threading.Thread.Sleep(2000)
+        Process.Start("kill", "-TERM " & oWorker.Id).WaitForExit()
+        Assert.True(oWorker.WaitForExit(15000))
+        Assert.Equal(0, oWorker.ExitCode)
+    End Sub
+End Class
