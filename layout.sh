@@ -1,23 +1,17 @@
 #!/usr/bin/env bash
-# Lays out an install from the Release build, as the installer (005_CTUtils -i) lays it out:
-#   bash layout.sh <install folder> <data folder>
-# <install>/Bin gets the programs and CTGlobal.config (CogDataHome = <data>), <data>/Config the
-# settings, <data>/Inst1|Inst2/Routines the routines the project builds.
+# Installs from the Release build as the setup program does: the programs go into <install>/Bin,
+# then its custom install action, CTUtils -i, lays out the data tree (under the machine's common
+# application data: /usr/share/Obvezo under Mono), extracts the settings and routines and sets up
+# groups, key container and permissions through the Windows tools' stand-ins (SystemRoot).
+#   bash layout.sh <install folder>
 set -euo pipefail
 root=$(cd "$(dirname "$0")" && pwd)
-home=$(realpath -m "$1"); data=$(realpath -m "$2"); out=bin/Release/net48
-mkdir -p "$home/Bin" "$data/Config"
-for p in CTRServer/src/Inst1 CTRServer/src/Inst2 CyleRiaExample/src 003_CTMsgWorker/src; do cp -f "$root/$p/$out/"* "$home/Bin/"; done
-for f in "$root"/005_CTUtils/src/Resources/*.config; do
-  case "$(basename "$f")" in
-    CTGlobal.config) sed "s#<CogDataHome></CogDataHome>#<CogDataHome>$data</CogDataHome>#" "$f" > "$home/Bin/CTGlobal.config" ;;
-    *.dll.config) cp -f "$f" "$home/Bin/" ;;
-    *) cp -f "$f" "$data/Config/" ;;
-  esac
-done
-for inst in Inst1 Inst2; do
-  mkdir -p "$data/$inst/Routines"
-  cp -f "$root"/006_part/src/$out/ExportPDF.dll "$root"/008_part/src/$out/SearchFileContents.dll \
-        "$root"/010_part/src/$out/HelloWorld.dll "$root"/010_part/src/$out/JScriptRuntime.dll "$root"/stubs/OfficeAutomation/$out/OfficeAutomation.dll \
-        "$data/$inst/Routines/"
-done
+home=$(realpath -m "$1"); out=bin/Release/net48
+export CTSIPC_HOME="$home" SystemRoot="${SystemRoot:-$root/stubs/WindowsTools/$out/SystemRoot}" MONO_IOMAP=all
+mkdir -p "$home/Bin"
+for p in CTRServer/src/Inst1 CTRServer/src/Inst2 CyleRiaExample/src 003_CTMsgWorker/src 005_CTUtils/src; do cp -f "$root/$p/$out/"* "$home/Bin/"; done
+cp -f "$root"/010_part/src/$out/{HelloWorld,JScriptRuntime}.dll "$root"/013_part/src/$out/TickerOnNewReq.dll \
+      "$root"/stubs/OfficeAutomation/$out/OfficeAutomation.dll "$root"/005_CTUtils/src/Resources/CyleRia.dll.config "$home/Bin/"
+(cd "$home/Bin" && mono CTUtils.exe -i)
+data=$(sed -n 's#.*<CogDataHome>\(.*\)</CogDataHome>.*#\1#p' "$home/Bin/CTGlobal.config")
+for inst in Inst1 Inst2; do cp -f "$home/Bin/HelloWorld.dll" "$data/$inst/Routines/"; done

@@ -243,6 +243,123 @@ Public Class Common
     End Function
 
     ''' <summary>
+    ''' The local group of the product's administrators, CTSIPC_AdminsGrp in CTGlobal.config.
+    ''' </summary>
+    Public Shared Function GetCTSIPCAdminsGroup(ByRef sErrors As String) As String
+        Return GetGlobalConfigSetting(Constants.XMLCTCADMINSGRPTAG, sErrors)
+    End Function
+
+    ''' <summary>
+    ''' The Windows folder, from the SystemRoot environment variable.
+    ''' </summary>
+    Private Shared Function GetSystemRoot(ByRef sErrors As String) As String
+        Dim sRoot As String = Environment.GetEnvironmentVariable("SystemRoot")
+        If sRoot Is Nothing OrElse sRoot.Length = 0 Then
+            sErrors = "Environment variable SystemRoot is not set"
+            Return String.Empty
+        End If
+        Return sRoot
+    End Function
+
+    Public Shared Function GetNetEXEPath(ByRef sErrors As String) As String
+        Dim sRoot As String = GetSystemRoot(sErrors)
+        Return If(sRoot.Length = 0, String.Empty, Path.Combine(sRoot, "System32", "net.exe"))
+    End Function
+
+    Public Shared Function GetDCOMPermEXEPath(ByRef sErrors As String) As String
+        Dim sRoot As String = GetSystemRoot(sErrors)
+        Return If(sRoot.Length = 0, String.Empty, Path.Combine(sRoot, "System32", "dcomperm.exe"))
+    End Function
+
+    ''' <summary>
+    ''' The .NET Framework 4 folder (regtlibv12.exe, aspnet_regiis.exe), with a trailing separator.
+    ''' </summary>
+    Public Shared Function GetDotNetHome(ByRef sErrors As String) As String
+        Dim sRoot As String = GetSystemRoot(sErrors)
+        Return If(sRoot.Length = 0, String.Empty, Path.Combine(sRoot, "Microsoft.NET", "Framework", "v4.0.30319") & Path.DirectorySeparatorChar)
+    End Function
+
+    ''' <summary>
+    ''' The Java home folder from JAVA_HOME; empty when Java is not installed.
+    ''' </summary>
+    Public Shared Function GetJavaHome(ByRef sErrors As String) As String
+        Return If(Environment.GetEnvironmentVariable("JAVA_HOME"), String.Empty)
+    End Function
+
+    ''' <summary>
+    ''' Runs a tool, waits for it and gives back what it printed. False when it cannot start or
+    ''' exits with an error.
+    ''' </summary>
+    Private Shared Function RunTool(ByVal sExePath As String, ByVal sArguments As String, ByRef sOutput As String, ByRef sErrors As String) As Boolean
+        Try
+            Dim oStartInfo As New ProcessStartInfo(sExePath, sArguments)
+            oStartInfo.CreateNoWindow = True
+            oStartInfo.UseShellExecute = False
+            oStartInfo.RedirectStandardOutput = True
+            Dim oProcess As Process = Process.Start(oStartInfo)
+            sOutput = oProcess.StandardOutput.ReadToEnd()
+            oProcess.WaitForExit()
+            If oProcess.ExitCode <> 0 Then
+                sErrors = Path.GetFileName(sExePath) & " " & sArguments & " failed: " & sOutput
+                Return False
+            End If
+            Return True
+        Catch ex As Exception
+            sErrors = "Error running " & sExePath & "; " & ex.Message
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The members of a local group as net.exe lists them (DOMAIN\user).
+    ''' </summary>
+    Public Shared Function GetLocalGroupMembers(ByVal sGroup As String, ByRef oMembers As ArrayList, ByRef sErrors As String) As Boolean
+        Dim sOutput As String = String.Empty
+        oMembers = New ArrayList
+        Dim sNet As String = GetNetEXEPath(sErrors)
+        If sNet.Length = 0 OrElse Not RunTool(sNet, "localgroup """ & sGroup & """", sOutput, sErrors) Then Return False
+        Dim bInList As Boolean = False
+        For Each sLine As String In sOutput.Split({ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
+            If sLine.StartsWith("-----") Then
+                bInList = True
+            ElseIf bInList AndAlso Not sLine.StartsWith("The command completed") Then
+                oMembers.Add(sLine.Trim)
+            End If
+        Next
+        Return True
+    End Function
+
+    Public Shared Function AddUserToGroup(ByVal sDomain As String, ByVal sUser As String, ByVal sGroup As String, ByRef sOutput As String, ByRef sErrors As String) As Boolean
+        Dim sNet As String = GetNetEXEPath(sErrors)
+        Dim sAccount As String = If(String.IsNullOrEmpty(sDomain), sUser, sDomain & "\" & sUser)
+        Return sNet.Length > 0 AndAlso RunTool(sNet, "localgroup """ & sGroup & """ """ & sAccount & """ /ADD", sOutput, sErrors)
+    End Function
+
+    ''' <summary>
+    ''' Creates the exportable RSA key container CTSIPCKeyContainer1 (aspnet_regiis -pc).
+    ''' </summary>
+    Public Shared Function CreateKeyContainer(ByRef sOutput As String, ByRef sErrors As String) As Boolean
+        Dim sDotNet As String = GetDotNetHome(sErrors)
+        Return sDotNet.Length > 0 AndAlso RunTool(sDotNet & Constants.ADDKEYCONTPERMISSIONSCMD, Constants.CREATEKEYCONTCMDLINE, sOutput, sErrors)
+    End Function
+
+    ''' <summary>
+    ''' Lets an account or group use the key container (aspnet_regiis -pa).
+    ''' </summary>
+    Public Shared Function AddKeyContainerPermissions(ByVal sUserOrGroup As String, ByVal sDomain As String, ByRef sOutput As String, ByRef sErrors As String) As Boolean
+        Dim sDotNet As String = GetDotNetHome(sErrors)
+        Dim sAccount As String = If(String.IsNullOrEmpty(sDomain), sUserOrGroup, sDomain & "\" & sUserOrGroup)
+        Return sDotNet.Length > 0 AndAlso RunTool(sDotNet & Constants.ADDKEYCONTPERMISSIONSCMD, Constants.ADDKEYCONTPERMISSIONSCMDLINE & " """ & sAccount & """", sOutput, sErrors)
+    End Function
+
+    ''' <summary>
+    ''' True when every character is a letter (and there is at least one).
+    ''' </summary>
+    Public Shared Function StringIsAlphaChars(ByVal sVal As String) As Boolean
+        Return Not String.IsNullOrEmpty(sVal) AndAlso sVal.All(Function(c) Char.IsLetter(c))
+    End Function
+
+    ''' <summary>
     ''' yyyyMMddHHmmss, the sortable stamp of token and result file names.
     ''' </summary>
     Public Shared Function DateTime1ToString(ByVal dt As Date) As String

@@ -171,7 +171,7 @@ Module Module1
             oGroupList.Clear()
             ' Destination folders end with a separator because ExtractAndCopyEmbeddedResource
             ' appends the file name directly.
-            oGroupList.Add(sRootDir & System.IO.Path.DirectorySeparatorChar & "bin" & System.IO.Path.DirectorySeparatorChar)
+            oGroupList.Add(sRootDir & System.IO.Path.DirectorySeparatorChar & "Bin" & System.IO.Path.DirectorySeparatorChar)
 
             sResourceName = "CTUninst.exe"
             ' A failed extraction returns False with its message in sTemp3, and the run carries
@@ -205,38 +205,38 @@ Module Module1
             ' The source DLLs must already be in <root>\bin. A missing one throws, and the outer
             ' handler ends the run with groups, COM registration and permissions all skipped. The
             ' True argument overwrites copies left by an earlier run.
-            System.IO.File.Copy(sRootDir & System.IO.Path.DirectorySeparatorChar & "bin" & System.IO.Path.DirectorySeparatorChar & "LanviTra.dll", _
-                    sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Development" & System.IO.Path.DirectorySeparatorChar & "bin" & System.IO.Path.DirectorySeparatorChar & "LanviTra.dll", True)
+            System.IO.File.Copy(sRootDir & System.IO.Path.DirectorySeparatorChar & "Bin" & System.IO.Path.DirectorySeparatorChar & "LanviTra.dll", _
+                    sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Development" & System.IO.Path.DirectorySeparatorChar & "Bin" & System.IO.Path.DirectorySeparatorChar & "LanviTra.dll", True)
 
-            System.IO.File.Copy(sRootDir & System.IO.Path.DirectorySeparatorChar & "bin" & System.IO.Path.DirectorySeparatorChar & "CyleRia.dll", _
-                    sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Development" & System.IO.Path.DirectorySeparatorChar & "bin" & System.IO.Path.DirectorySeparatorChar & "CyleRia.dll", True)
+            System.IO.File.Copy(sRootDir & System.IO.Path.DirectorySeparatorChar & "Bin" & System.IO.Path.DirectorySeparatorChar & "CyleRia.dll", _
+                    sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Development" & System.IO.Path.DirectorySeparatorChar & "Bin" & System.IO.Path.DirectorySeparatorChar & "CyleRia.dll", True)
 
-            System.IO.File.Copy(sRootDir & System.IO.Path.DirectorySeparatorChar & "bin" & System.IO.Path.DirectorySeparatorChar & "CTSHost.dll", _
-                    sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Development" & System.IO.Path.DirectorySeparatorChar & "bin" & System.IO.Path.DirectorySeparatorChar & "CTSHost.dll", True)
+            System.IO.File.Copy(sRootDir & System.IO.Path.DirectorySeparatorChar & "Bin" & System.IO.Path.DirectorySeparatorChar & "CTSHost.dll", _
+                    sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Development" & System.IO.Path.DirectorySeparatorChar & "Bin" & System.IO.Path.DirectorySeparatorChar & "CTSHost.dll", True)
 
-            System.IO.File.Copy(sRootDir & System.IO.Path.DirectorySeparatorChar & "bin" & System.IO.Path.DirectorySeparatorChar & "TickerOnNewReq.dll", _
-                    sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Development" & System.IO.Path.DirectorySeparatorChar & "bin" & System.IO.Path.DirectorySeparatorChar & "TickerOnNewReq.dll", True)
+            System.IO.File.Copy(sRootDir & System.IO.Path.DirectorySeparatorChar & "Bin" & System.IO.Path.DirectorySeparatorChar & "TickerOnNewReq.dll", _
+                    sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Development" & System.IO.Path.DirectorySeparatorChar & "Bin" & System.IO.Path.DirectorySeparatorChar & "TickerOnNewReq.dll", True)
 
             'Copy DLLs to the \inst1\Routines directory, so that the tests can be run
 
-            System.IO.File.Copy(sRootDir & System.IO.Path.DirectorySeparatorChar & "bin" & System.IO.Path.DirectorySeparatorChar & "LanviTra.dll", _
+            System.IO.File.Copy(sRootDir & System.IO.Path.DirectorySeparatorChar & "Bin" & System.IO.Path.DirectorySeparatorChar & "LanviTra.dll", _
                    sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Inst1" & System.IO.Path.DirectorySeparatorChar & "Routines" & System.IO.Path.DirectorySeparatorChar & "LanviTra.dll", True)
 
-            System.IO.File.Copy(sRootDir & System.IO.Path.DirectorySeparatorChar & "bin" & System.IO.Path.DirectorySeparatorChar & "CyleRia.dll", _
+            System.IO.File.Copy(sRootDir & System.IO.Path.DirectorySeparatorChar & "Bin" & System.IO.Path.DirectorySeparatorChar & "CyleRia.dll", _
                    sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Inst1" & System.IO.Path.DirectorySeparatorChar & "Routines" & System.IO.Path.DirectorySeparatorChar & "CyleRia.dll", True)
 
-            System.IO.File.Copy(sRootDir & System.IO.Path.DirectorySeparatorChar & "bin" & System.IO.Path.DirectorySeparatorChar & "CTSHost.dll", _
+            System.IO.File.Copy(sRootDir & System.IO.Path.DirectorySeparatorChar & "Bin" & System.IO.Path.DirectorySeparatorChar & "CTSHost.dll", _
                    sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Inst1" & System.IO.Path.DirectorySeparatorChar & "Routines" & System.IO.Path.DirectorySeparatorChar & "CTSHost.dll", True)
 
             'Copy DLLs to the \inst2\Routines directory, so that the tests can be run
 
-            System.IO.File.Copy(sRootDir & System.IO.Path.DirectorySeparatorChar & "bin" & System.IO.Path.DirectorySeparatorChar & "LanviTra.dll", _
+            System.IO.File.Copy(sRootDir & System.IO.Path.DirectorySeparatorChar & "Bin" & System.IO.Path.DirectorySeparatorChar & "LanviTra.dll", _
                    sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Inst2" & System.IO.Path.DirectorySeparatorChar & "Routines" & System.IO.Path.DirectorySeparatorChar & "LanviTra.dll", True)
 
-            System.IO.File.Copy(sRootDir & System.IO.Path.DirectorySeparatorChar & "bin" & System.IO.Path.DirectorySeparatorChar & "CyleRia.dll", _
+            System.IO.File.Copy(sRootDir & System.IO.Path.DirectorySeparatorChar & "Bin" & System.IO.Path.DirectorySeparatorChar & "CyleRia.dll", _
                    sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Inst2" & System.IO.Path.DirectorySeparatorChar & "Routines" & System.IO.Path.DirectorySeparatorChar & "CyleRia.dll", True)
 
-            System.IO.File.Copy(sRootDir & System.IO.Path.DirectorySeparatorChar & "bin" & System.IO.Path.DirectorySeparatorChar & "CTSHost.dll", _
+            System.IO.File.Copy(sRootDir & System.IO.Path.DirectorySeparatorChar & "Bin" & System.IO.Path.DirectorySeparatorChar & "CTSHost.dll", _
                    sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Inst2" & System.IO.Path.DirectorySeparatorChar & "Routines" & System.IO.Path.DirectorySeparatorChar & "CTSHost.dll", True)
 
             'Copy remaining stuff
@@ -247,7 +247,7 @@ Module Module1
 
             'Does this machine use the .NET Framework 64-bit? If so, copy the 64-bit bridge libraries and application files.
 
-            If System.Environment.Is64BitOperatingSystem And Not System.IO.File.Exists(sRootDir & System.IO.Path.DirectorySeparatorChar & "bin" & System.IO.Path.DirectorySeparatorChar & "CTMgdBrdg.dll") Then
+            If System.Environment.Is64BitOperatingSystem And Not System.IO.File.Exists(sRootDir & System.IO.Path.DirectorySeparatorChar & "Bin" & System.IO.Path.DirectorySeparatorChar & "CTMgdBrdg.dll") Then
 
                 ' This block runs only on a 64-bit OS when CTMgdBrdg.dll is not yet in <root>\bin,
                 ' so a rerun does not replace these four files. CTOutProcCOMInst1.exe and
@@ -255,7 +255,7 @@ Module Module1
                 ' them from Bin in every case. Is64BitOperatingSystem reports the OS, not the
                 ' bitness of this process.
                 oGroupList.Clear()
-                oGroupList.Add(sRootDir & System.IO.Path.DirectorySeparatorChar & "bin" & System.IO.Path.DirectorySeparatorChar)
+                oGroupList.Add(sRootDir & System.IO.Path.DirectorySeparatorChar & "Bin" & System.IO.Path.DirectorySeparatorChar)
 
                 sResourceName = "CTJBrdg.dll"
                 ExtractAndCopyEmbeddedResource(sResourceName, oGroupList, sTemp3)
@@ -312,7 +312,7 @@ Module Module1
 
             oGroupList.Clear()
             ' Each DLL below is written to all three folders in this list.
-            oGroupList.Add(sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Development" & System.IO.Path.DirectorySeparatorChar & "bin" & System.IO.Path.DirectorySeparatorChar)
+            oGroupList.Add(sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Development" & System.IO.Path.DirectorySeparatorChar & "Bin" & System.IO.Path.DirectorySeparatorChar)
             oGroupList.Add(sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Inst1" & System.IO.Path.DirectorySeparatorChar & "Routines" & System.IO.Path.DirectorySeparatorChar)
             oGroupList.Add(sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Inst2" & System.IO.Path.DirectorySeparatorChar & "Routines" & System.IO.Path.DirectorySeparatorChar)
 
@@ -2664,7 +2664,7 @@ Module Module1
             Dim iCnt1 As Int32
 
             'Identify data and root directories
-            sDataDir = System.IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.CodeBase)
+            sDataDir = System.IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location)
             ' Scanning starts at 5, just past "file:". The loop skips the slashes that follow
             ' until it reaches the drive letter. If no such character exists, sDataDir keeps its
             ' prefix.
@@ -2751,9 +2751,9 @@ Module Module1
             End If
 
             If Not System.IO.Directory.Exists(sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Development" _
-                    & System.IO.Path.DirectorySeparatorChar & "bin") Then
+                    & System.IO.Path.DirectorySeparatorChar & "Bin") Then
                 System.IO.Directory.CreateDirectory(sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Development" _
-                    & System.IO.Path.DirectorySeparatorChar & "bin")
+                    & System.IO.Path.DirectorySeparatorChar & "Bin")
             End If
 
             If Not System.IO.Directory.Exists(sRootDataDir & System.IO.Path.DirectorySeparatorChar & "Development" _

@@ -1,8 +1,8 @@
 Imports System.Xml
 
 ''' <summary>
-''' An install laid out by layout.sh from the Release build in a temporary folder, CTSIPC_HOME
-''' pointing at it. Inst1 keeps the shipped settings; Inst2's App1 runs the test routines of
+''' An install by layout.sh (the programs into a temporary folder, then CTUtils -i, which lays the
+''' data tree out anew) from the Release build, CTSIPC_HOME pointing at it. Inst1 keeps the shipped settings; Inst2's App1 runs the test routines of
 ''' HostRoutines on its events and drops sessions idle for 4 seconds. Servers left running are
 ''' ended at the close.
 ''' </summary>
@@ -10,8 +10,9 @@ Public Class HostInstall
     Implements IDisposable
 
     Public ReadOnly Home As String = Path.Combine(Path.GetTempPath(), "ctsipc-host-" & Guid.NewGuid.ToString("N"))
-    Public ReadOnly Data As String = Path.Combine(Home, "Data")
-    Private ReadOnly msRoot As String
+    Public ReadOnly Data As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Obvezo")
+    Public ReadOnly InstallOutput As String
+    Public ReadOnly Root As String
     Private ReadOnly moWebHosts As New List(Of Process)
     Public ReadOnly PeerFolder As String = Path.Combine(Home, "peer")
     Public Const PIN As String = "2468"
@@ -23,8 +24,10 @@ Public Class HostInstall
         While Not File.Exists(Path.Combine(sRoot, "layout.sh"))
             sRoot = Path.GetDirectoryName(sRoot.TrimEnd("/"c))
         End While
-        msRoot = sRoot
-        Dim oLayout As Process = Process.Start(New ProcessStartInfo("bash", String.Join(" ", {Path.Combine(sRoot, "layout.sh"), Home, Data})) With {.UseShellExecute = False})
+        Root = sRoot
+        If Directory.Exists(Data) Then Directory.Delete(Data, True)
+        Dim oLayout As Process = Process.Start(New ProcessStartInfo("bash", String.Join(" ", {Path.Combine(sRoot, "layout.sh"), Home})) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        InstallOutput = oLayout.StandardOutput.ReadToEnd()
         oLayout.WaitForExit()
         Assert.Equal(0, oLayout.ExitCode)
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HostRoutines.dll"), Path.Combine(Data, "Inst2", "Routines", "HostRoutines.dll"))
@@ -46,6 +49,7 @@ Public Class HostInstall
         EditConfig("LogicSettings", Sub(oDoc) oDoc.SelectSingleNode("//Instances/Inst2/App1").AppendChild(oDoc.CreateElement("Greeting")).InnerText = "hi")
         EditConfig("SystemSettings", Sub(oDoc) oDoc.SelectSingleNode("//Instances/Inst2/App1/SessionIdleThresh").InnerText = "4")
         Environment.SetEnvironmentVariable("CTSIPC_HOME", Home)
+        Environment.SetEnvironmentVariable("SystemRoot", Path.Combine(Root, "stubs", "WindowsTools", "bin", "Release", "net48", "SystemRoot"))
         Dim iPeerPort As Integer = WebSvcTests.FreePort()
         moPeer = StartMono(Path.Combine(sRoot, "stubs", "MsgPeerSite", "bin", "Release", "net48", "MsgPeerSite.exe"), PeerFolder, CStr(iPeerPort))
         EditConfig("MsgPeerSettings", Sub(oDoc)
@@ -77,7 +81,7 @@ Public Class HostInstall
     ''' three ...ViaCOM keys set to bViaCOM, and gives back the service's URL once it answers.
     ''' </summary>
     Public Function StartWebService(ByVal iPort As Integer, ByVal bViaCOM As Boolean) As String
-        Dim sSource As String = Path.Combine(msRoot, "009_CTWebSvc", "src")
+        Dim sSource As String = Path.Combine(Root, "009_CTWebSvc", "src")
         Dim sDir As String = Path.Combine(Home, "web" & iPort)
         Directory.CreateDirectory(Path.Combine(sDir, "bin"))
         For Each sFile In Directory.GetFiles(Path.Combine(sSource, "bin"))
