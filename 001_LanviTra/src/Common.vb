@@ -88,6 +88,15 @@ Public Class Common
     End Structure
 
     ''' <summary>
+    ''' One instance/app of SystemSettings.config, as far as the console reads it.
+    ''' </summary>
+    Public Structure SysSettingsStruct
+        Public Instance As String
+        Public App As String
+        Public ServerDesktopInteract As Boolean
+    End Structure
+
+    ''' <summary>
     ''' The install folder, from the process environment variable CTSIPC_HOME.
     ''' </summary>
     Public Shared Function GetCTSIPCHome(ByRef sErrors As String) As String
@@ -357,6 +366,215 @@ Public Class Common
     ''' </summary>
     Public Shared Function StringIsAlphaChars(ByVal sVal As String) As Boolean
         Return Not String.IsNullOrEmpty(sVal) AndAlso sVal.All(Function(c) Char.IsLetter(c))
+    End Function
+
+    ''' <summary>
+    ''' The number of calls up to which a test run's results are shown as well as written,
+    ''' DisplayTestResultsCallThresh in CTGlobal.config.
+    ''' </summary>
+    Public Shared Function GetDisplayTestResultsCallThresh(ByRef sErrors As String) As Integer
+        Dim iThresh As Integer
+        Integer.TryParse(GetGlobalConfigSetting(Constants.XMLDISPLAYTESTRESULTSCALLTHRESHTAG, sErrors), iThresh)
+        Return iThresh
+    End Function
+
+    ''' <summary>
+    ''' The message peer's overview page, HomeWebOverview in CTGlobal.config.
+    ''' </summary>
+    Public Shared Function GetHWOverviewURL(ByRef sErrors As String) As String
+        Return GetGlobalConfigSetting(Constants.XMLHWOVERVIEWURLTAG, sErrors)
+    End Function
+
+    ''' <summary>
+    ''' Every instance/app of SystemSettings.config (Instances/&lt;inst&gt;/&lt;app&gt;).
+    ''' </summary>
+    Public Shared Function GetSysSettingList(ByRef oList As List(Of SysSettingsStruct), ByRef sErrors As String) As Boolean
+        Dim sPath As String = GetConfigFilePath(sErrors)
+        If sPath.Length = 0 Then Return False
+        sPath &= Path.DirectorySeparatorChar & "SystemSettings.config"
+        Try
+            Dim oXmlDoc As New XmlDocument
+            oXmlDoc.XmlResolver = Nothing
+            oXmlDoc.Load(sPath)
+            oList = New List(Of SysSettingsStruct)
+            For Each oApp As XmlNode In oXmlDoc.SelectNodes("//Instances/*/*")
+                Dim oSetting As New SysSettingsStruct
+                oSetting.Instance = oApp.ParentNode.Name
+                oSetting.App = oApp.Name
+                oSetting.ServerDesktopInteract = oApp("ServerDesktopInteract") IsNot Nothing AndAlso StringIsBooleanTrue(oApp("ServerDesktopInteract").InnerText)
+                oList.Add(oSetting)
+            Next
+            Return True
+        Catch ex As Exception
+            sErrors = "Error reading " & sPath & "; " & ex.Message
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Every published routine, Status and Privacy in display words (Enabled/Disabled,
+    ''' Private/Shared/Public).
+    ''' </summary>
+    Public Shared Function GetAllPublishedRoutineDetails(ByRef oList As List(Of PublishedRoutineStruct), ByRef sErrors As String) As Boolean
+        Dim sPath As String = GetConfigFilePath(sErrors)
+        If sPath.Length = 0 Then Return False
+        sPath &= Path.DirectorySeparatorChar & "PublishRoutines.config"
+        Try
+            Dim oXmlDoc As New XmlDocument
+            oXmlDoc.XmlResolver = Nothing
+            oXmlDoc.Load(sPath)
+            oList = New List(Of PublishedRoutineStruct)
+            For Each oNode As XmlNode In oXmlDoc.SelectNodes("//Routines/*")
+                Dim oRoutine As New PublishedRoutineStruct
+                If Not GetPublishedRoutineDetails(oNode.Name, oRoutine, sErrors) Then Return False
+                oRoutine.Status = If(oRoutine.Status = "1", "Enabled", "Disabled")
+                Select Case oRoutine.Privacy
+                    Case Constants.PUBPLVLPRIVATE : oRoutine.Privacy = "Private"
+                    Case Constants.PUBPLVLSHARED : oRoutine.Privacy = "Shared"
+                    Case Else : oRoutine.Privacy = "Public"
+                End Select
+                oList.Add(oRoutine)
+            Next
+            Return True
+        Catch ex As Exception
+            sErrors = "Error reading " & sPath & "; " & ex.Message
+            Return False
+        End Try
+    End Function
+
+    Public Shared Function GetPublishedRoutines(ByRef oList As List(Of PublishedRoutineStruct), ByRef sErrors As String) As Boolean
+        Return GetAllPublishedRoutineDetails(oList, sErrors)
+    End Function
+
+    ''' <summary>
+    ''' The routines of ManageRoutines.config that PublishRoutines.config does not hold yet.
+    ''' </summary>
+    Public Shared Function GetUnPublishedRoutines(ByRef oList As List(Of String), ByRef sErrors As String) As Boolean
+        Dim sPath As String = GetConfigFilePath(sErrors)
+        If sPath.Length = 0 Then Return False
+        Try
+            Dim oManaged As New XmlDocument, oPublished As New XmlDocument
+            oManaged.Load(sPath & Path.DirectorySeparatorChar & "ManageRoutines.config")
+            oPublished.Load(sPath & Path.DirectorySeparatorChar & "PublishRoutines.config")
+            oList = New List(Of String)
+            For Each oNode As XmlNode In oManaged.SelectNodes("//Routines/*")
+                If oPublished.SelectSingleNode("//Routines/" & oNode.Name) Is Nothing Then oList.Add(oNode.Name)
+            Next
+            Return True
+        Catch ex As Exception
+            sErrors = "Error reading the routine lists in " & sPath & "; " & ex.Message
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The full names of the classes an assembly file defines.
+    ''' </summary>
+    Public Shared Function GetTypesInAssembly(ByVal sPath As String, ByRef sErrors As String) As ArrayList
+        Dim oTypes As New ArrayList
+        Try
+            For Each oType As Type In Reflection.Assembly.LoadFrom(sPath).GetTypes()
+                If oType.IsClass Then oTypes.Add(oType.FullName)
+            Next
+        Catch ex As Exception
+            sErrors = "Error reading the classes of " & sPath & "; " & ex.Message
+        End Try
+        Return oTypes
+    End Function
+
+    ''' <summary>
+    ''' Creates a local account (net user /ADD).
+    ''' </summary>
+    Public Shared Function CreateLocalUser(ByVal sUser As String, ByVal sPassword As String, ByRef sOutput As String, ByRef sErrors As String) As Boolean
+        Dim sNet As String = GetNetEXEPath(sErrors)
+        Return sNet.Length > 0 AndAlso RunTool(sNet, "user """ & sUser & """ """ & sPassword & """ /ADD", sOutput, sErrors)
+    End Function
+
+    ''' <summary>
+    ''' Deletes the key container CTSIPCKeyContainer1 (aspnet_regiis -pz).
+    ''' </summary>
+    Public Shared Function DeleteKeyContainer(ByRef sOutput As String, ByRef sErrors As String) As Boolean
+        Dim sDotNet As String = GetDotNetHome(sErrors)
+        Return sDotNet.Length > 0 AndAlso RunTool(sDotNet & Constants.ADDKEYCONTPERMISSIONSCMD, Constants.DELETEKEYCONTCMDLINE, sOutput, sErrors)
+    End Function
+
+    Private Shared Function OutProcAppID(ByVal iInstance As Integer) As String
+        Return If(iInstance = 1, Constants.OUTPROC1CLASSID, Constants.OUTPROC2CLASSID)
+    End Function
+
+    ''' <summary>
+    ''' The account the out-of-process COM server 1 or 2 runs as (dcomperm -runas AppID).
+    ''' </summary>
+    Public Shared Function GetRunAsUser(ByVal iInstance As Integer, ByRef sErrors As String) As String
+        Dim sOutput As String = String.Empty
+        Dim sDComPerm As String = GetDCOMPermEXEPath(sErrors)
+        If sDComPerm.Length = 0 OrElse Not RunTool(sDComPerm, "-runas " & OutProcAppID(iInstance), sOutput, sErrors) Then Return String.Empty
+        Return sOutput.Trim
+    End Function
+
+    ''' <summary>
+    ''' Sets the account the out-of-process COM server 1 or 2 runs as (dcomperm -runas AppID user
+    ''' password); "Launching User" with no password resets it.
+    ''' </summary>
+    Public Shared Function SetOutProcRunAsUser(ByVal iInstance As Integer, ByVal sUser As String, ByVal sDomain As String, ByVal sPassword As String, ByRef sOutput As String, ByRef sErrors As String) As Boolean
+        Dim sDComPerm As String = GetDCOMPermEXEPath(sErrors)
+        Dim sAccount As String = If(String.IsNullOrEmpty(sDomain), sUser, sDomain & "\" & sUser)
+        Return sDComPerm.Length > 0 AndAlso RunTool(sDComPerm, "-runas " & OutProcAppID(iInstance) & " """ & sAccount & """ """ & sPassword & """", sOutput, sErrors)
+    End Function
+
+    ''' <summary>
+    ''' Restarts the message worker's Windows service (Constants.MSGPEERSERVICENAME).
+    ''' </summary>
+    Public Shared Function RestartHWService(ByRef sErrors As String) As Boolean
+        Try
+            Using oService As New ServiceProcess.ServiceController(Constants.MSGPEERSERVICENAME)
+                If oService.Status <> ServiceProcess.ServiceControllerStatus.Stopped Then
+                    oService.Stop()
+                    oService.WaitForStatus(ServiceProcess.ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(30))
+                End If
+                oService.Start()
+                oService.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
+            End Using
+            Return True
+        Catch ex As Exception
+            sErrors = "Error restarting " & Constants.MSGPEERSERVICENAME & "; " & ex.Message
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' yyyy-MM-dd HH:mm:ss, for display.
+    ''' </summary>
+    Public Shared Function DateTime2ToString(ByVal dt As Date) As String
+        Return dt.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>
+    ''' yyyy-MM-dd HH:mm:ss.fff, the stamp of test-run log lines.
+    ''' </summary>
+    Public Shared Function DateTime3ToString(ByVal dt As Date) As String
+        Return dt.ToString("yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>
+    ''' True when every character is a letter or digit (and there is at least one).
+    ''' </summary>
+    Public Shared Function StringIsAlphaNumeric(ByVal sVal As String) As Boolean
+        Return Not String.IsNullOrEmpty(sVal) AndAlso sVal.All(Function(c) Char.IsLetterOrDigit(c))
+    End Function
+
+    ''' <summary>
+    ''' Letters, digits and underscores only: a name that can become an XML element.
+    ''' </summary>
+    Public Shared Function StringIsAlphaNumericOrUBar(ByVal sVal As String) As Boolean
+        Return Not String.IsNullOrEmpty(sVal) AndAlso sVal.All(Function(c) Char.IsLetterOrDigit(c) Or c = "_"c)
+    End Function
+
+    ''' <summary>
+    ''' True when the text holds none of the HTML-special characters &lt; &gt; &amp; " '.
+    ''' </summary>
+    Public Shared Function StringIsNonHTMLChars(ByVal sVal As String) As Boolean
+        Return sVal Is Nothing OrElse sVal.IndexOfAny({"<"c, ">"c, "&"c, """"c, "'"c}) < 0
     End Function
 
     ''' <summary>

@@ -37,7 +37,6 @@ Imports CTCCrypt.NonEUCrypt
 Imports LanviTra.TwinDataFiles
 Imports LanviTra.eCMGASCertUtils
 Imports System.Net
-Imports System.Web.UI.WebControls
 Imports System.Text.RegularExpressions.Regex
 Imports Org.BouncyCastle.Asn1
 Imports Org.BouncyCastle.Asn1.X509
@@ -504,7 +503,7 @@ Partial Public Class CTGUI
             sWork = "Loading settings from XML file"
             ' A read or decrypt failure is raised so the catch reports it. No field has been
             ' assigned yet, so the form keeps its previous values.
-            If Not FileCryptUtil.GetDecryptedMsgPeerSettings(udtSettings, sErrDesc) Then
+            If Not LanviTra.FileCryptUtil.GetDecryptedMsgPeerSettings(udtSettings, sErrDesc) Then
                 Throw New Exception(sErrDesc)
             End If
 
@@ -746,7 +745,7 @@ Partial Public Class CTGUI
                 udtSecureSettings.FTPUploadsDir = txtMngHWFTPUploadsDir.Text.Trim
                 udtSecureSettings.FTPDownloadsDir = txtMngHWFTPDownloadsDir.Text.Trim
 
-                If Not FileCryptUtil.SetEncryptedMsgPeerSettings(sConfigFilePath, udtSecureSettings, sErrDesc) Then
+                If Not LanviTra.FileCryptUtil.SetEncryptedMsgPeerSettings(sConfigFilePath, udtSecureSettings, sErrDesc) Then
                     MessageBox.Show("Error saving settings: " & sErrDesc)
                     ' Leaves bToReturn False, so the caller keeps the pending-change state and
                     ' buttons.
@@ -804,7 +803,7 @@ Partial Public Class CTGUI
                     'export public encrypt key
                     sWork = "Exporting public encryption key"
                     ' A failure here throws to the catch below, which reports this step by name.
-                    If Not FileCryptUtil.ExportPublicKeyStrForPHP(sPublicEncryptionKeyStrForPHP, sErrDesc) Then
+                    If Not LanviTra.FileCryptUtil.ExportPublicKeyStrForPHP(sPublicEncryptionKeyStrForPHP, sErrDesc) Then
                         Throw New Exception(sErrDesc)
                     End If
 

@@ -712,7 +712,7 @@ Partial Public Class CTGUI
         Try
             sConfigFilePath = msConfigPath & "ServerSettings.config"
             Dim htAppSettingsHash As New Hashtable
-            If Not FileCryptUtil.GetDecryptedSettings(sConfigFilePath, sInstanceName, sAppName, htAppSettingsHash, sErrMsg) Then
+            If Not LanviTra.FileCryptUtil.GetDecryptedSettings(sConfigFilePath, sInstanceName, sAppName, htAppSettingsHash, sErrMsg) Then
                 Throw New System.Exception(sErrMsg)
             End If
 
@@ -726,7 +726,7 @@ Partial Public Class CTGUI
         Catch ex As Exception
             MessageBox.Show("Error loading config settings; " & sCurrStep & "; " & ex.Message)
         End Try
-        mbSysSetTabChanged = False
+        mbServerSetTabChanged = False
     End Sub
 
     Private Function ServerSetValidateForSave() As Boolean
@@ -750,7 +750,7 @@ Partial Public Class CTGUI
             Try
                 sConfigFilePath = msConfigPath & "ServerSettings.config"
                 ' The value is encrypted and written by FileCryptUtil exactly as typed.
-                If Not FileCryptUtil.SetEncryptedSetting(sConfigFilePath, sInstanceName, sAppName, sSettingName, txtServerSetValue.Text, sErrMsg) Then
+                If Not LanviTra.FileCryptUtil.SetEncryptedSetting(sConfigFilePath, sInstanceName, sAppName, sSettingName, txtServerSetValue.Text, sErrMsg) Then
                     MessageBox.Show("Error saving setting: " & sErrMsg)
                     ' Returns False and leaves mbServerSetTabChanged set, so callers revert the
                     ' selection and the edit stays pending.

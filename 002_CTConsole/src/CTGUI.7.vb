@@ -694,7 +694,7 @@ Partial Public Class CTGUI
         End Try
 
         REM reset tab changed flags
-        mbSysSetTabChanged = False
+        mbLogicSetTabChanged = False
 
     End Sub
     ''' <summary>

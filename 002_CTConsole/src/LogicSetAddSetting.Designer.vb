@@ -116,7 +116,6 @@ Partial Class LogicSetAddSetting
 		Me.Controls.Add(Me.txtInstance)
 		Me.Controls.Add(Me.lblInstance)
 		Me.Font = New System.Drawing.Font("Arial", 9.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
-		Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
 		Me.Margin = New System.Windows.Forms.Padding(3, 4, 3, 4)
 		Me.MinimizeBox = False
 		Me.Name = "LogicSetAddSetting"

@@ -125,7 +125,6 @@ Partial Class MainAddKeyContPermissions
 		Me.Controls.Add(Me.Label1)
 		Me.Controls.Add(Me.lblInstructions1)
 		Me.Controls.Add(Me.txtDomain)
-		Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
 		Me.MinimizeBox = False
 		Me.Name = "MainAddKeyContPermissions"
 		Me.Text = "Add Key Container Permissions"

@@ -137,7 +137,6 @@ Partial Class MainAddUserToGroups
         Me.Controls.Add(Me.txtUser)
         Me.Controls.Add(Me.lblDomain)
         Me.Controls.Add(Me.txtDomain)
-        Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.Name = "MainAddUserToGroups"
         Me.Text = "Add User To Groups"
         Me.gbGroups.ResumeLayout(False)

@@ -58,7 +58,6 @@ Partial Class MainEnterUnlockCode
         Me.Controls.Add(Me.btnValidate)
         Me.Controls.Add(Me.txtCode)
         Me.Controls.Add(Me.lblCode)
-        Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.Name = "MainEnterUnlockCode"
         Me.Text = "Enter Product Unlock Code"
         Me.ResumeLayout(False)

@@ -193,7 +193,6 @@ Partial Class MainSetRunAs
         Me.Controls.Add(Me.txtDomain)
         Me.Controls.Add(Me.rbNewLocalUser)
         Me.Controls.Add(Me.rbExistingUser)
-        Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.Name = "MainSetRunAs"
         Me.Text = "Set COM Run As User"
         Me.ResumeLayout(False)

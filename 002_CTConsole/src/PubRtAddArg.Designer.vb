@@ -73,7 +73,6 @@ Partial Class PubRtAddArg
         Me.Controls.Add(Me.btnAddRtArgCancel)
         Me.Controls.Add(Me.btnAddRtArgSave)
         Me.Controls.Add(Me.lblAddRtArgName)
-        Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.MinimizeBox = False
         Me.Name = "PubRtAddArg"
         Me.Text = "Add Routine Argument"

@@ -87,7 +87,6 @@ Partial Class PubRtAddRoutine
         Me.Controls.Add(Me.cbAddRtPubRoutine)
         Me.Controls.Add(Me.lblAddRtPubRoutine)
         Me.Font = New System.Drawing.Font("Arial", 9.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
-        Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.Margin = New System.Windows.Forms.Padding(3, 4, 3, 4)
         Me.MinimizeBox = False
         Me.Name = "PubRtAddRoutine"

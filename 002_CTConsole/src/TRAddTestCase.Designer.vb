@@ -71,7 +71,6 @@ Partial Class TRAddTestCase
         Me.Controls.Add(Me.txtTestCase)
         Me.Controls.Add(Me.lblTestCase)
         Me.Font = New System.Drawing.Font("Arial", 9.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
-        Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.Margin = New System.Windows.Forms.Padding(3, 4, 3, 4)
         Me.MinimizeBox = False
         Me.Name = "TRAddTestCase"

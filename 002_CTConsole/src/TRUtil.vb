@@ -73,4 +73,12 @@ Friend Class TRUtil
 #End Region
 
 
+    ''' <summary>
+    ''' A test thread's state in the status table: 0 while it runs, 1 once it is done.
+    ''' </summary>
+    Friend Enum ThreadStatus
+        Running = 0
+        Completed = 1
+    End Enum
+
 End Class

@@ -140,3 +140,38 @@ namespace Microsoft.JScript.Vsa
         public ScriptObject PopScriptObject() { return scopes.Pop(); }
     }
 }
+
+namespace Microsoft.JScript
+{
+    /// <summary>
+    /// The JScript .NET compiler's provider. There is no JScript compiler on this platform: every
+    /// compilation ends with one error that says so, and no assembly is written.
+    /// </summary>
+    public class JScriptCodeProvider : System.CodeDom.Compiler.CodeDomProvider
+    {
+        public override string FileExtension { get { return "js"; } }
+
+        [Obsolete]
+        public override System.CodeDom.Compiler.ICodeGenerator CreateGenerator() { return null; }
+
+        [Obsolete]
+        public override System.CodeDom.Compiler.ICodeCompiler CreateCompiler() { return new Compiler(); }
+
+        private class Compiler : System.CodeDom.Compiler.ICodeCompiler
+        {
+            private static System.CodeDom.Compiler.CompilerResults Unavailable(System.CodeDom.Compiler.CompilerParameters options)
+            {
+                var results = new System.CodeDom.Compiler.CompilerResults(options.TempFiles);
+                results.Errors.Add(new System.CodeDom.Compiler.CompilerError(string.Empty, 0, 0, "JS0000", "The JScript .NET compiler is not available on this platform; " + options.OutputAssembly + " was not built"));
+                results.NativeCompilerReturnValue = 1;
+                return results;
+            }
+            public System.CodeDom.Compiler.CompilerResults CompileAssemblyFromDom(System.CodeDom.Compiler.CompilerParameters options, System.CodeDom.CodeCompileUnit compilationUnit) { return Unavailable(options); }
+            public System.CodeDom.Compiler.CompilerResults CompileAssemblyFromDomBatch(System.CodeDom.Compiler.CompilerParameters options, System.CodeDom.CodeCompileUnit[] compilationUnits) { return Unavailable(options); }
+            public System.CodeDom.Compiler.CompilerResults CompileAssemblyFromFile(System.CodeDom.Compiler.CompilerParameters options, string fileName) { return Unavailable(options); }
+            public System.CodeDom.Compiler.CompilerResults CompileAssemblyFromFileBatch(System.CodeDom.Compiler.CompilerParameters options, string[] fileNames) { return Unavailable(options); }
+            public System.CodeDom.Compiler.CompilerResults CompileAssemblyFromSource(System.CodeDom.Compiler.CompilerParameters options, string source) { return Unavailable(options); }
+            public System.CodeDom.Compiler.CompilerResults CompileAssemblyFromSourceBatch(System.CodeDom.Compiler.CompilerParameters options, string[] sources) { return Unavailable(options); }
+        }
+    }
+}

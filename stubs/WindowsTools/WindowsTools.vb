@@ -37,8 +37,13 @@ Module WindowsTools
         Return oState.Select(Function(l) l.Split(CChar(vbTab))).Where(Function(p) p(0) = sKind AndAlso p(1).ToLower = sKey.ToLower).Select(Function(p) p(2))
     End Function
 
-    ''' <summary>net localgroup "g" [/ADD [/COMMENT:"c"]] | "g" "account" /ADD | "g" (list members)</summary>
+    ''' <summary>net localgroup "g" [/ADD [/COMMENT:"c"]] | "g" "account" /ADD | "g" (list members); net user "u" "p" /ADD</summary>
     Private Function Net(ByVal sArgs() As String, ByVal oState As List(Of String)) As Integer
+        If sArgs.Length = 4 AndAlso sArgs(0).ToLower = "user" AndAlso sArgs(3).ToUpper = "/ADD" Then
+            Record(oState, "user", sArgs(1), "created")
+            Console.WriteLine("The command completed successfully.")
+            Return 0
+        End If
         If sArgs.Length < 2 OrElse sArgs(0).ToLower <> "localgroup" Then
             Console.WriteLine("The syntax of this command is: NET LOCALGROUP [groupname [name ...] /ADD]")
             Return 2
@@ -71,8 +76,16 @@ Module WindowsTools
         Return 0
     End Function
 
-    ''' <summary>dcomperm -aa|-al {AppID} set "name" permit|deny | -aa|-al {AppID} list</summary>
+    ''' <summary>dcomperm -aa|-al {AppID} set "name" permit|deny | -aa|-al {AppID} list | -runas {AppID} [user password]</summary>
     Private Function DComPerm(ByVal sArgs() As String, ByVal oState As List(Of String)) As Integer
+        If sArgs.Length >= 2 AndAlso sArgs(0) = "-runas" Then
+            If sArgs.Length >= 3 Then
+                oState.RemoveAll(Function(l) l.StartsWith("runas" & vbTab & sArgs(1) & vbTab))
+                Record(oState, "runas", sArgs(1), sArgs(2))
+            End If
+            Console.WriteLine(If(Values(oState, "runas", sArgs(1)).FirstOrDefault, "Launching User"))
+            Return 0
+        End If
         If sArgs.Length < 3 OrElse (sArgs(0) <> "-aa" And sArgs(0) <> "-al") Then
             Console.WriteLine("Syntax: dcomperm -aa|-al <AppID> set <name> permit|deny | list")
             Return 2

@@ -1,0 +1,193 @@
+Imports System.Windows.Forms
+Imports System.Xml
+Imports CTConsole
+
+''' <summary>
+''' Answers the modal dialogs a window opens, in turn: each step gets the next dialog and acts on
+''' it; a dialog with no step left gets its OK. Seen holds each dialog's title and texts.
+''' </summary>
+Friend Class DialogScript
+    Implements IDisposable
+    Private ReadOnly moTimer As New Timer With {.Interval = 100}
+    Private ReadOnly moHandled As New HashSet(Of Form)
+    Public ReadOnly Seen As New List(Of String)
+    ''' <summary>Actions to run once no message box is open any more (a dialog's next move after one).</summary>
+    Public Shared ReadOnly Later As New Queue(Of Action)
+
+    Public Sub New(ByVal oMain As Form, ByVal ParamArray oSteps() As Action(Of Form))
+        Dim oQueue As New Queue(Of Action(Of Form))(oSteps)
+        moHandled.UnionWith(Application.OpenForms.Cast(Of Form))
+        AddHandler moTimer.Tick, Sub()
+                                     If Later.Count > 0 AndAlso Not Application.OpenForms.Cast(Of Form).Any(Function(f) f.GetType.Name = "MessageBoxForm") Then Later.Dequeue()()
+                                     For Each oForm As Form In Application.OpenForms.Cast(Of Form).ToList
+                                         If oForm Is oMain OrElse moHandled.Contains(oForm) OrElse Not oForm.Visible Then Continue For
+                                         moHandled.Add(oForm)
+                                         Seen.Add(oForm.Text & ": " & String.Join(" ", AllControls(oForm).Select(Function(c) c.Text)) & MessageText(oForm))
+                                         If oQueue.Count > 0 Then oQueue.Dequeue()(oForm) Else Click(oForm, "OK")
+                                     Next
+                                 End Sub
+        moTimer.Start()
+    End Sub
+
+    ''' <summary>The text of a message box, which Mono's MessageBoxForm draws itself.</summary>
+    Private Shared Function MessageText(ByVal oForm As Form) As String
+        Dim oField = oForm.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Return If(oField Is Nothing, String.Empty, CStr(oField.GetValue(oForm)))
+    End Function
+
+    Private Shared Function AllControls(ByVal oParent As Control) As IEnumerable(Of Control)
+        Return oParent.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(AllControls(c)))
+    End Function
+
+    ''' <summary>Clicks once the timer's tick is over, so a dialog the click opens is met by the next tick.</summary>
+    Public Shared Sub Click(ByVal oForm As Form, ByVal sButton As String)
+        Dim oButton As Button = AllControls(oForm).OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "").Equals(sButton, StringComparison.OrdinalIgnoreCase))
+        ' A dialog without that button is closed, so a wrong script fails its test instead of hanging it.
+        oForm.BeginInvoke(If(oButton Is Nothing, New Action(AddressOf oForm.Close), New Action(AddressOf oButton.PerformClick)))
+    End Sub
+
+    ''' <summary>The open dialog of a type, for a step that goes back to it.</summary>
+    Public Shared Function OpenDialog(Of T As Form)() As T
+        Return Application.OpenForms.OfType(Of T).First
+    End Function
+
+    ''' <summary>A step that fills the named text boxes (name, text, name, text, ...) and clicks a button.</summary>
+    Public Shared Function Fill(ByVal sButton As String, ByVal ParamArray sNamesAndTexts() As String) As Action(Of Form)
+        Return Sub(oForm)
+                   For i As Integer = 0 To sNamesAndTexts.Length - 1 Step 2
+                       oForm.Controls.Find(sNamesAndTexts(i), True)(0).Text = sNamesAndTexts(i + 1)
+                   Next
+                   Click(oForm, sButton)
+               End Sub
+    End Function
+
+    Public Shared Function Answer(ByVal sButton As String) As Action(Of Form)
+        Return Sub(oForm) Click(oForm, sButton)
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        moTimer.Dispose()
+    End Sub
+End Class
+
+<Collection("Host")>
+Public Class ConsoleTests
+    Implements IDisposable
+    Private ReadOnly moInstall As HostInstall
+    Private ReadOnly moForm As CTGUI
+
+    Public Sub New(ByVal oInstall As HostInstall)
+        moInstall = oInstall
+        moForm = New CTGUI
+        moForm.Show()
+        Application.DoEvents()
+    End Sub
+
+    Private Function Find(Of T As Control)(ByVal sName As String) As T
+        Return CType(moForm.Controls.Find(sName, True)(0), T)
+    End Function
+
+    Private Function Config(ByVal sName As String) As XmlDocument
+        Dim oDoc As New XmlDocument
+        oDoc.Load(Path.Combine(moInstall.Data, "Config", sName & ".config"))
+        Return oDoc
+    End Function
+
+    ''' <summary>Clicks a button, answering the dialogs it opens with the steps given.</summary>
+    Private Function Press(ByVal sButton As String, ByVal ParamArray oSteps() As Action(Of Form)) As List(Of String)
+        Using oScript As New DialogScript(moForm, oSteps)
+            Dim oButton As Button = Find(Of Button)(sButton)
+            Dim oTab As Control = oButton
+            While Not TypeOf oTab Is TabPage
+                oTab = oTab.Parent
+            End While
+            CType(oTab.Parent, TabControl).SelectedTab = CType(oTab, TabPage)
+            oButton.PerformClick()
+            Application.DoEvents()
+            Return oScript.Seen
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub SystemSettingsAreEditedSavedAndReverted()
+        Assert.Equal("App1", Find(Of ComboBox)("cbSysSetApp").Text)
+        Assert.Equal(60D, Find(Of NumericUpDown)("nmSysSetSessTimeout").Value)
+        Find(Of NumericUpDown)("nmSysSetSessTimeout").Value = 90
+        Press("btnSysSetSave", DialogScript.Answer("OK"), DialogScript.Answer("OK"))
+        Assert.Equal("90", Config("SystemSettings").SelectSingleNode("//Instances/Inst1/App1/MaxSecondsWaitInitSession").InnerText)
+        Find(Of NumericUpDown)("nmSysSetSessTimeout").Value = 95
+        Press("btnSysSetRevert", DialogScript.Answer("OK"))
+        Assert.Equal(90D, Find(Of NumericUpDown)("nmSysSetSessTimeout").Value)
+    End Sub
+
+    <Fact>
+    Public Sub AppsAreAddedToAndDeletedFromTheFourConfigs()
+        Press("btnSysSetAddApp", DialogScript.Fill("Save", "txtApp", "My App"), DialogScript.Answer("Yes"),
+                          Sub(oRefusal)
+                              DialogScript.Click(oRefusal, "OK")
+                              DialogScript.Later.Enqueue(Sub() DialogScript.Fill("Save", "txtApp", "App2")(DialogScript.OpenDialog(Of SysSetAddApp)))
+                          End Sub, DialogScript.Answer("Yes"))
+        Assert.Equal({"App1", "App2"}, Config("SystemSettings").SelectNodes("//Instances/Inst1/*").Cast(Of XmlNode).Select(Function(n) n.Name))
+        For Each sConfig In {"SystemSettings", "ManageEvents", "LogicSettings", "ServerSettings"}
+            Assert.NotNull(Config(sConfig).SelectSingleNode("//Instances/Inst1/App2"))
+        Next
+        Find(Of ComboBox)("cbSysSetApp").SelectedItem = "App2"
+        Press("btnSysSetDeleteApp", DialogScript.Answer("Yes"), DialogScript.Answer("OK"))
+        For Each sConfig In {"SystemSettings", "ManageEvents", "LogicSettings", "ServerSettings"}
+            Assert.Null(Config(sConfig).SelectSingleNode("//Instances/Inst1/App2"))
+        Next
+    End Sub
+    ''' <summary>Adds a setting by its dialog, gives it a value and saves it, on the Server or Logic Settings tab.</summary>
+    Private Sub AddAndSetSetting(ByVal sTab As String, ByVal sName As String, ByVal sValue As String)
+        Press("btn" & sTab & "AddSetting", DialogScript.Fill("Save", "txtSetting", sName), DialogScript.Answer("Yes"), DialogScript.Answer("OK"))
+        Find(Of ComboBox)("cb" & sTab & "Setting").SelectedItem = sName
+        Find(Of TextBox)("txt" & sTab & "Value").Text = sValue
+        Press("btn" & sTab & "Save", DialogScript.Answer("OK"), DialogScript.Answer("OK"))
+    End Sub
+
+    ''' <summary>What a fresh window shows for a setting of Inst1/App1.</summary>
+    Private Shared Function ReloadedValue(ByVal sTab As String, ByVal sName As String) As String
+        Using oForm As New CTGUI
+            oForm.Show()
+            Application.DoEvents()
+            CType(oForm.Controls.Find("cb" & sTab & "Setting", True)(0), ComboBox).SelectedItem = sName
+            Return oForm.Controls.Find("txt" & sTab & "Value", True)(0).Text
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub ServerSettingsAreKeptEncrypted()
+        AddAndSetSetting("ServerSet", "DbPassword", "s3cret!")
+        Dim sFile As String = File.ReadAllText(Path.Combine(moInstall.Data, "Config", "ServerSettings.config"))
+        Assert.Contains("DbPassword", sFile)
+        Assert.DoesNotContain("s3cret!", sFile)
+        Assert.Equal("s3cret!", ReloadedValue("ServerSet", "DbPassword"))
+        Press("btnServerSetDeleteSetting", DialogScript.Answer("Yes"), DialogScript.Answer("OK"))
+        Assert.DoesNotContain("DbPassword", File.ReadAllText(Path.Combine(moInstall.Data, "Config", "ServerSettings.config")))
+    End Sub
+
+    <Fact>
+    Public Sub LogicSettingsAreKeptPlain()
+        AddAndSetSetting("LogicSet", "Colour", "blue")
+        Assert.Equal("blue", Config("LogicSettings").SelectSingleNode("//Instances/Inst1/App1/Colour").InnerText.Trim)
+        Assert.Equal("blue", ReloadedValue("LogicSet", "Colour"))
+        Press("btnLogicSetDeleteSetting", DialogScript.Answer("Yes"), DialogScript.Answer("OK"))
+        Assert.Null(Config("LogicSettings").SelectSingleNode("//Instances/Inst1/App1/Colour"))
+    End Sub
+
+    <Fact>
+    Public Sub MenusOpenAndCloseTheDialogs()
+        Dim oItems = moForm.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).SelectMany(Function(m) m.DropDownItems.OfType(Of ToolStripMenuItem))
+        For Each sItem In {"AboutToolStripMenuItem", "SetRunAsToolStripMenuItem", "AddUserToGroupsToolStripMenuItem", "AddKeyContPermissionsToolStripMenuItem", "EnterUnlockCodeToolStripMenuItem"}
+            Using oScript As New DialogScript(moForm, Sub(oDialog) oDialog.BeginInvoke(New Action(AddressOf oDialog.Close)))
+                oItems.First(Function(i) i.Name = sItem).PerformClick()
+                Assert.Single(oScript.Seen)
+            End Using
+        Next
+        oItems.First(Function(i) i.Name = "ExitToolStripMenuItem").PerformClick()
+        Assert.True(moForm.IsDisposed)
+    End Sub
+    Public Sub Dispose() Implements IDisposable.Dispose
+        moForm.Dispose()
+    End Sub
+End Class
