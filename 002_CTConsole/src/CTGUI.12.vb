@@ -288,7 +288,7 @@ Partial Public Class CTGUI
     ''' Called from the test threads. Invoke runs the update on the UI thread, which owns
     ''' txtTROutput.
     ''' </summary>
-    Private Sub moTRUtil_MessageOut(ByVal sMessage As String)
+    Private Sub moTRUtil_MessageOut(ByVal sMessage As String) Handles moTRUtil.MessageOut
 
         msTROutputStr = sMessage
         txtTROutput.Invoke(New EventHandler(AddressOf TRUpdateTestOutput))
@@ -299,7 +299,7 @@ Partial Public Class CTGUI
     ''' Completion is marshalled the same way. TRCompleteTest closes the results writer, so it must
     ''' run after the last output message.
     ''' </summary>
-    Private Sub moTRUtil_TestComplete()
+    Private Sub moTRUtil_TestComplete() Handles moTRUtil.TestComplete
 
         btnTRStartTest.Invoke(New EventHandler(AddressOf TRCompleteTest))
 

@@ -251,8 +251,7 @@ Partial Public Class CTGUI
 			sProgress = "Getting reference to COM object"
 			' Activated by CLSID through the registered COM class and then cast to the interop
 			' type.
-			Dim ctSessionCompClass As Type = Type.GetTypeFromCLSID(New Guid("130C8031-FAD3-4A2A-B590-A8100067BA7E"))
-			oInst1CTSessionComp = CType(System.Activator.CreateInstance(ctSessionCompClass), CTOutProcCOMInst1Lib.CTSessionComp1)
+			oInst1CTSessionComp = New CTOutProcCOMInst1Lib.CTSessionComp1()
 			' The flag tracks the COM object, not the session. It is set as soon as the object
 			' exists, so the Catch releases it only when creation succeeded.
 			bReleaseSession = True
@@ -435,7 +434,7 @@ Partial Public Class CTGUI
 			' releasing it even though the GC should do it anyway
 			'***************************
 
-			Do While Runtime.InteropServices.Marshal.ReleaseComObject(oInst1CTSessionComp) > 0
+			Do While Runtime.InteropServices.Marshal.IsComObject(oInst1CTSessionComp) AndAlso Runtime.InteropServices.Marshal.ReleaseComObject(oInst1CTSessionComp) > 0
 			Loop
 			' Cleared after release so the Catch cannot release the object a second time.
 			bReleaseSession = False
@@ -454,7 +453,7 @@ Partial Public Class CTGUI
 				' Make sure COM object releases by manually
 				' releasing it even though the GC should do it anyway
 				'***************************
-				Do While Runtime.InteropServices.Marshal.ReleaseComObject(oInst1CTSessionComp) > 0
+				Do While Runtime.InteropServices.Marshal.IsComObject(oInst1CTSessionComp) AndAlso Runtime.InteropServices.Marshal.ReleaseComObject(oInst1CTSessionComp) > 0
 				Loop
 			End If
 		End Try

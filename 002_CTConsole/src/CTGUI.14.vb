@@ -305,7 +305,7 @@ Partial Public Class CTGUI
             ' zero frees the out-of-process object now rather than when the garbage collector
             ' runs.
             Do
-            Loop While System.Runtime.InteropServices.Marshal.ReleaseComObject( _
+            Loop While System.Runtime.InteropServices.Marshal.IsComObject(loOutProcCOMInst2) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject( _
                loOutProcCOMInst2) > 0
             ' Cleared once the object is released so the Catch does not release it again if
             ' UpdateThreadStatus throws.
@@ -324,7 +324,7 @@ Partial Public Class CTGUI
             If lblnOkayToDispose Then
                 'Release the COM object
                 Do
-                Loop While System.Runtime.InteropServices.Marshal.ReleaseComObject( _
+                Loop While System.Runtime.InteropServices.Marshal.IsComObject(loOutProcCOMInst2) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject( _
                    loOutProcCOMInst2) > 0
             End If
         End Try

@@ -465,7 +465,7 @@ Partial Public Class CTGUI
                         Dim sTempName As String = lvServerStatProcesses.Items(lvServerStatProcesses.SelectedIndices(0)).SubItems(0).Text
                         ' be extra careful to ensure that we're killing the right process name 
                         ' (process IDs could have been recycled for other app processes)
-                        If oProc.ProcessName.ToUpper & ".EXE" = sTempName.ToUpper Then
+                        If LanviTra.Common.GetProcessesByName(IO.Path.GetFileNameWithoutExtension(sTempName)).Any(Function(p) p.Id = oProc.Id) Then
                             sLocation = "Terminating the identified process"
                             ' The list is not refreshed after Kill, so the terminated row stays
                             ' visible until the drop-downs are changed.
@@ -541,7 +541,7 @@ Partial Public Class CTGUI
                         Dim sTempName As String = lvServerStatCOMProcs.Items(lvServerStatCOMProcs.SelectedIndices(0)).SubItems(0).Text
                         ' be extra careful to ensure that we're killing the right process name 
                         ' (process IDs could have been recycled for other app processes)
-                        If oProc.ProcessName.ToUpper & ".EXE" = sTempName.ToUpper Then
+                        If LanviTra.Common.GetProcessesByName(IO.Path.GetFileNameWithoutExtension(sTempName)).Any(Function(p) p.Id = oProc.Id) Then
                             sLocation = "Terminating the identified process"
                             ' The helper list is only rebuilt by the Refresh List button, so the
                             ' killed process stays listed until then.

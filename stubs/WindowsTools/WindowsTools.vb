@@ -4,12 +4,13 @@ Imports System.Security.Cryptography
 ''' Stand-in for the Windows tools the installers (CTUtils, CTRegCOM) and the console run, chosen by
 ''' the name it is started under: net.exe (localgroup: create, add a member, list), dcomperm.exe
 ''' (-aa / -al AppID set|list), regtlibv12.exe (type library registration) and aspnet_regiis.exe
-''' (-pc / -pz create or delete the RSA key container for real, -pa grant it). Groups, members,
-''' permissions and registrations are kept in WindowsTools.state in the SystemRoot folder, so a
-''' later call reads back what an earlier one was told. Exit code 0 on success, 2 on failure.
+''' (-pc / -pz create or delete the RSA key container for real, -pa grant it), and java.exe (in
+''' JavaHome/bin: the product's Java test client is not here, so the result file it is given says
+''' so). Groups, members, permissions and registrations are kept in WindowsTools.state in the
+''' SystemRoot folder, so a later call reads back what an earlier one was told. Exit code 0 on success, 2 on failure.
 ''' </summary>
 Module WindowsTools
-    Private ReadOnly msState As String = Path.Combine(Environment.GetEnvironmentVariable("SystemRoot"), "WindowsTools.state")
+    Private ReadOnly msState As String = Path.Combine(If(Environment.GetEnvironmentVariable("SystemRoot"), "."), "WindowsTools.state")
 
     Function Main(ByVal sArgs() As String) As Integer
         Dim oState As List(Of String) = If(File.Exists(msState), File.ReadAllLines(msState).ToList, New List(Of String))
@@ -23,6 +24,10 @@ Module WindowsTools
                 Console.WriteLine("Registration of " & sArgs(0) & " successful.")
                 iRet = 0
             Case "aspnet_regiis" : iRet = AspNetRegIIS(sArgs, oState)
+            Case "java"
+                ' The product's Java test client is not here: the result file says what it was asked.
+                File.WriteAllText(sArgs.Last, "The Java test client is not available here; asked for: " & String.Join(" ", sArgs) & vbCrLf)
+                iRet = 0
         End Select
         File.WriteAllLines(msState, oState)
         Return iRet

@@ -93,8 +93,15 @@ Public Class ConsoleTests
         Return oDoc
     End Function
 
-    ''' <summary>Clicks a button, answering the dialogs it opens with the steps given.</summary>
+    ''' <summary>
+    ''' Clicks a button (on its tab), answering the dialogs it opens with the steps given; with sUntil,
+    ''' goes on until a dialog saying that has come (a test run ends with one).
+    ''' </summary>
     Private Function Press(ByVal sButton As String, ByVal ParamArray oSteps() As Action(Of Form)) As List(Of String)
+        Return PressUntil(sButton, Nothing, oSteps)
+    End Function
+
+    Private Function PressUntil(ByVal sButton As String, ByVal sUntil As String, ByVal ParamArray oSteps() As Action(Of Form)) As List(Of String)
         Using oScript As New DialogScript(moForm, oSteps)
             Dim oButton As Button = Find(Of Button)(sButton)
             Dim oTab As Control = oButton
@@ -103,7 +110,11 @@ Public Class ConsoleTests
             End While
             CType(oTab.Parent, TabControl).SelectedTab = CType(oTab, TabPage)
             oButton.PerformClick()
-            Application.DoEvents()
+            Dim dUntil As Date = Date.Now.AddSeconds(60)
+            Do
+                Application.DoEvents()
+                Threading.Thread.Sleep(20)
+            Loop While sUntil IsNot Nothing AndAlso Not oScript.Seen.Any(Function(x) x.Contains(sUntil)) AndAlso Date.Now < dUntil
             Return oScript.Seen
         End Using
     End Function
@@ -187,6 +198,67 @@ Public Class ConsoleTests
         oItems.First(Function(i) i.Name = "ExitToolStripMenuItem").PerformClick()
         Assert.True(moForm.IsDisposed)
     End Sub
+    ''' <summary>Runs a test from the Test Routines tab and waits for its output to end.</summary>
+    Private Function RunTest(ByVal sInstance As String, ByVal sRoutine As String, ByVal sEntryPoint As String, ByVal iThreads As Integer, ByVal iCalls As Integer) As String
+        Find(Of ComboBox)("cbTRInstance").SelectedItem = sInstance
+        Find(Of ComboBox)("cbTRApp").SelectedItem = "App1"
+        Find(Of ComboBox)("cbTRRoutine").SelectedItem = sRoutine
+        Find(Of ComboBox)("cbTREntryPoint").SelectedItem = sEntryPoint
+        Find(Of NumericUpDown)("nmTRNumThreads").Value = iThreads
+        Find(Of NumericUpDown)("nmTRNumCallsPerSession").Value = Math.Max(iCalls, 1)
+        Find(Of CheckBox)("chkTRSingleCall").Checked = (iCalls = 0)
+        Find(Of TextBox)("txtTROutput").Text = String.Empty
+        PressUntil("btnTRStartTest", "Test Complete")
+        Return Find(Of TextBox)("txtTROutput").Text
+    End Function
+
+    <Fact>
+    Public Sub TestRoutinesRunThroughSessionEntryAndTheCOMServers()
+        Dim sOutput As String = RunTest("Inst1", "HELLOWORLD", ".NET", 2, 3)
+        Assert.Equal(6, Text.RegularExpressions.Regex.Matches(sOutput, "to BasicRoutineCall1 returns True").Count)
+        Assert.Contains("Hello", sOutput)
+        Dim sResults As String = Path.Combine(moInstall.Data, "Development", "TestResults")
+        Assert.Contains(Directory.GetFiles(sResults), Function(f) Text.RegularExpressions.Regex.IsMatch(Path.GetFileName(f), "^\d{14}_\d+\.txt$") AndAlso File.ReadAllText(f).Contains("Hello"))
+        Assert.Contains("returns True", RunTest("Inst1", "HELLOWORLD", ".NET", 1, 0))
+        For Each sInstance In {"Inst1", "Inst2"}
+            Assert.Contains("World", RunTest(sInstance, "HELLOWORLD", "Out Of Proc COM", 1, 2))
+        Next
+        Find(Of TextBox)("txtTRJavaHomeDir").Text = Path.Combine(moInstall.Root, "stubs", "WindowsTools", "bin", "Release", "net48", "JavaHome")
+        Dim oBefore As String() = Directory.GetFiles(sResults)
+        Find(Of ComboBox)("cbTREntryPoint").SelectedItem = "Java"
+        Press("btnTRStartTest")
+        Dim sJavaResult As String = Nothing
+        For i As Integer = 1 To 100
+            sJavaResult = Directory.GetFiles(sResults).Except(oBefore).FirstOrDefault
+            If sJavaResult IsNot Nothing AndAlso File.ReadAllText(sJavaResult).Length > 0 Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Contains("com.obvezo.TestRoutineClient", File.ReadAllText(sJavaResult))
+    End Sub
+
+    <Fact>
+    Public Sub ServerStatusListsShutsDownAndTerminatesServers()
+        For Each sStop In {"btnServerStatInitShutdown", "btnServerStatTerminate"}
+            Dim oBefore As List(Of Integer) = moInstall.ServerPids("Inst1")
+            Press("btnServerStatStartServer", DialogScript.Answer("OK"))
+            Dim iPid As Integer
+            For i As Integer = 1 To 100
+                iPid = moInstall.ServerPids("Inst1").Except(oBefore).FirstOrDefault
+                If iPid <> 0 Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+            Find(Of ComboBox)("cbServerStatInstance").SelectedItem = "Inst2"
+            Find(Of ComboBox)("cbServerStatInstance").SelectedItem = "Inst1"
+            Find(Of ComboBox)("cbServerStatApp").SelectedItem = "App1"
+            Dim oRow As ListViewItem = Find(Of ListView)("lvServerStatProcesses").Items.Cast(Of ListViewItem).First(Function(r) r.SubItems(1).Text = CStr(iPid))
+            Assert.Equal("CTRServerInst1.exe", oRow.SubItems(0).Text)
+            Assert.Equal("ac", oRow.SubItems(2).Text)
+            oRow.Selected = True
+            Press(sStop, DialogScript.Answer("Yes"), DialogScript.Answer("OK"))
+            Assert.True(Process.GetProcessById(iPid).WaitForExit(30000), sStop)
+        Next
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         moForm.Dispose()
     End Sub
