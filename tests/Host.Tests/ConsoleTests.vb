@@ -224,16 +224,17 @@ Public Class ConsoleTests
             Assert.Contains("World", RunTest(sInstance, "HELLOWORLD", "Out Of Proc COM", 1, 2))
         Next
         Find(Of TextBox)("txtTRJavaHomeDir").Text = Path.Combine(moInstall.Root, "stubs", "WindowsTools", "bin", "Release", "net48", "JavaHome")
-        Dim oBefore As String() = Directory.GetFiles(sResults)
+        ' Result files are named by the second: the Java run gets a file of its own a second later.
+        Threading.Thread.Sleep(1100)
         Find(Of ComboBox)("cbTREntryPoint").SelectedItem = "Java"
         Press("btnTRStartTest")
-        Dim sJavaResult As String = Nothing
+        Dim bJavaResult As Boolean
         For i As Integer = 1 To 100
-            sJavaResult = Directory.GetFiles(sResults).Except(oBefore).FirstOrDefault
-            If sJavaResult IsNot Nothing AndAlso File.ReadAllText(sJavaResult).Length > 0 Then Exit For
+            bJavaResult = Directory.GetFiles(sResults).Any(Function(f) File.ReadAllText(f).Contains("com.obvezo.TestRoutineClient"))
+            If bJavaResult Then Exit For
             Threading.Thread.Sleep(100)
         Next
-        Assert.Contains("com.obvezo.TestRoutineClient", File.ReadAllText(sJavaResult))
+        Assert.True(bJavaResult)
     End Sub
 
     <Fact>

@@ -73,7 +73,8 @@ Public Class HostInstall
     Public Function ServerPids(ByVal sInstance As String) As List(Of Integer)
         Dim sDir As String = Path.Combine(Data, sInstance, "ServerState", "App1", "ac")
         If Not Directory.Exists(sDir) Then Return New List(Of Integer)
-        Return Directory.GetFiles(sDir).Select(Function(f) CInt(Path.GetFileNameWithoutExtension(f))).ToList
+        ' A server that was killed leaves its marker behind.
+        Return Directory.GetFiles(sDir).Select(Function(f) CInt(Path.GetFileNameWithoutExtension(f))).Where(Function(iPid) Directory.Exists("/proc/" & iPid)).ToList
     End Function
 
     ''' <summary>
