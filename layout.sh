@@ -14,4 +14,4 @@ cp -f "$root"/010_part/src/$out/{HelloWorld,JScriptRuntime}.dll "$root"/013_part
       "$root"/stubs/OfficeAutomation/$out/OfficeAutomation.dll "$root"/005_CTUtils/src/Resources/CyleRia.dll.config "$home/Bin/"
 (cd "$home/Bin" && mono CTUtils.exe -i)
 data=$(sed -n 's#.*<CogDataHome>\(.*\)</CogDataHome>.*#\1#p' "$home/Bin/CTGlobal.config")
-for inst in Inst1 Inst2; do cp -f "$home/Bin/HelloWorld.dll" "$data/$inst/Routines/"; done
+for dir in Inst1/Routines Inst2/Routines Development/Bin; do cp -f "$home/Bin/HelloWorld.dll" "$data/$dir/"; done

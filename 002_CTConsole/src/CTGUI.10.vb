@@ -219,8 +219,6 @@ Partial Public Class CTGUI
         EventsTabSaveChanges = False
 
         Dim sMsg As String = String.Empty
-        ' If validation fails, the function returns False before the file is opened.
-        If SysSetValidateForSave() = False Then Exit Function
         Try
             'Load the supplied config file
             Dim sConfigFile As String = msConfigPath & "ManageEvents.config"

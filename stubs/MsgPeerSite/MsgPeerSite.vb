@@ -12,7 +12,8 @@ Imports LanviTra
 ''' handed out by CTRetrieveRequests2.php until the worker acknowledges it; the file then moves
 ''' to &lt;folder&gt;/delivered/. Responses posted to CTAcceptResponse2.php are joined, decrypted
 ''' and stored as &lt;folder&gt;/responses/&lt;request file name&gt;. Notifications posted to
-''' CTEmailNotifySelf.php are stored in &lt;folder&gt;/notify/.
+''' CTEmailNotifySelf.php are stored in &lt;folder&gt;/notify/, routines synced to CTRoutineSync.php
+''' in &lt;folder&gt;/routines/, and the public key sent to CTVerify.php in &lt;folder&gt;/verify/.
 ''' </summary>
 Module MsgPeerSite
     Private msFolder As String
@@ -21,7 +22,7 @@ Module MsgPeerSite
 
     Sub Main(ByVal sArgs() As String)
         msFolder = Path.GetFullPath(If(sArgs.Length > 0, sArgs(0), "."))
-        For Each sDir In {"requests/new_priv", "requests/new_shared", "requests/new_pub", "delivered", "responses", "notify"}
+        For Each sDir In {"requests/new_priv", "requests/new_shared", "requests/new_pub", "delivered", "responses", "notify", "routines", "verify"}
             Directory.CreateDirectory(Path.Combine(msFolder, sDir))
         Next
         Dim oListener As New HttpListener
@@ -44,6 +45,11 @@ Module MsgPeerSite
                 Case "ctemailnotifyself.php"
                     File.WriteAllText(Path.Combine(msFolder, "notify", Date.UtcNow.ToString("yyyyMMddHHmmssfff") & ".xml"), sBody)
                     sAnswer = "true"
+                Case "ctroutinesync.php" : sAnswer = SyncRoutines(sBody)
+                Case "ctverify.php"
+                    ' The machine's public key, as the console sends it, is kept; the account is taken as verified.
+                    File.WriteAllText(Path.Combine(msFolder, "verify", "publickey.pem"), sBody)
+                    sAnswer = If(sBody.StartsWith("-----BEGIN PUBLIC KEY-----"), "true", "false")
                 Case Else
                     oContext.Response.StatusCode = 404
                     sAnswer = "no such page"
@@ -155,5 +161,25 @@ Module MsgPeerSite
             File.WriteAllText(Path.Combine(msFolder, "responses", If(sOriginal Is Nothing, sReqID & ".xml", Path.GetFileName(sOriginal))), sPlain)
         End If
         Return "<AcRespRet><Ret>true</Ret><Errs /></AcRespRet>"
+    End Function
+    ''' <summary>
+    ''' Keeps the published routines the console syncs: the chunks of each privacy level are joined
+    ''' into routines/&lt;level&gt;.xml once all have come.
+    ''' </summary>
+    Private Function SyncRoutines(ByVal sBody As String) As String
+        Dim oRout As New XmlDocument
+        oRout.LoadXml(sBody)
+        Dim sLevel As String = oRout.SelectSingleNode("//Rout/PLvl").InnerText
+        Dim iTotal As Integer = CInt(Val(oRout.SelectSingleNode("//Rout/TotalChunks").InnerText))
+        SyncLock moChunks
+            If Not moChunks.ContainsKey("routines/" & sLevel) Then moChunks("routines/" & sLevel) = New SortedDictionary(Of Integer, String)
+            Dim oParts = moChunks("routines/" & sLevel)
+            oParts(CInt(Val(oRout.SelectSingleNode("//Rout/ChunkNum").InnerText))) = oRout.SelectSingleNode("//Rout/Contents").InnerText
+            If oParts.Count >= Math.Max(iTotal, 1) Then
+                File.WriteAllText(Path.Combine(msFolder, "routines", sLevel & ".xml"), String.Concat(oParts.Values))
+                moChunks.Remove("routines/" & sLevel)
+            End If
+        End SyncLock
+        Return "<AcRoutRet><Ret>true</Ret><Errs /></AcRoutRet>"
     End Function
 End Module

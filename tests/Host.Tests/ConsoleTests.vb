@@ -260,6 +260,72 @@ Public Class ConsoleTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub RoutinesAreRegisteredLinkedToEventsAndDeleted()
+        Dim oRoutines As ListView = Find(Of ListView)("lvMRExistingRoutines")
+        Dim oNames = oRoutines.Items.Cast(Of ListViewItem).Select(Function(r) r.Text).ToList
+        Assert.Equal(oNames.OrderBy(Function(n) n, StringComparer.Ordinal), oNames)
+        Assert.Contains("HELLOWORLD", oNames)
+        Dim cbFile = Find(Of ComboBox)("cbMRFileName"), cbClass = Find(Of ComboBox)("cbMRClassName"), cbInterface = Find(Of ComboBox)("cbMRInterface")
+        cbFile.SelectedItem = "TickerOnNewReq.dll"
+        If cbClass.Items.Count > 0 Then cbClass.SelectedIndex = 0
+        Assert.Empty(cbInterface.Items)
+        cbFile.SelectedItem = "HelloWorld.dll"
+        cbClass.SelectedItem = cbClass.Items.Cast(Of String).Single(Function(c) c.ToUpper = "HELLOWORLD")
+        cbInterface.SelectedItem = "IBasicRoutineRun1"
+        Find(Of TextBox)("txtMRNewRoutineName").Text = "HELLO2"
+        Press("btnMRSaveRoutine", DialogScript.Answer("OK"))
+        Assert.Equal("HelloWorld.dll", Config("ManageRoutines").SelectSingleNode("//Routines/HELLO2/File").InnerText)
+        Find(Of ComboBox)("cbEventsInstance").SelectedItem = "Inst2"
+        Find(Of ComboBox)("cbEventsInstance").SelectedItem = "Inst1"
+        Find(Of ComboBox)("cbEventsApp").SelectedItem = "App1"
+        Dim cbBefore = Find(Of ComboBox)("cbEventsBeforeInvoke")
+        Assert.DoesNotContain("HELLO2", Find(Of ComboBox)("cbEventsOnServerStart").Items.Cast(Of String))
+        cbBefore.SelectedItem = cbBefore.Items.Cast(Of String).Single(Function(c) c = "HELLO2")
+        Press("btnEventsSave", DialogScript.Answer("OK"), DialogScript.Answer("OK"))
+        Assert.Equal("HELLO2", Config("ManageEvents").SelectSingleNode("//Instances/Inst1/App1/BeforeClientInvoke").InnerText)
+        oRoutines.Items.Cast(Of ListViewItem).Single(Function(r) r.Text = "HELLO2").Selected = True
+        Press("btnMRDeleteRoutine", DialogScript.Answer("Yes"), DialogScript.Answer("OK"))
+        Assert.Null(Config("ManageRoutines").SelectSingleNode("//Routines/HELLO2"))
+        Assert.Equal("", Config("ManageEvents").SelectSingleNode("//Instances/Inst1/App1/BeforeClientInvoke").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub SourcesAreMadeFromTemplatesSavedCompiledAndDeleted()
+        Dim sSource As String = Path.Combine(moInstall.Data, "Development", "Source", "MyRoutine.txt")
+        Press("btnARNewSourceFile", Sub(oDialog)
+                                        CType(oDialog.Controls.Find("cbTemplate", True)(0), ComboBox).SelectedItem = "BasicRoutineRun1.txt"
+                                        DialogScript.Fill("Save", "txtSource", "MyRoutine", "txtBinary", "MyRoutine")(oDialog)
+                                    End Sub, DialogScript.Answer("Yes"))
+        Assert.Contains("public class MyRoutine implements IBasicRoutineRun1", File.ReadAllText(sSource))
+        Assert.NotNull(Config("AuthorRoutines").SelectSingleNode("//SourceEntries/MyRoutine.txt"))
+        Find(Of ComboBox)("cbARSourceFile").SelectedItem = "MyRoutine.txt"
+        Find(Of TextBox)("txtARSourceText").Text &= "// edited" & vbCrLf
+        Press("btnARSave", DialogScript.Answer("Yes"), DialogScript.Answer("OK"))
+        Assert.Contains("// edited", File.ReadAllText(sSource))
+        Dim oSeen = Press("btnARSaveAndCompile", DialogScript.Answer("Yes"))
+        Assert.Contains(oSeen, Function(x) x.Contains("JScript .NET compiler is not available"))
+        Press("btnARDeleteSourceFile", DialogScript.Answer("Yes"), DialogScript.Answer("OK"))
+        Assert.False(File.Exists(sSource))
+        Assert.Null(Config("AuthorRoutines").SelectSingleNode("//SourceEntries/MyRoutine.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub RoutinesArePublishedAndSyncedWithThePeer()
+        Press("btnPubRtPublishNew", Sub(oDialog)
+                                        CType(oDialog.Controls.Find("cbAddRtPubRoutine", True)(0), ComboBox).SelectedItem = "SEARCHFILECONTENTS"
+                                        DialogScript.Click(oDialog, "Save")
+                                    End Sub, DialogScript.Answer("Yes"))
+        Dim oPublished As XmlNode = Config("PublishRoutines").SelectSingleNode("//Routines/SEARCHFILECONTENTS")
+        Assert.Equal("1", oPublished("Status").InnerText)
+        Assert.Equal("priv", oPublished("Privacy").InnerText)
+        Assert.Contains("SEARCHFILECONTENTS", Find(Of ListView)("lvPubRtPublishedRoutines").Items.Cast(Of ListViewItem).Select(Function(r) r.Text))
+        Press("btnPubRtSync", DialogScript.Answer("Yes"), DialogScript.Answer("OK"))
+        Dim sSynced As String = File.ReadAllText(Path.Combine(moInstall.PeerFolder, "routines", "priv.xml"))
+        Assert.Contains("HELLOWORLD", sSynced)
+        Assert.Contains("SEARCHFILECONTENTS", sSynced)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         moForm.Dispose()
     End Sub
