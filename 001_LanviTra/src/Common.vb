@@ -523,23 +523,14 @@ Public Class Common
     End Function
 
     ''' <summary>
-    ''' Restarts the message worker's Windows service (Constants.MSGPEERSERVICENAME).
+    ''' Restarts the message worker's Windows service (Constants.MSGPEERSERVICENAME) through the
+    ''' service manager's net stop / net start; a service that was not running is just started.
     ''' </summary>
     Public Shared Function RestartHWService(ByRef sErrors As String) As Boolean
-        Try
-            Using oService As New ServiceProcess.ServiceController(Constants.MSGPEERSERVICENAME)
-                If oService.Status <> ServiceProcess.ServiceControllerStatus.Stopped Then
-                    oService.Stop()
-                    oService.WaitForStatus(ServiceProcess.ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(30))
-                End If
-                oService.Start()
-                oService.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
-            End Using
-            Return True
-        Catch ex As Exception
-            sErrors = "Error restarting " & Constants.MSGPEERSERVICENAME & "; " & ex.Message
-            Return False
-        End Try
+        Dim sNet As String = GetNetEXEPath(sErrors)
+        If sNet.Length = 0 Then Return False
+        RunTool(sNet, "stop """ & Constants.MSGPEERSERVICENAME & """", String.Empty, String.Empty)
+        Return RunTool(sNet, "start """ & Constants.MSGPEERSERVICENAME & """", String.Empty, sErrors)
     End Function
 
     ''' <summary>

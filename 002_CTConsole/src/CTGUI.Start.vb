@@ -1749,4 +1749,45 @@ Partial Public Class CTGUI
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Sends the HomeWeb signup form: every field but Address 2 and Comments is required and the
+    ''' e-mail address and password are typed twice alike. The fields go as &lt;Signup&gt; XML, through
+    ''' the proxy of the Manage HomeWeb tab when it is ticked, to the page HomeWebSignup in
+    ''' CTGlobal.config; the answer is shown.
+    ''' </summary>
+    Private Sub btnReqHWSubmit_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnReqHWSubmit.Click
+        Dim oRequired As Control() = {txtReqHWFName, txtReqHWLName, txtReqHWAddr1, txtReqHWCity, txtReqHWState, txtReqHWPostal, txtReqHWPhone, txtReqHWEmail, txtReqHWPassword, cbReqHWSecQuest, txtReqHWSecAnswer}
+        For Each oField In oRequired
+            If oField.Text.Trim.Length = 0 Then
+                MessageBox.Show("Please fill in " & oField.Name.Substring(oField.Name.IndexOf("ReqHW") + 5))
+                Return
+            End If
+        Next
+        If txtReqHWEmail.Text.Trim <> txtReqHWEmail2.Text.Trim Then
+            MessageBox.Show("The e-mail addresses do not match")
+            Return
+        End If
+        If txtReqHWPassword.Text <> txtReqHWPassword2.Text Then
+            MessageBox.Show("The passwords do not match")
+            Return
+        End If
+        Dim sErr As String = String.Empty, sResponse As String = String.Empty, bNetworkFailure As Boolean
+        Dim oXmlDoc As New Xml.XmlDocument
+        oXmlDoc.AppendChild(oXmlDoc.CreateElement("Signup"))
+        For Each oField In oRequired.Concat({txtReqHWAddr2, txtReqHWComments})
+            oXmlDoc.DocumentElement.AppendChild(oXmlDoc.CreateElement(oField.Name.Substring(oField.Name.IndexOf("ReqHW") + 5))).InnerText = oField.Text.Trim
+        Next
+        Dim sURL As String = Common.GetGlobalConfigSetting(Constants.XMLHWSIGNUPURLTAG, sErr)
+        Dim wpProxy As Net.WebProxy = Nothing
+        If sURL.Length > 0 AndAlso chkMngHWUseProxy.Checked Then
+            Common.GetNetworkProxy(txtMngHWProxyServer.Text.Trim, CInt(Val(txtMngHWProxyPort.Text)), chkMngHWProxySSL.Checked, chkMngHWProxyDefaultCreds.Checked, _
+                txtMngHWProxyUser.Text.Trim, txtMngHWProxyPwd.Text.Trim, chkMngHWProxyBypassLocal.Checked, txtMngHWProxyBypass1.Text.Trim, txtMngHWProxyBypass2.Text.Trim, wpProxy, sErr)
+        End If
+        If sURL.Length > 0 AndAlso Common.DoPost(sURL, String.Empty, String.Empty, 30000, oXmlDoc.OuterXml, chkMngHWUseProxy.Checked, wpProxy, sResponse, bNetworkFailure, sErr) Then
+            MessageBox.Show("Signup sent: " & sResponse)
+        Else
+            MessageBox.Show("Unable to send the signup: " & sErr)
+        End If
+    End Sub
+
 End Class

@@ -13,7 +13,8 @@ Imports LanviTra
 ''' to &lt;folder&gt;/delivered/. Responses posted to CTAcceptResponse2.php are joined, decrypted
 ''' and stored as &lt;folder&gt;/responses/&lt;request file name&gt;. Notifications posted to
 ''' CTEmailNotifySelf.php are stored in &lt;folder&gt;/notify/, routines synced to CTRoutineSync.php
-''' in &lt;folder&gt;/routines/, and the public key sent to CTVerify.php in &lt;folder&gt;/verify/.
+''' in &lt;folder&gt;/routines/, the public key sent to CTVerify.php in &lt;folder&gt;/verify/ and the
+''' signups posted to CTSignup.php in &lt;folder&gt;/signup/.
 ''' </summary>
 Module MsgPeerSite
     Private msFolder As String
@@ -22,7 +23,7 @@ Module MsgPeerSite
 
     Sub Main(ByVal sArgs() As String)
         msFolder = Path.GetFullPath(If(sArgs.Length > 0, sArgs(0), "."))
-        For Each sDir In {"requests/new_priv", "requests/new_shared", "requests/new_pub", "delivered", "responses", "notify", "routines", "verify"}
+        For Each sDir In {"requests/new_priv", "requests/new_shared", "requests/new_pub", "delivered", "responses", "notify", "routines", "verify", "signup"}
             Directory.CreateDirectory(Path.Combine(msFolder, sDir))
         Next
         Dim oListener As New HttpListener
@@ -46,6 +47,9 @@ Module MsgPeerSite
                     File.WriteAllText(Path.Combine(msFolder, "notify", Date.UtcNow.ToString("yyyyMMddHHmmssfff") & ".xml"), sBody)
                     sAnswer = "true"
                 Case "ctroutinesync.php" : sAnswer = SyncRoutines(sBody)
+                Case "ctsignup.php"
+                    File.WriteAllText(Path.Combine(msFolder, "signup", Date.UtcNow.ToString("yyyyMMddHHmmssfff") & ".xml"), sBody)
+                    sAnswer = "Thank you, your request has been received"
                 Case "ctverify.php"
                     ' The machine's public key, as the console sends it, is kept; the account is taken as verified.
                     File.WriteAllText(Path.Combine(msFolder, "verify", "publickey.pem"), sBody)

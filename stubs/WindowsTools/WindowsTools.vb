@@ -2,12 +2,14 @@ Imports System.Security.Cryptography
 
 ''' <summary>
 ''' Stand-in for the Windows tools the installers (CTUtils, CTRegCOM) and the console run, chosen by
-''' the name it is started under: net.exe (localgroup: create, add a member, list), dcomperm.exe
+''' the name it is started under: net.exe (localgroup: create, add a member, list; user /ADD; stop and
+''' start a service), dcomperm.exe
 ''' (-aa / -al AppID set|list), regtlibv12.exe (type library registration) and aspnet_regiis.exe
 ''' (-pc / -pz create or delete the RSA key container for real, -pa grant it), and java.exe (in
 ''' JavaHome/bin: the product's Java test client is not here, so the result file it is given says
 ''' so). Groups, members, permissions and registrations are kept in WindowsTools.state in the
-''' SystemRoot folder, so a later call reads back what an earlier one was told. Exit code 0 on success, 2 on failure.
+''' SystemRoot folder, so a later call reads back what an earlier one was told. Exit code 0 on
+''' success, 2 on failure.
 ''' </summary>
 Module WindowsTools
     Private ReadOnly msState As String = Path.Combine(If(Environment.GetEnvironmentVariable("SystemRoot"), "."), "WindowsTools.state")
@@ -44,6 +46,12 @@ Module WindowsTools
 
     ''' <summary>net localgroup "g" [/ADD [/COMMENT:"c"]] | "g" "account" /ADD | "g" (list members); net user "u" "p" /ADD</summary>
     Private Function Net(ByVal sArgs() As String, ByVal oState As List(Of String)) As Integer
+        If sArgs.Length = 2 AndAlso (sArgs(0).ToLower = "stop" Or sArgs(0).ToLower = "start") Then
+            oState.RemoveAll(Function(l) l.StartsWith("service" & vbTab & sArgs(1) & vbTab))
+            Record(oState, "service", sArgs(1), If(sArgs(0).ToLower = "start", "started", "stopped"))
+            Console.WriteLine("The " & sArgs(1) & " service was " & If(sArgs(0).ToLower = "start", "started", "stopped") & " successfully.")
+            Return 0
+        End If
         If sArgs.Length = 4 AndAlso sArgs(0).ToLower = "user" AndAlso sArgs(3).ToUpper = "/ADD" Then
             Record(oState, "user", sArgs(1), "created")
             Console.WriteLine("The command completed successfully.")

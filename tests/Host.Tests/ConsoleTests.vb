@@ -326,6 +326,92 @@ Public Class ConsoleTests
         Assert.Contains("SEARCHFILECONTENTS", sSynced)
     End Sub
 
+    <Fact>
+    Public Sub HomeWebSettingsAreSavedEncryptedVerifiedAndTheServiceRestarted()
+        For Each sField In {"OrgCode|org9", "MachineCode|machine9", "UName|webuser", "Pwd|webpwd", "PIN|1357"}
+            Find(Of TextBox)("txtMngHW" & sField.Split("|"c)(0)).Text = sField.Split("|"c)(1)
+        Next
+        Find(Of TextBox)("txtMngHWPIN2").Text = "0000"
+        Dim oRefused = Press("btnMngHWSave", DialogScript.Answer("OK"), DialogScript.Answer("OK"))
+        Assert.DoesNotContain(oRefused, Function(x) x.Contains("restarted"))
+        Find(Of TextBox)("txtMngHWPIN2").Text = "1357"
+        Dim oSeen = Press("btnMngHWSave", DialogScript.Answer("OK"), DialogScript.Answer("Yes"), DialogScript.Answer("OK"))
+        Assert.Contains(oSeen, Function(x) x.Contains("Restart complete"))
+        Assert.Contains("service" & vbTab & LanviTra.Constants.MSGPEERSERVICENAME & vbTab & "started", File.ReadAllLines(Path.Combine(Environment.GetEnvironmentVariable("SystemRoot"), "WindowsTools.state")))
+        Dim sFile As String = File.ReadAllText(Path.Combine(moInstall.Data, "Config", "MsgPeerSecureSettings.config"))
+        Assert.DoesNotContain("webuser", sFile)
+        Using oReloaded As New CTGUI
+            oReloaded.Show()
+            Application.DoEvents()
+            Assert.Equal("machine9", oReloaded.Controls.Find("txtMngHWMachineCode", True)(0).Text)
+        End Using
+        Dim oVerified = Press("btnMngHWVerify")
+        Assert.Contains(oVerified, Function(x) x.Contains("successfully verified"))
+        Assert.StartsWith("-----BEGIN PUBLIC KEY-----", File.ReadAllText(Path.Combine(moInstall.PeerFolder, "verify", "publickey.pem")))
+        ' Leave the worker's settings as the fixture made them.
+        Dim sErr As String = String.Empty
+        LanviTra.FileCryptUtil.SetEncryptedMsgPeerSettings(Path.Combine(moInstall.Data, "Config", "MsgPeerSecureSettings.config"), _
+            New LanviTra.Common.MsgPeerSecureSettingsStruct With {.OrgCode = "org1", .MachineCode = "machine1", .UserName = "user", .Password = "pwd", .PIN = HostInstall.PIN}, sErr)
+    End Sub
+
+    <Fact>
+    Public Sub SignupIsValidatedAndPostedAndLinksOpenInTheBrowser()
+        Dim oFields As New Dictionary(Of String, String) From {{"FName", "Ann"}, {"LName", "Lee"}, {"Addr1", "1 Main St"}, {"City", "Springfield"}, {"State", "IL"},
+            {"Postal", "62701"}, {"Phone", "555-0100"}, {"Email", "ann@example.com"}, {"Email2", "ann@example.com"}, {"Password", "pw1"}, {"Password2", "pw1"}, {"SecQuest", "Pet?"}, {"SecAnswer", "Rex"}}
+        For Each oField In oFields
+            moForm.Controls.Find(If(oField.Key = "SecQuest", "cb", "txt") & "ReqHW" & oField.Key, True)(0).Text = If(oField.Key = "City", "", oField.Value)
+        Next
+        Assert.Contains(Press("btnReqHWSubmit"), Function(x) x.Contains("Please fill in City"))
+        Find(Of TextBox)("txtReqHWCity").Text = "Springfield"
+        Assert.Contains(Press("btnReqHWSubmit"), Function(x) x.Contains("Signup sent: Thank you"))
+        Assert.Contains("<City>Springfield</City>", File.ReadAllText(Directory.GetFiles(Path.Combine(moInstall.PeerFolder, "signup")).Single))
+        Dim oLink As LinkLabel = Find(Of LinkLabel)("lblReqHWOverview")
+        GetType(LinkLabel).GetMethod("OnLinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(oLink, {New LinkLabelLinkClickedEventArgs(Nothing)})
+        Dim sBrowsed As String = Path.Combine(Environment.GetEnvironmentVariable("SystemRoot"), "browsed.log")
+        Assert.True(HostInstall.WaitForFile(sBrowsed))
+        Assert.Contains("/index.php", File.ReadAllText(sBrowsed))
+    End Sub
+
+    ''' <summary>Fills a dialog's text boxes, ticks its check boxes and clicks the named button; the dialog closes once no message box is left.</summary>
+    Private Shared Function Operate(ByVal sButton As String, ByVal ParamArray sNamesAndTexts() As String) As Action(Of Form)
+        Return Sub(oDialog)
+                   For i As Integer = 0 To sNamesAndTexts.Length - 1 Step 2
+                       Dim oControl As Control = oDialog.Controls.Find(sNamesAndTexts(i), True)(0)
+                       If TypeOf oControl Is CheckBox Then CType(oControl, CheckBox).Checked = True Else oControl.Text = sNamesAndTexts(i + 1)
+                   Next
+                   Dim oButton As Button = CType(oDialog.Controls.Find(sButton, True)(0), Button)
+                   oDialog.BeginInvoke(New Action(AddressOf oButton.PerformClick))
+                   DialogScript.Later.Enqueue(Sub() oDialog.Close())
+               End Sub
+    End Function
+
+    Private Function Menu(ByVal sItem As String, ByVal ParamArray oSteps() As Action(Of Form)) As List(Of String)
+        Using oScript As New DialogScript(moForm, oSteps)
+            moForm.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).SelectMany(Function(m) m.DropDownItems.OfType(Of ToolStripMenuItem)).First(Function(i) i.Name = sItem).PerformClick()
+            Application.DoEvents()
+            Return oScript.Seen
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub AdministrationDialogsWorkThroughTheWindowsTools()
+        Dim sErr As String = String.Empty
+        Menu("SetRunAsToolStripMenuItem", Operate("btnSetUser", "txtUser", "svcuser", "txtPassword", "pw", "txtPassword2", "pw"), DialogScript.Answer("Yes"))
+        Assert.EndsWith("\svcuser", LanviTra.Common.GetRunAsUser(1, sErr))
+        Assert.EndsWith("\svcuser", LanviTra.Common.GetRunAsUser(2, sErr))
+        Menu("AddUserToGroupsToolStripMenuItem", Operate("btnAddUser", "txtUser", "alice", "txtDomain", "HOST", "chkActors", ""))
+        Dim oMembers As ArrayList = Nothing
+        Assert.True(LanviTra.Common.GetLocalGroupMembers("CTSIPC_Actors", oMembers, sErr), sErr)
+        Assert.Contains("HOST\alice", oMembers.Cast(Of String))
+        Menu("AddKeyContPermissionsToolStripMenuItem", Operate("btnAddPermissions", "txtUser", "bob"))
+        Assert.Contains(File.ReadAllLines(Path.Combine(Environment.GetEnvironmentVariable("SystemRoot"), "WindowsTools.state")), Function(l) l.StartsWith("keyaccess" & vbTab & "CTSIPCKeyContainer1" & vbTab) AndAlso l.EndsWith("bob"))
+        Dim sEnviron As String = Path.Combine(moInstall.Home, "Bin", "environ.bin")
+        Dim oBefore As Byte() = File.ReadAllBytes(sEnviron)
+        Dim oSeen = Menu("EnterUnlockCodeToolStripMenuItem", Operate("btnValidate", "txtCode", "WRONG-CODE"), DialogScript.Answer("OK"))
+        Assert.DoesNotContain(oSeen, Function(x) x.Contains("Unlock code accepted"))
+        Assert.Equal(oBefore, File.ReadAllBytes(sEnviron))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         moForm.Dispose()
     End Sub

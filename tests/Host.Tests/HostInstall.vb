@@ -52,6 +52,9 @@ Public Class HostInstall
         Environment.SetEnvironmentVariable("SystemRoot", Path.Combine(Root, "stubs", "WindowsTools", "bin", "Release", "net48", "SystemRoot"))
         Dim iPeerPort As Integer = WebSvcTests.FreePort()
         moPeer = StartMono(Path.Combine(sRoot, "stubs", "MsgPeerSite", "bin", "Release", "net48", "MsgPeerSite.exe"), PeerFolder, CStr(iPeerPort))
+        Dim sGlobal As String = Path.Combine(Home, "Bin", "CTGlobal.config")
+        File.WriteAllText(sGlobal, File.ReadAllText(sGlobal).Replace("127.0.0.1:8090", "127.0.0.1:" & iPeerPort))
+        Environment.SetEnvironmentVariable("PATH", Path.Combine(Root, "stubs", "Browser") & ":" & Environment.GetEnvironmentVariable("PATH"))
         EditConfig("MsgPeerSettings", Sub(oDoc)
                                           oDoc.SelectSingleNode("//BaseURL").InnerText = "http://127.0.0.1:" & iPeerPort
                                           oDoc.SelectSingleNode("//UploadChunkSize").InnerText = "100"
