@@ -163,34 +163,43 @@ Public Class Common
     End Function
 
     ''' <summary>
-    ''' Reads &lt;Config&gt;\MsgPeerSettings.config; a missing element leaves its field empty.
+    ''' Loads &lt;Config&gt;\sFileName; Nothing, with the reason in sErrors, when it cannot be read.
     ''' </summary>
-    Public Shared Function GetMsgPeerConfigSettings(ByRef oSettings As MsgPeerSettingsStruct, ByRef sErrors As String) As Boolean
+    Private Shared Function LoadConfigFile(ByVal sFileName As String, ByRef sErrors As String) As XmlDocument
         Dim sPath As String = GetConfigFilePath(sErrors)
-        If sPath.Length = 0 Then Return False
-        sPath &= Path.DirectorySeparatorChar & Constants.MSGPEERSETTINGSCONFIG
+        If sPath.Length = 0 Then Return Nothing
+        sPath &= Path.DirectorySeparatorChar & sFileName
         Try
             Dim oXmlDoc As New XmlDocument
             oXmlDoc.XmlResolver = Nothing
             oXmlDoc.Load(sPath)
-            Dim GetTag = Function(sTag As String) As String
-                             Dim oNodes As XmlNodeList = oXmlDoc.GetElementsByTagName(sTag)
-                             Return If(oNodes.Count = 0, String.Empty, oNodes(0).InnerText.Trim)
-                         End Function
-            oSettings = New MsgPeerSettingsStruct
-            oSettings.BaseURL = GetTag(Constants.MSGPEERBASEURLTAG)
-            oSettings.ReqPullTimeout = GetTag(Constants.REQPULLTIMEOUTTAG)
-            oSettings.RespPushTimeout = GetTag(Constants.RESPPUSHTIMEOUTTAG)
-            oSettings.UploadChunkSize = GetTag(Constants.UPLOADCHUNKSIZETAG)
-            oSettings.LocalFileRetentionDays = GetTag(Constants.LOCALRETENTIONTAG)
-            oSettings.PeerClockDiffAllowanceSecs = GetTag(Constants.PEERCLOCKDIFFALLOWSECSTAG)
-            oSettings.VerifyPage = GetTag(Constants.VERIFYPAGETAG)
-            oSettings.RoutineSyncPage = GetTag(Constants.ROUTINESYNCPAGETAG)
-            Return True
+            Return oXmlDoc
         Catch ex As Exception
             sErrors = "Error reading " & sPath & "; " & ex.Message
-            Return False
+            Return Nothing
         End Try
+    End Function
+
+    ''' <summary>
+    ''' Reads &lt;Config&gt;\MsgPeerSettings.config; a missing element leaves its field empty.
+    ''' </summary>
+    Public Shared Function GetMsgPeerConfigSettings(ByRef oSettings As MsgPeerSettingsStruct, ByRef sErrors As String) As Boolean
+        Dim oXmlDoc As XmlDocument = LoadConfigFile(Constants.MSGPEERSETTINGSCONFIG, sErrors)
+        If oXmlDoc Is Nothing Then Return False
+        Dim GetTag = Function(sTag As String) As String
+                         Dim oNodes As XmlNodeList = oXmlDoc.GetElementsByTagName(sTag)
+                         Return If(oNodes.Count = 0, String.Empty, oNodes(0).InnerText.Trim)
+                     End Function
+        oSettings = New MsgPeerSettingsStruct
+        oSettings.BaseURL = GetTag(Constants.MSGPEERBASEURLTAG)
+        oSettings.ReqPullTimeout = GetTag(Constants.REQPULLTIMEOUTTAG)
+        oSettings.RespPushTimeout = GetTag(Constants.RESPPUSHTIMEOUTTAG)
+        oSettings.UploadChunkSize = GetTag(Constants.UPLOADCHUNKSIZETAG)
+        oSettings.LocalFileRetentionDays = GetTag(Constants.LOCALRETENTIONTAG)
+        oSettings.PeerClockDiffAllowanceSecs = GetTag(Constants.PEERCLOCKDIFFALLOWSECSTAG)
+        oSettings.VerifyPage = GetTag(Constants.VERIFYPAGETAG)
+        oSettings.RoutineSyncPage = GetTag(Constants.ROUTINESYNCPAGETAG)
+        Return True
     End Function
 
     ''' <summary>
@@ -205,32 +214,23 @@ Public Class Common
     ''' (//Routines/&lt;name&gt;/{Descr, Status, Privacy, BFile, EFile, InArgs/InArg, OutArgs/OutArg}).
     ''' </summary>
     Public Shared Function GetPublishedRoutineDetails(ByVal sName As String, ByRef oRoutine As PublishedRoutineStruct, ByRef sErrors As String) As Boolean
-        Dim sPath As String = GetConfigFilePath(sErrors)
-        If sPath.Length = 0 Then Return False
-        sPath &= Path.DirectorySeparatorChar & "PublishRoutines.config"
-        Try
-            Dim oXmlDoc As New XmlDocument
-            oXmlDoc.XmlResolver = Nothing
-            oXmlDoc.Load(sPath)
-            Dim oNode As XmlNode = oXmlDoc.SelectSingleNode("//Routines/" & sName)
-            If oNode Is Nothing Then
-                sErrors = "Routine " & sName & " is not published"
-                Return False
-            End If
-            oRoutine = New PublishedRoutineStruct
-            oRoutine.Name = oNode.Name
-            oRoutine.Description = If(oNode("Descr") Is Nothing, String.Empty, oNode("Descr").InnerText)
-            oRoutine.Status = If(oNode("Status") Is Nothing, String.Empty, oNode("Status").InnerText.Trim)
-            oRoutine.Privacy = If(oNode("Privacy") Is Nothing, String.Empty, oNode("Privacy").InnerText.Trim)
-            oRoutine.RendersFile = oNode("BFile") IsNot Nothing AndAlso StringIsBooleanTrue(oNode("BFile").InnerText)
-            oRoutine.EmailsFile = oNode("EFile") IsNot Nothing AndAlso StringIsBooleanTrue(oNode("EFile").InnerText)
-            oRoutine.InArgs = GetPublishedArgs(oNode.SelectNodes("InArgs/InArg"))
-            oRoutine.OutArgs = GetPublishedArgs(oNode.SelectNodes("OutArgs/OutArg"))
-            Return True
-        Catch ex As Exception
-            sErrors = "Error reading " & sPath & "; " & ex.Message
+        Dim oXmlDoc As XmlDocument = LoadConfigFile("PublishRoutines.config", sErrors)
+        If oXmlDoc Is Nothing Then Return False
+        Dim oNode As XmlNode = oXmlDoc.SelectSingleNode("//Routines/" & sName)
+        If oNode Is Nothing Then
+            sErrors = "Routine " & sName & " is not published"
             Return False
-        End Try
+        End If
+        oRoutine = New PublishedRoutineStruct
+        oRoutine.Name = oNode.Name
+        oRoutine.Description = If(oNode("Descr") Is Nothing, String.Empty, oNode("Descr").InnerText)
+        oRoutine.Status = If(oNode("Status") Is Nothing, String.Empty, oNode("Status").InnerText.Trim)
+        oRoutine.Privacy = If(oNode("Privacy") Is Nothing, String.Empty, oNode("Privacy").InnerText.Trim)
+        oRoutine.RendersFile = oNode("BFile") IsNot Nothing AndAlso StringIsBooleanTrue(oNode("BFile").InnerText)
+        oRoutine.EmailsFile = oNode("EFile") IsNot Nothing AndAlso StringIsBooleanTrue(oNode("EFile").InnerText)
+        oRoutine.InArgs = GetPublishedArgs(oNode.SelectNodes("InArgs/InArg"))
+        oRoutine.OutArgs = GetPublishedArgs(oNode.SelectNodes("OutArgs/OutArg"))
+        Return True
     End Function
 
     Private Shared Function GetPublishedArgs(ByVal oNodes As XmlNodeList) As List(Of PublishedArgStruct)
@@ -389,26 +389,17 @@ Public Class Common
     ''' Every instance/app of SystemSettings.config (Instances/&lt;inst&gt;/&lt;app&gt;).
     ''' </summary>
     Public Shared Function GetSysSettingList(ByRef oList As List(Of SysSettingsStruct), ByRef sErrors As String) As Boolean
-        Dim sPath As String = GetConfigFilePath(sErrors)
-        If sPath.Length = 0 Then Return False
-        sPath &= Path.DirectorySeparatorChar & "SystemSettings.config"
-        Try
-            Dim oXmlDoc As New XmlDocument
-            oXmlDoc.XmlResolver = Nothing
-            oXmlDoc.Load(sPath)
-            oList = New List(Of SysSettingsStruct)
-            For Each oApp As XmlNode In oXmlDoc.SelectNodes("//Instances/*/*")
-                Dim oSetting As New SysSettingsStruct
-                oSetting.Instance = oApp.ParentNode.Name
-                oSetting.App = oApp.Name
-                oSetting.ServerDesktopInteract = oApp("ServerDesktopInteract") IsNot Nothing AndAlso StringIsBooleanTrue(oApp("ServerDesktopInteract").InnerText)
-                oList.Add(oSetting)
-            Next
-            Return True
-        Catch ex As Exception
-            sErrors = "Error reading " & sPath & "; " & ex.Message
-            Return False
-        End Try
+        Dim oXmlDoc As XmlDocument = LoadConfigFile("SystemSettings.config", sErrors)
+        If oXmlDoc Is Nothing Then Return False
+        oList = New List(Of SysSettingsStruct)
+        For Each oApp As XmlNode In oXmlDoc.SelectNodes("//Instances/*/*")
+            Dim oSetting As New SysSettingsStruct
+            oSetting.Instance = oApp.ParentNode.Name
+            oSetting.App = oApp.Name
+            oSetting.ServerDesktopInteract = oApp("ServerDesktopInteract") IsNot Nothing AndAlso StringIsBooleanTrue(oApp("ServerDesktopInteract").InnerText)
+            oList.Add(oSetting)
+        Next
+        Return True
     End Function
 
     ''' <summary>
@@ -416,30 +407,21 @@ Public Class Common
     ''' Private/Shared/Public).
     ''' </summary>
     Public Shared Function GetAllPublishedRoutineDetails(ByRef oList As List(Of PublishedRoutineStruct), ByRef sErrors As String) As Boolean
-        Dim sPath As String = GetConfigFilePath(sErrors)
-        If sPath.Length = 0 Then Return False
-        sPath &= Path.DirectorySeparatorChar & "PublishRoutines.config"
-        Try
-            Dim oXmlDoc As New XmlDocument
-            oXmlDoc.XmlResolver = Nothing
-            oXmlDoc.Load(sPath)
-            oList = New List(Of PublishedRoutineStruct)
-            For Each oNode As XmlNode In oXmlDoc.SelectNodes("//Routines/*")
-                Dim oRoutine As New PublishedRoutineStruct
-                If Not GetPublishedRoutineDetails(oNode.Name, oRoutine, sErrors) Then Return False
-                oRoutine.Status = If(oRoutine.Status = "1", "Enabled", "Disabled")
-                Select Case oRoutine.Privacy
-                    Case Constants.PUBPLVLPRIVATE : oRoutine.Privacy = "Private"
-                    Case Constants.PUBPLVLSHARED : oRoutine.Privacy = "Shared"
-                    Case Else : oRoutine.Privacy = "Public"
-                End Select
-                oList.Add(oRoutine)
-            Next
-            Return True
-        Catch ex As Exception
-            sErrors = "Error reading " & sPath & "; " & ex.Message
-            Return False
-        End Try
+        Dim oXmlDoc As XmlDocument = LoadConfigFile("PublishRoutines.config", sErrors)
+        If oXmlDoc Is Nothing Then Return False
+        oList = New List(Of PublishedRoutineStruct)
+        For Each oNode As XmlNode In oXmlDoc.SelectNodes("//Routines/*")
+            Dim oRoutine As New PublishedRoutineStruct
+            If Not GetPublishedRoutineDetails(oNode.Name, oRoutine, sErrors) Then Return False
+            oRoutine.Status = If(oRoutine.Status = "1", "Enabled", "Disabled")
+            Select Case oRoutine.Privacy
+                Case Constants.PUBPLVLPRIVATE : oRoutine.Privacy = "Private"
+                Case Constants.PUBPLVLSHARED : oRoutine.Privacy = "Shared"
+                Case Else : oRoutine.Privacy = "Public"
+            End Select
+            oList.Add(oRoutine)
+        Next
+        Return True
     End Function
 
     Public Shared Function GetPublishedRoutines(ByRef oList As List(Of PublishedRoutineStruct), ByRef sErrors As String) As Boolean
@@ -450,21 +432,14 @@ Public Class Common
     ''' The routines of ManageRoutines.config that PublishRoutines.config does not hold yet.
     ''' </summary>
     Public Shared Function GetUnPublishedRoutines(ByRef oList As List(Of String), ByRef sErrors As String) As Boolean
-        Dim sPath As String = GetConfigFilePath(sErrors)
-        If sPath.Length = 0 Then Return False
-        Try
-            Dim oManaged As New XmlDocument, oPublished As New XmlDocument
-            oManaged.Load(sPath & Path.DirectorySeparatorChar & "ManageRoutines.config")
-            oPublished.Load(sPath & Path.DirectorySeparatorChar & "PublishRoutines.config")
-            oList = New List(Of String)
-            For Each oNode As XmlNode In oManaged.SelectNodes("//Routines/*")
-                If oPublished.SelectSingleNode("//Routines/" & oNode.Name) Is Nothing Then oList.Add(oNode.Name)
-            Next
-            Return True
-        Catch ex As Exception
-            sErrors = "Error reading the routine lists in " & sPath & "; " & ex.Message
-            Return False
-        End Try
+        Dim oManaged As XmlDocument = LoadConfigFile("ManageRoutines.config", sErrors)
+        Dim oPublished As XmlDocument = LoadConfigFile("PublishRoutines.config", sErrors)
+        If oManaged Is Nothing OrElse oPublished Is Nothing Then Return False
+        oList = New List(Of String)
+        For Each oNode As XmlNode In oManaged.SelectNodes("//Routines/*")
+            If oPublished.SelectSingleNode("//Routines/" & oNode.Name) Is Nothing Then oList.Add(oNode.Name)
+        Next
+        Return True
     End Function
 
     ''' <summary>
