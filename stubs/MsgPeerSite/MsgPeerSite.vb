@@ -7,7 +7,8 @@ Imports LanviTra
 ''' BaseURL = http://127.0.0.1:&lt;port&gt;; it serves any OrgCode/MachineCode path.
 '''   MsgPeerSite &lt;folder&gt; [port]      (default port 8090)
 ''' Requests for this machine: a plain &lt;Req&gt; XML file dropped in &lt;folder&gt;/requests/&lt;DName&gt;/
-''' (new_priv, new_shared or new_pub) is encrypted the way the peer does it (a fresh Rijndael
+''' (new_priv, new_shared or new_pub; new_priv_chunk to have it sent in two chunks) is encrypted
+''' the way the peer does it (a fresh Rijndael
 ''' 256/256 key and IV, wrapped with the public key of the machine's CTSIPCKeyContainer1) and
 ''' handed out by CTRetrieveRequests2.php until the worker acknowledges it; the file then moves
 ''' to &lt;folder&gt;/delivered/. Responses posted to CTAcceptResponse2.php are joined, decrypted
@@ -23,7 +24,7 @@ Module MsgPeerSite
 
     Sub Main(ByVal sArgs() As String)
         msFolder = Path.GetFullPath(If(sArgs.Length > 0, sArgs(0), "."))
-        For Each sDir In {"requests/new_priv", "requests/new_shared", "requests/new_pub", "delivered", "responses", "notify", "routines", "verify", "signup"}
+        For Each sDir In {"requests/new_priv", "requests/new_shared", "requests/new_pub", "requests/new_priv_chunk", "delivered", "responses", "notify", "routines", "verify", "signup"}
             Directory.CreateDirectory(Path.Combine(msFolder, sDir))
         Next
         Dim oListener As New HttpListener
@@ -82,7 +83,9 @@ Module MsgPeerSite
         SyncLock moServed
             For Each sAck In sAcks.Split({"|"c}, StringSplitOptions.RemoveEmptyEntries)
                 Dim sOriginal As String = Nothing
-                If (moServed.TryGetValue(sAck, sOriginal) OrElse moServed.TryGetValue(sAck & ".xml", sOriginal)) AndAlso File.Exists(sOriginal) Then
+                Dim sParts As String() = Path.GetFileNameWithoutExtension(sAck).Split("_"c)
+                Dim sRequest As String = String.Join("_", sParts.Take(3)) & ".xml"
+                If moServed.TryGetValue(sRequest, sOriginal) AndAlso File.Exists(sOriginal) Then
                     File.Move(sOriginal, Path.Combine(msFolder, "delivered", Path.GetFileName(sOriginal)))
                 End If
             Next
@@ -93,10 +96,17 @@ Module MsgPeerSite
         oReply.SelectSingleNode("//AckAcks").InnerText = sAcks
         Do
             For Each sFile In Directory.GetFiles(Path.Combine(msFolder, "requests"), "*.xml", SearchOption.AllDirectories)
-                Dim oNewReq As XmlNode = oReply.SelectSingleNode("//NewRequests").AppendChild(oReply.CreateElement("NewReq"))
-                oNewReq.AppendChild(oReply.CreateElement("FName")).InnerText = ServedName(sFile)
-                oNewReq.AppendChild(oReply.CreateElement("DName")).InnerText = Path.GetFileName(Path.GetDirectoryName(sFile))
-                oNewReq.AppendChild(oReply.CreateElement("Content")).InnerText = EncryptRequest(File.ReadAllText(sFile))
+                Dim sDName As String = Path.GetFileName(Path.GetDirectoryName(sFile))
+                Dim sName As String = ServedName(sFile)
+                Dim sContent As String = EncryptRequest(File.ReadAllText(sFile))
+                ' A request dropped in a ..._chunk folder goes out in two chunks, a_b_c_1_2.dat and a_b_c_2_2.dat.
+                Dim oParts As String() = If(sDName.EndsWith("_chunk"), {sContent.Substring(0, sContent.Length \ 2), sContent.Substring(sContent.Length \ 2)}, {sContent})
+                For iPart As Integer = 1 To oParts.Length
+                    Dim oNewReq As XmlNode = oReply.SelectSingleNode("//NewRequests").AppendChild(oReply.CreateElement("NewReq"))
+                    oNewReq.AppendChild(oReply.CreateElement("FName")).InnerText = If(oParts.Length = 1, sName, Path.GetFileNameWithoutExtension(sName) & "_" & iPart & "_" & oParts.Length & ".dat")
+                    oNewReq.AppendChild(oReply.CreateElement("DName")).InnerText = sDName
+                    oNewReq.AppendChild(oReply.CreateElement("Content")).InnerText = oParts(iPart - 1)
+                Next
             Next
             If oReply.SelectSingleNode("//NewReq") IsNot Nothing OrElse Date.UtcNow >= dUntil Then Return oReply.OuterXml
             Threading.Thread.Sleep(200)

@@ -412,6 +412,30 @@ Public Class ConsoleTests
         Assert.Equal(oBefore, File.ReadAllBytes(sEnviron))
     End Sub
 
+    <Fact>
+    Public Sub TestCasesAndTheirParametersAreEditedAndReordered()
+        Press("btnTRNewTestCase", DialogScript.Fill("Save", "txtTestCase", "Case2"), DialogScript.Answer("Yes"))
+        Assert.Equal("Case2", Find(Of ComboBox)("cbTRTestCases").Text)
+        Dim oParams As ListView = Find(Of ListView)("lvTRParams")
+        For Each sValue In {"first", "second"}
+            Press("btnTRNewParam")
+            Find(Of TextBox)("txtTRParamText").Text = sValue
+            Press("btnTRSaveParam", DialogScript.Answer("OK"))
+        Next
+        Dim sCase As String = Path.Combine(moInstall.Data, "Development", "TestCases", "Case2.xml")
+        Dim ParamsInFile = Function()
+                               Dim oDoc As New XmlDocument
+                               oDoc.Load(sCase)
+                               Return oDoc.SelectNodes("//Configuration/InputParams/*").Cast(Of XmlNode).Select(Function(n) n.InnerText).ToList
+                           End Function
+        Assert.Equal({"Change this input parameter", "first", "second"}, ParamsInFile())
+        oParams.Items(2).Selected = True
+        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Find(Of PictureBox)("pbTRMoveUp"), {EventArgs.Empty})
+        Assert.Equal({"Change this input parameter", "second", "first"}, ParamsInFile())
+        Press("btnTRDeleteTestCase", DialogScript.Answer("Yes"))
+        Assert.False(File.Exists(sCase))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         moForm.Dispose()
     End Sub

@@ -113,6 +113,8 @@ Public Class HostInstall
     ''' </summary>
     Public Function StartMsgWorker() As Process
         If moMsgWorker Is Nothing OrElse moMsgWorker.HasExited Then
+            ' A log folder far past LocalFileRetentionDays, for the purge at start.
+            Directory.CreateDirectory(Path.Combine(Data, "msgpeerlog", "20200101"))
             moMsgWorker = StartMono(Path.Combine(Home, "Bin", "CTMsgWorker.exe"))
         End If
         Return moMsgWorker

@@ -18,6 +18,7 @@ Public Class MsgWorkerTests
         DropRequest("wrongpin", "priv", "HELLOWORLD", "0000")
         DropRequest("public", "pub", "HELLOWORLD", HostInstall.PIN)
         DropRequest("good", "priv", "HELLOWORLD", HostInstall.PIN)
+        DropRequest("chunked", "priv_chunk", "HELLOWORLD", HostInstall.PIN)
         Dim sResponse As String = Path.Combine(moInstall.PeerFolder, "responses", "good.xml")
         Assert.True(HostInstall.WaitForFile(sResponse), "no response")
         Dim oResp As New Xml.XmlDocument
@@ -25,8 +26,8 @@ Public Class MsgWorkerTests
         Assert.Equal("true", oResp.SelectSingleNode("//Resp/Ret").InnerText)
         Assert.Equal({"Hello", "World"}, oResp.SelectNodes("//OutputArgs/OutArg").Cast(Of Xml.XmlNode).Select(Function(n) n.InnerText))
         Assert.True(File.Exists(Path.Combine(moInstall.PeerFolder, "delivered", "good.xml")))
-        Dim sArchive As String = Path.Combine(moInstall.Data, "outq", "resparch")
-        Assert.Single(Directory.GetFiles(sArchive, "*.xml"))
+        Assert.True(HostInstall.WaitForFile(Path.Combine(moInstall.PeerFolder, "responses", "chunked.xml")), "no response to the chunked request")
+        Assert.False(Directory.Exists(Path.Combine(moInstall.Data, "msgpeerlog", "20200101")))
         Assert.False(File.Exists(Path.Combine(moInstall.PeerFolder, "responses", "wrongpin.xml")))
         Assert.False(File.Exists(Path.Combine(moInstall.PeerFolder, "responses", "public.xml")))
     End Sub
