@@ -2,10 +2,10 @@ Imports System.Security.Cryptography
 
 ''' <summary>
 ''' Stand-in for the Windows tools the installers (CTUtils, CTRegCOM) and the console run, chosen by
-''' the name it is started under: net.exe (localgroup: create, add a member, list; user /ADD; stop and
-''' start a service), dcomperm.exe
-''' (-aa / -al AppID set|list), regtlibv12.exe (type library registration) and aspnet_regiis.exe
-''' (-pc / -pz create or delete the RSA key container for real, -pa grant it), and java.exe (in
+''' the name it is started under: net.exe (localgroup: create, add a member, list; user /ADD; stop
+''' and start a service), dcomperm.exe (-aa / -al AppID set|list, -runas), regtlibv12.exe (type
+''' library registration), aspnet_regiis.exe (-pc / -pz create or delete the RSA key container for
+''' real, -pa grant it), CTOutProcCOMInst1/2.exe (/regserver, /unregserver) and java.exe (in
 ''' JavaHome/bin: the product's Java test client is not here, so the result file it is given says
 ''' so). Groups, members, permissions and registrations are kept in WindowsTools.state in the
 ''' SystemRoot folder, so a later call reads back what an earlier one was told. Exit code 0 on
@@ -26,6 +26,11 @@ Module WindowsTools
                 Console.WriteLine("Registration of " & sArgs(0) & " successful.")
                 iRet = 0
             Case "aspnet_regiis" : iRet = AspNetRegIIS(sArgs, oState)
+            Case "ctoutproccominst1", "ctoutproccominst2"
+                ' The out-of-process COM servers' own registration (/regserver, /unregserver).
+                oState.RemoveAll(Function(l) l.StartsWith("comserver" & vbTab & sTool & vbTab))
+                Record(oState, "comserver", sTool, If(sArgs.Contains("/unregserver"), "unregistered", "registered"))
+                iRet = 0
             Case "java"
                 ' The product's Java test client is not here: the result file says what it was asked.
                 File.WriteAllText(sArgs.Last, "The Java test client is not available here; asked for: " & String.Join(" ", sArgs) & vbCrLf)

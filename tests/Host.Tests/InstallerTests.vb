@@ -47,9 +47,10 @@ Public Class InstallerTests
     Public Sub CTRegCOMGrantsTheDCOMPermissions()
         Dim sTool As String = Path.Combine(Environment.GetEnvironmentVariable("SystemRoot"), "System32", "dcomperm.exe")
         Dim sState As String = Path.Combine(Environment.GetEnvironmentVariable("SystemRoot"), "WindowsTools.state")
-        File.WriteAllLines(sState, File.ReadAllLines(sState).Where(Function(l) Not l.StartsWith("dcom")))
+        File.WriteAllLines(sState, File.ReadAllLines(sState).Where(Function(l) Not l.StartsWith("dcom") AndAlso Not l.StartsWith("comserver")))
         Dim sOutput As String = Run(Path.Combine(moInstall.Root, "011_CTRegCOM", "src", "bin", "Release", "net48", "CTRegCOM.exe"), "")
         Assert.Contains("Setting initial access and launch permissions", sOutput)
+        Assert.Contains("comserver" & vbTab & "ctoutproccominst2" & vbTab & "registered", File.ReadAllLines(sState))
         For Each sList In {"-aa", "-al"}
             Dim sGranted As String = Run(sTool, sList & " {BD8E7C02-E2B3-430B-8AB8-88237BCBC731} list")
             Assert.Contains("CTSIPC_CliUsers permit", sGranted)
