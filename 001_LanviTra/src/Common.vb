@@ -221,7 +221,12 @@ Public Class Common
             sErrors = "Routine " & sName & " is not published"
             Return False
         End If
-        oRoutine = New PublishedRoutineStruct
+        oRoutine = PublishedRoutineFromNode(oNode)
+        Return True
+    End Function
+
+    Private Shared Function PublishedRoutineFromNode(ByVal oNode As XmlNode) As PublishedRoutineStruct
+        Dim oRoutine As New PublishedRoutineStruct
         oRoutine.Name = oNode.Name
         oRoutine.Description = If(oNode("Descr") Is Nothing, String.Empty, oNode("Descr").InnerText)
         oRoutine.Status = If(oNode("Status") Is Nothing, String.Empty, oNode("Status").InnerText.Trim)
@@ -230,7 +235,7 @@ Public Class Common
         oRoutine.EmailsFile = oNode("EFile") IsNot Nothing AndAlso StringIsBooleanTrue(oNode("EFile").InnerText)
         oRoutine.InArgs = GetPublishedArgs(oNode.SelectNodes("InArgs/InArg"))
         oRoutine.OutArgs = GetPublishedArgs(oNode.SelectNodes("OutArgs/OutArg"))
-        Return True
+        Return oRoutine
     End Function
 
     Private Shared Function GetPublishedArgs(ByVal oNodes As XmlNodeList) As List(Of PublishedArgStruct)
@@ -411,8 +416,7 @@ Public Class Common
         If oXmlDoc Is Nothing Then Return False
         oList = New List(Of PublishedRoutineStruct)
         For Each oNode As XmlNode In oXmlDoc.SelectNodes("//Routines/*")
-            Dim oRoutine As New PublishedRoutineStruct
-            If Not GetPublishedRoutineDetails(oNode.Name, oRoutine, sErrors) Then Return False
+            Dim oRoutine As PublishedRoutineStruct = PublishedRoutineFromNode(oNode)
             oRoutine.Status = If(oRoutine.Status = "1", "Enabled", "Disabled")
             Select Case oRoutine.Privacy
                 Case Constants.PUBPLVLPRIVATE : oRoutine.Privacy = "Private"
