@@ -370,7 +370,6 @@ Partial Class ChatDialogVehicle
         Me.Controls.Add(Me.gpNextMsg)
         Me.Controls.Add(Me.gpTranscript)
         Me.Controls.Add(Me.gpRequest)
-        Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.Name = "ChatDialogVehicle"
         Me.Text = "ChatDialog"
         Me.gpRequest.ResumeLayout(False)

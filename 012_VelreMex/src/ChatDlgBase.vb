@@ -282,7 +282,7 @@ Public Class ChatDlgBase
 
                 ' 1 + 14 + 0 + 45 + 1 = 61 pixels per turn panel.
                 Dim iMsgTurnPanelHeight As Integer = iLabelTopMargin + iDateControlHeight + CHATDATETOTEXTSPACING + iMsgControlHeight + iLabelBottomMargin
-                pnlTurnMsg.Size = New Size(565, iMsgTurnPanelHeight)
+                pnlTurnMsg.Size = New System.Drawing.Size(565, iMsgTurnPanelHeight)
 
                 Dim iMsgTextStartX As Integer
                 Dim colColorUsed As System.Drawing.Color

@@ -196,7 +196,6 @@ Partial Class DealerReqDialog
         Me.Controls.Add(Me.lblModel)
         Me.Controls.Add(Me.cbMake)
         Me.Controls.Add(Me.lblMake)
-        Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.Name = "DealerReqDialog"
         Me.Text = "Create Request"
         Me.ResumeLayout(False)

@@ -4,7 +4,7 @@ Friend Class TickerContext
 #Region "Private Variables"
 
     Private Shared moInstance As TickerContext
-    Private moTickerGUI As TickerGUI
+    Private moTickerGUI As TickerBase
     Private miSortCol As RequestColsEnum
 
 #End Region
@@ -30,11 +30,11 @@ Friend Class TickerContext
     ''' Must be set before UpdateChatCollection or AddRequestToCollection, which both work on
     ''' this object's lists and grids.
     ''' </summary>
-    Friend Property ParentTickerGUI As TickerGUI
+    Friend Property ParentTickerGUI As TickerBase
         Get
             Return moTickerGUI
         End Get
-        Set(value As TickerGUI)
+        Set(value As TickerBase)
             moTickerGUI = value
         End Set
     End Property
@@ -86,19 +86,20 @@ Friend Class TickerContext
     ''' Values are ListView subitem indexes and must follow the request grid's column order.
     ''' </summary>
     Friend Enum RequestColsEnum
-        ReqID = 0
-        ConversationID = 1
-        FileName = 2
-        ReqTime = 3
-        Privacy = 4
-        User = 5
-        Source = 6
-        Routine = 7
-        Inarg1 = 8
-        Inarg2 = 9
-        Inarg3 = 10
-        Inarg4 = 11
-        Inarg5 = 12
+        Image = 0
+        ReqID = 1
+        ConversationID = 2
+        FileName = 3
+        ReqTime = 4
+        Privacy = 5
+        User = 6
+        Source = 7
+        Routine = 8
+        Inarg1 = 9
+        Inarg2 = 10
+        Inarg3 = 11
+        Inarg4 = 12
+        Inarg5 = 13
     End Enum
 
     ''' <summary>
@@ -119,6 +120,7 @@ Friend Class TickerContext
         Dim MessageText As String
         Dim FileName As String
         Dim Outbound As Boolean
+        Dim Responder As String
     End Structure
 
     Friend Structure RequestStruct
@@ -248,8 +250,8 @@ Friend Class TickerContext
 
             End If
 
-            If moTickerGUI.moChatDialogHT.ContainsKey(oConversationStruct.ConversationID) Then
-                Dim oChatDialog As ChatDialog = CType(moTickerGUI.moChatDialogHT(oConversationStruct.ConversationID), ChatDialog)
+            If moTickerGUI.moChatDlgBaseHT.ContainsKey(oConversationStruct.ConversationID) Then
+                Dim oChatDialog As ChatDlgBase = CType(moTickerGUI.moChatDlgBaseHT(oConversationStruct.ConversationID), ChatDlgBase)
                 ' Only a chat window that has finished initializing reloads its transcript.
                 If oChatDialog.mbInitialized Then
                     oChatDialog.LoadTranscriptFromFiles(sMessageText)
@@ -305,6 +307,77 @@ Friend Class TickerContext
 
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' A StartNetworkChat row: a dealer's answer to one of the user's own requests (cell 8). Its
+    ''' conversation is routed to it, so PollForNewChats decrypts the chat with its key.
+    ''' </summary>
+    Friend Sub AddRequestToInitChatCollection(ByVal oLVI As ListViewItem)
+
+        Dim sReqID As String = oLVI.SubItems(TickerGUIVehicle.ManRequestResponsesColsEnum.ReqID).Text
+        Dim sConversationID As String = oLVI.SubItems(TickerGUIVehicle.ManRequestResponsesColsEnum.ConversationID).Text
+        Dim sOrigReqID As String = oLVI.SubItems(TickerGUIVehicle.ManRequestResponsesColsEnum.Inarg1).Text
+
+        If Not moTickerGUI.moInitChatReqIDList.Contains(sReqID) Then
+            moTickerGUI.moInitChatReqIDList.Add(sReqID)
+            If Not moTickerGUI.moConvReqHT.ContainsKey(sConversationID) Then
+                moTickerGUI.moConvReqHT.Add(sConversationID, sReqID)
+            End If
+            If moTickerGUI.moInitChatLVIHT(sOrigReqID) Is Nothing Then
+                moTickerGUI.moInitChatLVIHT(sOrigReqID) = New List(Of ListViewItem)
+            End If
+            CType(moTickerGUI.moInitChatLVIHT(sOrigReqID), List(Of ListViewItem)).Add(oLVI)
+            moTickerGUI.AddInitChatReqToGrid(oLVI)
+        End If
+
+    End Sub
+
+    Friend Sub AddRequestToAlternateCollection(ByVal sReqID As String)
+        AddOnce(moTickerGUI.moAlternateReqIDList, sReqID)
+    End Sub
+
+    ''' <summary>
+    ''' Records a response to one of the user's own requests; an empty response ID only
+    ''' registers the request.
+    ''' </summary>
+    Friend Sub AddToManReqRespCollection(ByVal sOrigReqID As String, ByVal sRespID As String)
+        If moTickerGUI.moManReqRespHT(sOrigReqID) Is Nothing Then
+            moTickerGUI.moManReqRespHT(sOrigReqID) = New List(Of String)
+        End If
+        If sRespID.Length > 0 Then
+            AddOnce(CType(moTickerGUI.moManReqRespHT(sOrigReqID), List(Of String)), sRespID)
+        End If
+    End Sub
+
+    Friend Sub AddToUnviewedManReqCollection(ByVal sOrigReqID As String)
+        AddOnce(moTickerGUI.moUnviewedManReqList, sOrigReqID)
+    End Sub
+
+    Friend Sub RemoveFromUnviewedManReqCollection(ByVal sOrigReqID As String)
+        moTickerGUI.moUnviewedManReqList.Remove(sOrigReqID)
+    End Sub
+
+    Friend Sub AddToUnviewedManRespCollection(ByVal sRespID As String)
+        AddOnce(moTickerGUI.moUnviewedManRespList, sRespID)
+    End Sub
+
+    Friend Sub RemoveFromUnviewedManRespCollection(ByVal sRespID As String)
+        moTickerGUI.moUnviewedManRespList.Remove(sRespID)
+    End Sub
+
+    Friend Sub AddToUnviewedConvCollection(ByVal sConversationID As String)
+        AddOnce(moTickerGUI.moUnviewedConvList, sConversationID)
+    End Sub
+
+    Friend Sub RemoveFromUnviewedConvCollection(ByVal sConversationID As String)
+        moTickerGUI.moUnviewedConvList.Remove(sConversationID)
+    End Sub
+
+    Private Shared Sub AddOnce(ByVal oList As List(Of String), ByVal sID As String)
+        If Not oList.Contains(sID) Then
+            oList.Add(sID)
+        End If
     End Sub
 
     ''' <summary>

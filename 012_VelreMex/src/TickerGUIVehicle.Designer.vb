@@ -133,13 +133,11 @@ Partial Class TickerGUIVehicle
         '
         'moTabImageList
         '
-        Me.moTabImageList.ImageStream = CType(resources.GetObject("moTabImageList.ImageStream"), System.Windows.Forms.ImageListStreamer)
         Me.moTabImageList.Images.SetKeyName(0, "")
         Me.moTabImageList.Images.SetKeyName(1, "")
         '
         'moRequestImageList
         '
-        Me.moRequestImageList.ImageStream = CType(resources.GetObject("moRequestImageList.ImageStream"), System.Windows.Forms.ImageListStreamer)
         Me.moRequestImageList.Images.SetKeyName(0, "")
         Me.moRequestImageList.Images.SetKeyName(1, "")
         '
@@ -865,7 +863,6 @@ Partial Class TickerGUIVehicle
         Me.ClientSize = New System.Drawing.Size(853, 728)
         Me.Controls.Add(Me.tcTickerTabs)
         Me.Controls.Add(Me.MenuStrip1)
-        Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.MainMenuStrip = Me.MenuStrip1
         Me.Name = "TickerGUIVehicle"
         Me.Text = "Part Chatter"

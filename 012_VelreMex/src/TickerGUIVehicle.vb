@@ -1063,7 +1063,7 @@ Public Class TickerGUIVehicle
 
             If Me.lvMyRequests.SelectedItems.Count > 0 Then
                 If Me.lvMyRequests.Items(lvMyRequests.SelectedIndices(0)).SubItems(1).Text _
-                = oLVI.SubItems(ManRequestResponsesColsEnum.Inarg2).Text Then
+                = oLVI.SubItems(ManRequestResponsesColsEnum.ConversationID).Text Then
                     If Me.lvMyRequestResponses.InvokeRequired = True Then
 
                         oCallBack = _
@@ -1188,7 +1188,7 @@ Public Class TickerGUIVehicle
                 sConvID = lvMyRequestResponses.Items(Me.lvMyRequestResponses.SelectedIndices(0)).SubItems(1).Text
                 sManReqRespID = lvMyRequestResponses.Items(Me.lvMyRequestResponses.SelectedIndices(0)).SubItems(0).Text
 
-                If Utils.LoadRequestStructFromFile(sReqFile, oRequestStruct, False, oResponseStruct, msRootDataDirectory, sStep) = False Then
+                If Utils.LoadRequestStructFromFile(sManReqRespID, oRequestStruct, False, oResponseStruct, msRootDataDirectory, sStep) = False Then
                     Throw New Exception(sStep)
                 Else
                     If Me.LaunchOrFocusChatDialog(sConvID, oRequestStruct, UITypeEnum.Vehicle, sStep) = False Then
@@ -1269,6 +1269,11 @@ Public Class TickerGUIVehicle
                             End If
 
                             If Utils.LoadRequestStructFromFile(sReqID, oReqStruct, bFileIsRecent, oRespStruct, msRootDataDirectory, sErrs) = True Then
+
+                                ' A request under two minutes old runs the new-request script, if any.
+                                If Me.moNewReqScript IsNot Nothing Then
+                                    Utils.InvokeOnNewReq(Me.moMsgPeerSettings, Me.moMsgPeerSecureSettings, Me.moNewReqScript, oReqStruct, oRespStruct, sErrs)
+                                End If
 
                                 If oReqStruct.Routine.ToUpper = INTERNETSEARCHROUTINE.ToUpper Then
 

@@ -391,6 +391,7 @@ Public Class Utils
                             oChatTxmnStruct.ReqID = oRequestStruct.ReqID
                             oChatTxmnStruct.MessageText = String.Empty
                             oChatTxmnStruct.FileName = String.Empty
+                            oChatTxmnStruct.Responder = String.Empty
 
                             sThisMethod = "Getting file creation time"
                             fiTemp = New FileInfo(sTxmn)
@@ -416,6 +417,12 @@ Public Class Utils
                             Try
                                 sThisMethod = "Reading name of file sent via chat (if applicable)"
                                 oChatTxmnStruct.FileName = xdMsgDoc.SelectSingleNode("//Chat/FileName").InnerText
+                            Catch ex As Exception
+
+                            End Try
+
+                            Try
+                                oChatTxmnStruct.Responder = xdMsgDoc.SelectSingleNode("//Chat/Responder").InnerText
                             Catch ex As Exception
 
                             End Try
@@ -454,6 +461,339 @@ Public Class Utils
 
         Return bReturn
     End Function
+
+    ''' <summary>
+    ''' Reads a request CTMsgWorker keeps (inq/reqarch, else inq/req, &lt;ReqID&gt;.xml): the outer
+    ''' &lt;msg&gt; holds the RSA-wrapped AES key and IV and the encrypted &lt;Req&gt;. With
+    ''' bLoadResponse its response (outq/resp, else outq/resparch) is read too, when there is one.
+    ''' </summary>
+    Friend Shared Function LoadRequestStructFromFile(ByVal sReqID As String, _
+                                                     ByRef oRequestStruct As TickerContext.RequestStruct, _
+                                                     ByVal bLoadResponse As Boolean, _
+                                                     ByRef oResponseStruct As TickerContext.ResponseStruct, _
+                                                     ByVal sRootDataDirectory As String, _
+                                                     ByRef sErrors As String) As Boolean
+
+        Dim bReturn As Boolean = False
+        Dim sThisMethod As String = String.Empty
+
+        Try
+            Dim sTemp As String = String.Empty
+            Dim sReqText As String = String.Empty
+            Dim sReqFile As String = String.Empty
+            Dim xdMsgDoc As New XmlDocument
+            Dim xdReqDoc As New XmlDocument
+
+            If Not sRootDataDirectory.EndsWith(Path.DirectorySeparatorChar) Then
+                sRootDataDirectory = sRootDataDirectory & Path.DirectorySeparatorChar
+            End If
+
+            sThisMethod = "Finding request file " & sReqID
+            For Each sDir As String In {"reqarch", "req"}
+                sReqFile = sRootDataDirectory & "inq" & Path.DirectorySeparatorChar & sDir & Path.DirectorySeparatorChar & sReqID & ".xml"
+                If File.Exists(sReqFile) Then
+                    Exit For
+                End If
+            Next
+
+            sThisMethod = "Loading XML from " & sReqFile
+            xdMsgDoc.Load(sReqFile)
+
+            oRequestStruct = New TickerContext.RequestStruct
+            oRequestStruct.ReqID = sReqID
+            oRequestStruct.ReqTime = New FileInfo(sReqFile).CreationTime
+            oRequestStruct.Privacy = NodeText(xdMsgDoc, "//msg/PLvl")
+
+            sThisMethod = "Decrypting request"
+            If Not FileCryptUtil.DecryptFromEncryptedKey(xdMsgDoc.SelectSingleNode("//msg/encryptstr").InnerText, _
+                                                         xdMsgDoc.SelectSingleNode("//msg/aeskey").InnerText, _
+                                                         xdMsgDoc.SelectSingleNode("//msg/aesiv").InnerText, _
+                                                         sReqText, oRequestStruct.AESKeyBytes, oRequestStruct.AESIVBytes, sTemp) Then
+                Throw New Exception(sTemp)
+            End If
+
+            sThisMethod = "Parsing decrypted request"
+            xdReqDoc.LoadXml(sReqText)
+            oRequestStruct.Routine = NodeText(xdReqDoc, "//Req/Rtn")
+            oRequestStruct.ConversationID = NodeText(xdReqDoc, "//Req/ConvID")
+            oRequestStruct.CallbackDir = NodeText(xdReqDoc, "//Req/CBDir")
+            oRequestStruct.Source = NodeText(xdReqDoc, "//Req/Source")
+            oRequestStruct.Destination = NodeText(xdReqDoc, "//Req/Dest")
+            oRequestStruct.User = NodeText(xdReqDoc, "//Req/RUser")
+            oRequestStruct.InputArgList = New List(Of String)
+            For Each oNode As XmlNode In xdReqDoc.SelectNodes("//Req/InArgs/InArg")
+                oRequestStruct.InputArgList.Add(oNode.InnerText)
+            Next
+
+            oResponseStruct = New TickerContext.ResponseStruct
+            oResponseStruct.OutputArgList = New List(Of String)
+            oResponseStruct.ErrorsString = String.Empty
+            oResponseStruct.WarningsString = String.Empty
+
+            If bLoadResponse Then
+                For Each sDir As String In {"resp", "resparch"}
+                    Dim sRespFile As String = sRootDataDirectory & "outq" & Path.DirectorySeparatorChar & sDir & Path.DirectorySeparatorChar & sReqID & ".xml"
+                    If File.Exists(sRespFile) Then
+                        sThisMethod = "Loading response " & sRespFile
+                        Dim xdRespDoc As New XmlDocument
+                        Dim sRespText As String = String.Empty
+                        xdRespDoc.Load(sRespFile)
+                        If Not FileCryptUtil.AESDecryptStr(xdRespDoc.SelectSingleNode("//Resp/Contents").InnerText, oRequestStruct.AESKeyBytes, oRequestStruct.AESIVBytes, sRespText, sTemp) Then
+                            Throw New Exception(sTemp)
+                        End If
+                        xdRespDoc.LoadXml(sRespText)
+                        For Each oNode As XmlNode In xdRespDoc.SelectNodes("//Resp/OutputArgs/OutArg")
+                            oResponseStruct.OutputArgList.Add(oNode.InnerText)
+                        Next
+                        oResponseStruct.ErrorsString = String.Join(ControlChars.NewLine, xdRespDoc.SelectNodes("//Resp/Errs/Err").Cast(Of XmlNode).Select(Function(n) n.InnerText))
+                        oResponseStruct.WarningsString = String.Join(ControlChars.NewLine, xdRespDoc.SelectNodes("//Resp/Warns/Warn").Cast(Of XmlNode).Select(Function(n) n.InnerText))
+                        Exit For
+                    End If
+                Next
+            End If
+
+            bReturn = True
+
+        Catch ex As Exception
+            sErrors = sThisMethod & "; " & ex.Message
+        End Try
+
+        Return bReturn
+    End Function
+
+    Private Shared Function NodeText(ByVal xdDoc As XmlDocument, ByVal sXPath As String) As String
+        Dim oNode As XmlNode = xdDoc.SelectSingleNode(sXPath)
+        If oNode Is Nothing Then
+            Return String.Empty
+        End If
+        Return oNode.InnerText
+    End Function
+
+    ''' <summary>
+    ''' The manual response saved by PostManualResponse, decrypted with the request's key.
+    ''' </summary>
+    Friend Shared Function LoadManRespFromFile(ByVal sReqID As String, ByVal oAESKeyBytes As Byte(), ByVal oAESIVBytes As Byte(), _
+                                               ByRef sResponseText As String, ByVal sRootDataDirectory As String, ByRef sErrors As String) As Boolean
+        Try
+            Dim xdDoc As New XmlDocument
+            xdDoc.Load(ManRespFile(sRootDataDirectory, sReqID))
+            Return FileCryptUtil.AESDecryptStr(xdDoc.SelectSingleNode("//msg/encryptstr").InnerText, oAESKeyBytes, oAESIVBytes, sResponseText, sErrors)
+        Catch ex As Exception
+            sErrors = ex.Message
+        End Try
+        Return False
+    End Function
+
+    Private Shared Function ManRespFile(ByVal sRootDataDirectory As String, ByVal sReqID As String) As String
+        Return Path.Combine(sRootDataDirectory, "outq", "man_resp", sReqID & ".xml")
+    End Function
+
+    ''' <summary>
+    ''' Answers a request by hand: the text goes, encrypted with the request's key, to the manual
+    ''' response page (the dealer response page for a dealer's request), which starts a network
+    ''' chat (sInitChatRoutine) with the requester on the request's conversation. Once the server
+    ''' accepts it, the text is kept in outq/man_resp/&lt;ReqID&gt;.xml.
+    ''' </summary>
+    Friend Shared Function PostManualResponse(ByVal sText As String, _
+                                              ByVal oRequestStruct As TickerContext.RequestStruct, _
+                                              ByVal sRootDataDirectory As String, _
+                                              ByVal sManRespPage As String, _
+                                              ByVal sDealerRespPage As String, _
+                                              ByVal sInitChatRoutine As String, _
+                                              ByVal oMsgPeerSettings As MsgPeerSettingsStruct, _
+                                              ByVal oMsgPeerSecureSettings As MsgPeerSecureSettingsStruct, _
+                                              ByVal oTickerContext As TickerContext, _
+                                              ByVal oProxy As WebProxy, _
+                                              ByRef sErrors As String) As Boolean
+
+        Dim bReturn As Boolean = False
+        Dim sThisMethod As String = String.Empty
+
+        Try
+            Dim bFullPost As Boolean
+            Dim sTemp As String = String.Empty
+            Dim sEncrypted As String = String.Empty
+            Dim sResp As String = String.Empty
+            Dim sURL As String
+            Dim iTimeout As Integer
+            Dim xdDoc As New XmlDocument
+
+            sThisMethod = "Encrypting response"
+            If Not FileCryptUtil.AESEncryptString(sText, oRequestStruct.AESKeyBytes, oRequestStruct.AESIVBytes, sEncrypted, sTemp) Then
+                Throw New Exception(sTemp)
+            End If
+
+            sURL = oMsgPeerSettings.BaseURL
+            If Not sURL.EndsWith("/") Then
+                sURL = sURL & "/"
+            End If
+            sURL = sURL & oMsgPeerSecureSettings.OrgCode & "/" & oMsgPeerSecureSettings.MachineCode & "/"
+            If RequestDestIsDealer(oRequestStruct.Destination) Then
+                sURL = sURL & sDealerRespPage
+            Else
+                sURL = sURL & sManRespPage
+            End If
+
+            iTimeout = Convert.ToInt32(oMsgPeerSettings.RespPushTimeout)
+            If iTimeout = 0 Then
+                iTimeout = 60000
+            End If
+
+            xdDoc.LoadXml("<resp><reqid /><convid /><rtn /><PLvl /><encryptstr /><KeyStr /><IVStr /></resp>")
+            xdDoc.SelectSingleNode("//resp/reqid").InnerText = oRequestStruct.ReqID
+            xdDoc.SelectSingleNode("//resp/convid").InnerText = oRequestStruct.ConversationID
+            xdDoc.SelectSingleNode("//resp/rtn").InnerText = sInitChatRoutine
+            xdDoc.SelectSingleNode("//resp/PLvl").InnerText = oRequestStruct.Privacy
+            xdDoc.SelectSingleNode("//resp/encryptstr").InnerText = sEncrypted
+            xdDoc.SelectSingleNode("//resp/KeyStr").InnerText = Convert.ToBase64String(oRequestStruct.AESKeyBytes)
+            xdDoc.SelectSingleNode("//resp/IVStr").InnerText = Convert.ToBase64String(oRequestStruct.AESIVBytes)
+
+            sThisMethod = "Posting response to " & sURL
+            If Not DoPost(sURL, oMsgPeerSecureSettings.UserName, oMsgPeerSecureSettings.Password, iTimeout, xdDoc.OuterXml, _
+                          oMsgPeerSecureSettings.UseProxy, oProxy, sResp, bFullPost, sTemp) Then
+                Throw New Exception(sTemp)
+            End If
+            xdDoc = New XmlDocument
+            xdDoc.LoadXml(sResp.Trim)
+            If xdDoc.SelectSingleNode("//resp/retval").InnerText.ToLower <> "true" Then
+                Throw New Exception(NodeText(xdDoc, "//resp/errs"))
+            End If
+
+            sThisMethod = "Saving response"
+            xdDoc = New XmlDocument
+            xdDoc.LoadXml("<msg><encryptstr /></msg>")
+            xdDoc.SelectSingleNode("//msg/encryptstr").InnerText = sEncrypted
+            xdDoc.Save(ManRespFile(sRootDataDirectory, oRequestStruct.ReqID))
+
+            bReturn = True
+
+        Catch ex As Exception
+            sErrors = sThisMethod & "; " & ex.Message
+        End Try
+
+        Return bReturn
+    End Function
+
+    ''' <summary>
+    ''' A chat with a peer dealer ("Org/Machine"): sent as an outbound chat called back to the
+    ''' dealer's path.
+    ''' </summary>
+    Friend Shared Function PostInterDealerChat(ByVal sText As String, _
+                                               ByVal oRequestStruct As TickerContext.RequestStruct, _
+                                               ByVal sTxmnSuffix As String, _
+                                               ByVal sPeerDealerPath As String, _
+                                               ByVal sRootDataDirectory As String, _
+                                               ByVal oMsgPeerSettingsStruct As MsgPeerSettingsStruct, _
+                                               ByVal oMsgPeerSecureSettingsStruct As MsgPeerSecureSettingsStruct, _
+                                               ByVal oProxy As WebProxy, _
+                                               ByRef sErrors As String) As Boolean
+        oRequestStruct.CallbackDir = sPeerDealerPath
+        Return PostNextOutboundChat(sText, String.Empty, oRequestStruct, sTxmnSuffix, sRootDataDirectory, _
+                                    oMsgPeerSettingsStruct, oMsgPeerSecureSettingsStruct, oProxy, sErrors)
+    End Function
+
+    ''' <summary>
+    ''' A session password and an AES key and IV for a new dealer request; the key and IV also
+    ''' come back wrapped with the machine's RSA key, as RSADecryptStrToBytes reads them.
+    ''' </summary>
+    Friend Shared Function GenerateSessionPassword(ByRef sSessionPassword As String, ByRef oAESKey As Byte(), ByRef oAESIV As Byte(), _
+                                                   ByRef sEncryptedAESKey As String, ByRef sEncryptedAESIV As String, ByRef sErrors As String) As Boolean
+        Dim sKey As String = RandomChars(32)
+        Dim sIV As String = RandomChars(32)
+        sSessionPassword = RandomChars(32)
+        oAESKey = Encoding.UTF8.GetBytes(sKey)
+        oAESIV = Encoding.UTF8.GetBytes(sIV)
+        Return FileCryptUtil.RSAEncryptString(sKey, sEncryptedAESKey, sErrors) AndAlso FileCryptUtil.RSAEncryptString(sIV, sEncryptedAESIV, sErrors)
+    End Function
+
+    Private Shared Function RandomChars(ByVal iLength As Integer) As String
+        Const CHARS As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz0123456789"
+        Dim oBytes(iLength - 1) As Byte
+        Dim sbReturn As New StringBuilder
+        Using oRandom As New System.Security.Cryptography.RNGCryptoServiceProvider
+            oRandom.GetBytes(oBytes)
+        End Using
+        For Each bValue As Byte In oBytes
+            sbReturn.Append(CHARS(bValue Mod CHARS.Length))
+        Next
+        Return sbReturn.ToString
+    End Function
+
+    ''' <summary>
+    ''' Milliseconds since 1970 (UTC).
+    ''' </summary>
+    Friend Shared Function GetMillsStr() As String
+        Return Convert.ToString(CLng((Now.ToUniversalTime - New DateTime(1970, 1, 1)).TotalMilliseconds))
+    End Function
+
+    ''' <summary>
+    ''' The peer names a request &lt;epoch&gt;_&lt;priority&gt;_&lt;seconds to answer&gt;; the middle
+    ''' field, which CTMsgWorker does not read, is the priority (1 high to 3 low). 0 when absent.
+    ''' </summary>
+    Friend Shared Function GetRequestPriority(ByVal sReqID As String, ByVal sRootDataDirectory As String) As Integer
+        Dim sParts() As String = sReqID.Split("_"c)
+        Dim iPriority As Integer
+        If sParts.Length = 3 AndAlso Integer.TryParse(sParts(1), iPriority) Then
+            Return iPriority
+        End If
+        Return 0
+    End Function
+
+    Friend Shared Function RequestDestIsDealer(ByVal sDestination As String) As Boolean
+        Return sDestination IsNot Nothing AndAlso sDestination.ToLower = "dlrnet"
+    End Function
+
+    ''' <summary>
+    ''' Viewed markers: an empty file &lt;RD&gt;tickerviewed/&lt;kind&gt;_&lt;ID&gt; per request,
+    ''' response to a user's request or chat transmission seen.
+    ''' </summary>
+    Private Shared Function ViewedMarker(ByVal sRootDataDirectory As String, ByVal sKind As String, ByVal sID As String) As String
+        Return Path.Combine(sRootDataDirectory, "tickerviewed", sKind & "_" & sID)
+    End Function
+
+    Private Shared Sub SetViewed(ByVal sRootDataDirectory As String, ByVal sKind As String, ByVal sID As String, ByVal bViewed As Boolean)
+        Dim sMarker As String = ViewedMarker(sRootDataDirectory, sKind, sID)
+        Try
+            If bViewed Then
+                Directory.CreateDirectory(Path.GetDirectoryName(sMarker))
+                File.WriteAllText(sMarker, String.Empty)
+            Else
+                File.Delete(sMarker)
+            End If
+        Catch ex As Exception
+
+        End Try
+    End Sub
+
+    Friend Shared Function ReqAlreadyViewed(ByVal sReqID As String, ByVal sRootDataDirectory As String) As Boolean
+        Return File.Exists(ViewedMarker(sRootDataDirectory, "req", sReqID))
+    End Function
+
+    Friend Shared Sub SetReqViewed(ByVal sRootDataDirectory As String, ByVal sReqID As String)
+        SetViewed(sRootDataDirectory, "req", sReqID, True)
+    End Sub
+
+    Friend Shared Function ManReqRespAlreadyViewed(ByVal sRespID As String, ByVal sRootDataDirectory As String) As Boolean
+        Return File.Exists(ViewedMarker(sRootDataDirectory, "mrr", sRespID))
+    End Function
+
+    Friend Shared Sub SetManReqRespViewed(ByVal sRootDataDirectory As String, ByVal sRespID As String)
+        SetViewed(sRootDataDirectory, "mrr", sRespID, True)
+    End Sub
+
+    Friend Shared Sub SetManReqRespNotViewed(ByVal sRootDataDirectory As String, ByVal sRespID As String)
+        SetViewed(sRootDataDirectory, "mrr", sRespID, False)
+    End Sub
+
+    Friend Shared Function ChatTxmnAlreadyViewed(ByVal sTxmnID As String, ByVal sRootDataDirectory As String) As Boolean
+        Return File.Exists(ViewedMarker(sRootDataDirectory, "txmn", sTxmnID))
+    End Function
+
+    Friend Shared Sub SetChatTxmnsViewed(ByVal sRootDataDirectory As String, ByVal oTxmnIDList As List(Of String))
+        For Each sTxmnID As String In oTxmnIDList
+            SetViewed(sRootDataDirectory, "txmn", sTxmnID, True)
+        Next
+    End Sub
 
     Friend Shared Function RandomPadString(ByVal sVal As String) As String
         Dim sReturn As String = sVal

@@ -16,6 +16,12 @@ Imports LanviTra
 ''' CTEmailNotifySelf.php are stored in &lt;folder&gt;/notify/, routines synced to CTRoutineSync.php
 ''' in &lt;folder&gt;/routines/, the public key sent to CTVerify.php in &lt;folder&gt;/verify/ and the
 ''' signups posted to CTSignup.php in &lt;folder&gt;/signup/.
+''' The ticker's pages (012_VelreMex/src/Vehicle.config): CTVehicleDetails.php answers with the
+''' catalogue &lt;vd&gt; kept in &lt;folder&gt;/vehicles.xml; CTDealerRequest.php gives each dealer
+''' request an id and keeps it as &lt;folder&gt;/dealerrequests/&lt;id&gt;.xml; CTManualResponse.php and
+''' CTDealerResponse.php decrypt the answer and keep it as &lt;folder&gt;/manresp/&lt;request id&gt;.xml;
+''' partchatter/DealerContact.php?shortname=x serves &lt;folder&gt;/dealers/x.html.
+
 ''' </summary>
 Module MsgPeerSite
     Private msFolder As String
@@ -24,7 +30,7 @@ Module MsgPeerSite
 
     Sub Main(ByVal sArgs() As String)
         msFolder = Path.GetFullPath(If(sArgs.Length > 0, sArgs(0), "."))
-        For Each sDir In {"requests/new_priv", "requests/new_shared", "requests/new_pub", "requests/new_priv_chunk", "delivered", "responses", "notify", "routines", "verify", "signup"}
+        For Each sDir In {"requests/new_priv", "requests/new_shared", "requests/new_pub", "requests/new_priv_chunk", "delivered", "responses", "notify", "routines", "verify", "signup", "dealerrequests", "manresp", "dealers"}
             Directory.CreateDirectory(Path.Combine(msFolder, sDir))
         Next
         Dim oListener As New HttpListener
@@ -55,6 +61,19 @@ Module MsgPeerSite
                     ' The machine's public key, as the console sends it, is kept; the account is taken as verified.
                     File.WriteAllText(Path.Combine(msFolder, "verify", "publickey.pem"), sBody)
                     sAnswer = If(sBody.StartsWith("-----BEGIN PUBLIC KEY-----"), "true", "false")
+                Case "ctvehicledetails.php"
+                    Dim sCatalogue As String = Path.Combine(msFolder, "vehicles.xml")
+                    sAnswer = If(File.Exists(sCatalogue), TickerAnswer("<resptxt>" & Global.System.Security.SecurityElement.Escape(File.ReadAllText(sCatalogue)) & "</resptxt>"), _
+                                 "<resp><retval>false</retval><errs>no vehicle catalogue</errs></resp>")
+                Case "ctdealerrequest.php"
+                    Dim sReqID As String = CLng((Date.UtcNow - New Date(1970, 1, 1)).TotalMilliseconds) & "_2_3600"
+                    File.WriteAllText(Path.Combine(msFolder, "dealerrequests", sReqID & ".xml"), sBody)
+                    sAnswer = TickerAnswer("<reqid>" & sReqID & "</reqid>")
+                Case "ctmanualresponse.php", "ctdealerresponse.php" : sAnswer = ManualResponse(sBody)
+                Case "dealercontact.php"
+                    Dim sPage As String = Path.Combine(msFolder, "dealers", Path.GetFileName(oContext.Request.QueryString("shortname") & ".html"))
+                    If Not File.Exists(sPage) Then Throw New FileNotFoundException("no such dealer")
+                    sAnswer = File.ReadAllText(sPage)
                 Case Else
                     oContext.Response.StatusCode = 404
                     sAnswer = "no such page"
@@ -176,6 +195,23 @@ Module MsgPeerSite
         End If
         Return "<AcRespRet><Ret>true</Ret><Errs /></AcRespRet>"
     End Function
+    Private Function TickerAnswer(ByVal sContent As String) As String
+        Return "<resp><retval>true</retval><errs />" & sContent & "</resp>"
+    End Function
+
+    Private Function ManualResponse(ByVal sBody As String) As String
+        Dim oResp As New XmlDocument
+        oResp.LoadXml(sBody)
+        Dim sText As String = Nothing, sErrors As String = Nothing
+        If Not FileCryptUtil.AESDecryptStr(oResp.SelectSingleNode("//resp/encryptstr").InnerText, Convert.FromBase64String(oResp.SelectSingleNode("//resp/KeyStr").InnerText), _
+                                           Convert.FromBase64String(oResp.SelectSingleNode("//resp/IVStr").InnerText), sText, sErrors) Then
+            Return "<resp><retval>false</retval><errs>" & Global.System.Security.SecurityElement.Escape(sErrors) & "</errs></resp>"
+        End If
+        oResp.SelectSingleNode("//resp/encryptstr").InnerText = sText
+        oResp.Save(Path.Combine(msFolder, "manresp", Path.GetFileName(oResp.SelectSingleNode("//resp/reqid").InnerText) & ".xml"))
+        Return TickerAnswer(String.Empty)
+    End Function
+
     ''' <summary>
     ''' Keeps the published routines the console syncs: the chunks of each privacy level are joined
     ''' into routines/&lt;level&gt;.xml once all have come.
