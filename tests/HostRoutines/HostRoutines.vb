@@ -31,3 +31,15 @@ Public Class Probe
         Return True
     End Function
 End Class
+
+''' <summary>The ticker's new-request script (Bin/TickerOnNewReq.dll): notifies with the routine and its inputs.</summary>
+Public Class NewRequestNotifier
+    Implements LanviTra.ITickerNewRequest
+    Public Function OnNewRequest(ByVal oRequest As LanviTra.TickerNewReqStruct) As Boolean Implements LanviTra.ITickerNewRequest.OnNewRequest
+        Dim sInputs As String = String.Empty
+        For Each sPair As String() In oRequest.InputAL
+            sInputs &= sPair(0) & "=" & sPair(1) & ";"
+        Next
+        Return oRequest.EmailNotifySelf("new " & oRequest.RoutineName, sInputs)
+    End Function
+End Class
