@@ -212,7 +212,7 @@ Partial Public Class CTGUI
 
     ''' <summary>
     ''' This writes the six event choices back into ManageEvents.config for one instance/app. It
-    ''' returns True only when validation passed and the save completed.
+    ''' returns True only when the save completed.
     ''' </summary>
     Private Function EventsTabSaveChanges(ByVal sInstanceName As String, _
                                             ByVal sAppName As String) As Boolean

@@ -249,8 +249,7 @@ Partial Public Class CTGUI
 			'=====================================
 
 			sProgress = "Getting reference to COM object"
-			' Activated by CLSID through the registered COM class and then cast to the interop
-			' type.
+			' Created through its interop type (no COM activation by CLSID here).
 			oInst1CTSessionComp = New CTOutProcCOMInst1Lib.CTSessionComp1()
 			' The flag tracks the COM object, not the session. It is set as soon as the object
 			' exists, so the Catch releases it only when creation succeeded.

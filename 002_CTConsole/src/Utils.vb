@@ -1728,7 +1728,7 @@ Friend Class Utils
 
             'retrieve message peer settings from creds file
             sProcessingInfo = "Loading secure Message Peer settings from XML file"
-            If LanviTra.FileCryptUtil.GetDecryptedMsgPeerSettings(oMsgPeerSecureSettings, sErrMsgIn) = False Then Throw New Exception(sErrMsgIn)
+            If FileCryptUtil.GetDecryptedMsgPeerSettings(oMsgPeerSecureSettings, sErrMsgIn) = False Then Throw New Exception(sErrMsgIn)
 
             'retrieve Message Peer settings from config file
             sProcessingInfo = "Loading Message Peer settings from XML file"

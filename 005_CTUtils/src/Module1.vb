@@ -2665,9 +2665,7 @@ Module Module1
 
             'Identify data and root directories
             sDataDir = System.IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location)
-            ' Scanning starts at 5, just past "file:". The loop skips the slashes that follow
-            ' until it reaches the drive letter. If no such character exists, sDataDir keeps its
-            ' prefix.
+            ' Location is a plain path, so this strip of a "file:" prefix finds nothing to do.
             If sDataDir.ToLower().StartsWith("file:") Then
                 'Strip off "file:///" portion
                 iCnt1 = 5

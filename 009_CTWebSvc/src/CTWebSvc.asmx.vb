@@ -51,9 +51,8 @@ Public Class CTWebSvc
         ' goes to the instance 2 server. A Nothing name throws here and is only logged.
         If (sInstanceName.ToUpper = "Inst1".ToUpper) Then
           sStep = "Instantiating out-of-proc COM object for instance 1"
-          ' This CLSID must be the one registered for the instance 1 out-of-process server. The
-          ' cast fails if the created object is not a CTSessionComp1.
-          Dim oGuid As New Guid("130C8031-FAD3-4A2A-B590-A8100067BA7E")
+          ' The interop type of the instance 1 out-of-process server, created directly (no COM
+          ' activation by CLSID here).
           oSession = New CTOutProcCOMInst1Lib.CTSessionComp1
           ' The flag is True only while the COM object is held. The catch block therefore releases
           ' it only if the release below was not reached.
@@ -69,7 +68,6 @@ Public Class CTWebSvc
           bInstance1 = False
         Else
           sStep = "Instantiating out-of-proc COM object for instance 2"
-          Dim oGuid As New Guid("24D7B61F-3EF4-4B51-80E3-E91EDC35962C")
           oSession2 = New CTOutProcCOMInst2Lib.CTSessionComp2
           bInstance2 = True
           sStep = "Making call to ObtainSession"
@@ -170,7 +168,6 @@ Public Class CTWebSvc
       If (bUseCOM = True) Then
         If (sInstanceName.ToUpper = "Inst1".ToUpper) Then
           sStep = "Instantiating out-of-proc COM object for instance 1"
-          Dim oGuid As New Guid("130C8031-FAD3-4A2A-B590-A8100067BA7E")
           oSession = New CTOutProcCOMInst1Lib.CTSessionComp1
           bInstance1 = True
           sStep = "Making call to BasicRoutineCall1"
@@ -247,7 +244,6 @@ Public Class CTWebSvc
           bInstance1 = False
         Else
           sStep = "Instantiating out-of-proc COM object for instance 2"
-          Dim oGuid As New Guid("24D7B61F-3EF4-4B51-80E3-E91EDC35962C")
           oSession2 = New CTOutProcCOMInst2Lib.CTSessionComp2
           bInstance2 = True
           sStep = "Making call to BasicRoutineCall1"
@@ -342,7 +338,6 @@ Public Class CTWebSvc
                     ' once. The retried call itself goes through SessionEntry.
                     If (sInstanceName.ToUpper = "Inst1".ToUpper) Then
                       sStep = "Instantiating out-of-proc COM object for instance 1"
-                      Dim oGuid As New Guid("130C8031-FAD3-4A2A-B590-A8100067BA7E")
                       oSession = New CTOutProcCOMInst1Lib.CTSessionComp1
                       bInstance1 = True
                       If (oSession.ObtainSession( _
@@ -355,7 +350,6 @@ Public Class CTWebSvc
                       bInstance1 = False
                     Else
                       sStep = "Instantiating out-of-proc COM object for instance 2"
-                      Dim oGuid As New Guid("24D7B61F-3EF4-4B51-80E3-E91EDC35962C")
                       oSession2 = New CTOutProcCOMInst2Lib.CTSessionComp2
                       bInstance2 = True
                       If (oSession2.ObtainSession( _
@@ -473,7 +467,6 @@ Public Class CTWebSvc
           End If
           If (sInstanceName.ToUpper = "Inst1".ToUpper) Then
             sStep = "Instantiating out-of-proc COM object for instance 1"
-            Dim oGuid As New Guid("130C8031-FAD3-4A2A-B590-A8100067BA7E")
             oSession = New CTOutProcCOMInst1Lib.CTSessionComp1
             bInstance1 = True
             sStep = "Making call to ReleaseSession"
@@ -484,7 +477,6 @@ Public Class CTWebSvc
             bInstance1 = False
           Else
             sStep = "Instantiating out-of-proc COM object for instance 2"
-            Dim oGuid As New Guid("24D7B61F-3EF4-4B51-80E3-E91EDC35962C")
             oSession2 = New CTOutProcCOMInst2Lib.CTSessionComp2
             bInstance2 = True
             sStep = "Making call to ReleaseSession"

@@ -51,7 +51,7 @@ Module MsgPeerSite
                 Case "ctretrieverequests2.php" : sAnswer = RetrieveRequests(sBody)
                 Case "ctacceptresponse2.php" : sAnswer = AcceptResponse(sBody)
                 Case "ctemailnotifyself.php"
-                    File.WriteAllText(Path.Combine(msFolder, "notify", Date.UtcNow.ToString("yyyyMMddHHmmssfff") & ".xml"), sBody)
+                    File.WriteAllText(Path.Combine(msFolder, "notify", Date.UtcNow.ToString("yyyyMMddHHmmssfff") & "_" & Guid.NewGuid.ToString("N") & ".xml"), sBody)
                     sAnswer = "true"
                 Case "ctroutinesync.php" : sAnswer = SyncRoutines(sBody)
                 Case "ctsignup.php"

@@ -190,10 +190,16 @@ Public Class ConsoleTests
     Public Sub MenusOpenAndCloseTheDialogs()
         Dim oItems = moForm.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).SelectMany(Function(m) m.DropDownItems.OfType(Of ToolStripMenuItem))
         For Each sItem In {"AboutToolStripMenuItem", "SetRunAsToolStripMenuItem", "AddUserToGroupsToolStripMenuItem", "AddKeyContPermissionsToolStripMenuItem", "EnterUnlockCodeToolStripMenuItem"}
-            Using oScript As New DialogScript(moForm, Sub(oDialog) oDialog.BeginInvoke(New Action(AddressOf oDialog.Close)))
+            Dim oShown As Form = Nothing
+            Using oScript As New DialogScript(moForm, Sub(oDialog)
+                                                          oShown = oDialog
+                                                          oDialog.BeginInvoke(New Action(AddressOf oDialog.Close))
+                                                      End Sub)
                 oItems.First(Function(i) i.Name = sItem).PerformClick()
                 Assert.Single(oScript.Seen)
             End Using
+            ' A closed modal dialog is only hidden: the FormClosed handler disposes of it.
+            Assert.True(oShown.IsDisposed, sItem)
         Next
         oItems.First(Function(i) i.Name = "ExitToolStripMenuItem").PerformClick()
         Assert.True(moForm.IsDisposed)

@@ -85,6 +85,9 @@ Public Class HostTests
         Assert.True(CallRoutine(sSessionID, "Inst2", "PROBE", oOutputs, oErrors))
         Assert.Equal({"Hello", "World", "pool=pooled1", "started=yes", "greeting=hi", "Hello", "World"}, oOutputs.Cast(Of String))
         moEntry.ReleaseSession(sSessionID)
+        ' The routine's notification reaches the message peer's notify page.
+        Dim sNotify As String = Path.Combine(moInstall.PeerFolder, "notify")
+        Assert.Contains(Directory.GetFiles(sNotify).Select(Function(f) File.ReadAllText(f)), Function(s) s = "<Notify><Subj>probe</Subj><Body>sent by " & sSessionID & "</Body></Notify>")
     End Sub
 
     <Fact>

@@ -33,15 +33,6 @@ Public Class MsgWorkerTests
     End Sub
 
     <Fact>
-    Public Sub RoutinesNotifyThroughThePeer()
-        Dim oEntry As New CyleRia.SessionEntry
-        Dim oOutputs As ArrayList = Nothing, oErrors As ArrayList = Nothing, oWarnings As ArrayList = Nothing
-        Assert.True(oEntry.BasicRoutineCall1("", "Inst2", "App1", "PROBE", New ArrayList, New ArrayList, oOutputs, oErrors, oWarnings))
-        Dim sNotify As String = Path.Combine(moInstall.PeerFolder, "notify")
-        Assert.Contains(Directory.GetFiles(sNotify).Select(Function(f) File.ReadAllText(f)), Function(s) s.StartsWith("<Notify><Subj>probe</Subj>"))
-    End Sub
-
-    <Fact>
     Public Sub TheWorkerStopsOnSIGTERM()
         Dim oWorker As Process = moInstall.StartMsgWorker()
         Threading.Thread.Sleep(2000)

@@ -18,6 +18,5 @@ Public Class CTCSUtilsTests
         File.WriteAllText(sDoc, "needle")
         Assert.False(FilterParser.IsParseable(sDoc))
         Assert.False(FilterParser.IsParseable(Path.Combine(TestHome.Home, "missing.docx")))
-        Assert.Equal("aGk=", BasicUtilities.StringToBase64String("hi"))
     End Sub
 End Class

@@ -3,8 +3,8 @@ Imports System.Web
 Imports System.Web.Hosting
 
 ''' <summary>
-''' Example host that does the web server's part for the web service, since Mono's xsp4 does not
-''' start here: serves the folder holding CTWebSvc.asmx, web.config and bin/ through ASP.NET on
+''' Stand-in for the ASP.NET web server (IIS) that hosts the web service; Mono's xsp4 does not
+''' start here. Serves the folder holding CTWebSvc.asmx, web.config and bin/ through ASP.NET on
 ''' 127.0.0.1.   CTWebSvcHost &lt;folder&gt; [port]   (default port 8080)
 ''' </summary>
 Module CTWebSvcHost
