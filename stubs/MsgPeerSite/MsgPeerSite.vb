@@ -1,5 +1,6 @@
 Imports System.Net
 Imports System.Security.Cryptography
+Imports System.Text.RegularExpressions
 Imports LanviTra
 
 ''' <summary>
@@ -11,7 +12,9 @@ Imports LanviTra
 ''' the way the peer does it (a fresh Rijndael
 ''' 256/256 key and IV, wrapped with the public key of the machine's CTSIPCKeyContainer1) and
 ''' handed out by CTRetrieveRequests2.php until the worker acknowledges it; the file then moves
-''' to &lt;folder&gt;/delivered/. Responses posted to CTAcceptResponse2.php are joined, decrypted
+''' to &lt;folder&gt;/delivered/. A file named like an id keeps its name (&lt;epoch ms&gt;_&lt;1..3&gt;_&lt;seconds&gt;,
+''' or a chat's &lt;conversation&gt;_&lt;transmission&gt;, a plain &lt;Chat&gt; sent under the key of its
+''' conversation's request); any other is named &lt;epoch ms&gt;_1_3600. Responses posted to CTAcceptResponse2.php are joined, decrypted
 ''' and stored as &lt;folder&gt;/responses/&lt;request file name&gt;. Notifications posted to
 ''' CTEmailNotifySelf.php are stored in &lt;folder&gt;/notify/, routines synced to CTRoutineSync.php
 ''' in &lt;folder&gt;/routines/, the public key sent to CTVerify.php in &lt;folder&gt;/verify/ and the
@@ -27,6 +30,8 @@ Module MsgPeerSite
     Private msFolder As String
     Private ReadOnly moServed As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly moChunks As New Dictionary(Of String, SortedDictionary(Of Integer, String))
+    Private ReadOnly moSent As New Dictionary(Of String, String)
+    Private ReadOnly moConvKeys As New Dictionary(Of String, Byte()())
 
     Sub Main(ByVal sArgs() As String)
         msFolder = Path.GetFullPath(If(sArgs.Length > 0, sArgs(0), "."))
@@ -116,8 +121,8 @@ Module MsgPeerSite
         Do
             For Each sFile In Directory.GetFiles(Path.Combine(msFolder, "requests"), "*.xml", SearchOption.AllDirectories)
                 Dim sDName As String = Path.GetFileName(Path.GetDirectoryName(sFile))
-                Dim sName As String = ServedName(sFile)
-                Dim sContent As String = EncryptRequest(File.ReadAllText(sFile))
+                Dim sContent As String = Nothing
+                Dim sName As String = ServedName(sFile, sContent)
                 ' A request dropped in a ..._chunk folder goes out in two chunks, a_b_c_1_2.dat and a_b_c_2_2.dat.
                 Dim oParts As String() = If(sDName.EndsWith("_chunk"), {sContent.Substring(0, sContent.Length \ 2), sContent.Substring(sContent.Length \ 2)}, {sContent})
                 For iPart As Integer = 1 To oParts.Length
@@ -132,19 +137,38 @@ Module MsgPeerSite
         Loop
     End Function
 
-    ''' <summary>The name a request goes by: &lt;epoch ms&gt;_1_60.xml, an hour to answer it.</summary>
-    Private Function ServedName(ByVal sFile As String) As String
+    ''' <summary>
+    ''' The name a request goes by and its contents as sent, encrypted once: a file named like an id
+    ''' (three "_" parts: &lt;epoch ms&gt;_&lt;priority&gt;_&lt;seconds&gt;, or a chat's
+    ''' &lt;conversation&gt;_&lt;transmission&gt;) keeps its name; any other becomes &lt;epoch ms&gt;_1_3600.xml,
+    ''' an hour to answer it.
+    ''' </summary>
+    Private Function ServedName(ByVal sFile As String, ByRef sContent As String) As String
         SyncLock moServed
             Dim sName As String = moServed.FirstOrDefault(Function(kv) kv.Value = sFile).Key
             If sName Is Nothing Then
-                sName = CLng((Date.UtcNow - New Date(1970, 1, 1)).TotalMilliseconds) + moServed.Count & "_1_3600.xml"
+                Dim sOwn As String = Path.GetFileNameWithoutExtension(sFile)
+                sName = If(sOwn.Split("_"c).Length = 3, sOwn, CStr(CLng((Date.UtcNow - New Date(1970, 1, 1)).TotalMilliseconds) + moServed.Count) & "_1_3600") & ".xml"
                 moServed(sName) = sFile
+                moSent(sName) = EncryptRequest(File.ReadAllText(sFile), Path.GetFileNameWithoutExtension(sName))
             End If
+            sContent = moSent(sName)
             Return sName
         End SyncLock
     End Function
 
-    Private Function EncryptRequest(ByVal sReq As String) As String
+    ''' <summary>
+    ''' A request goes out under a fresh key, kept for its conversation (ConvID); a chat (a "c" in its
+    ''' name, as the worker reads it) goes out under the key of its conversation's request.
+    ''' </summary>
+    Private Function EncryptRequest(ByVal sReq As String, ByVal sName As String) As String
+        Dim sEncrypted As String = Nothing, sErrors As String = Nothing
+        Dim sParts As String() = sName.Split("_"c)
+        Dim oConvKey As Byte()() = Nothing
+        If sName.ToUpper.Contains("C") AndAlso moConvKeys.TryGetValue(sParts(0) & "_" & sParts(1), oConvKey) Then
+            If Not FileCryptUtil.AESEncryptString(sReq, oConvKey(0), oConvKey(1), sEncrypted, sErrors) Then Throw New Exception(sErrors)
+            Return "<msg><encryptstr>" & sEncrypted & "</encryptstr></msg>"
+        End If
         Dim oKey(31) As Byte, oIV(31) As Byte
         Using oRandom As New RNGCryptoServiceProvider
             oRandom.GetBytes(oKey)
@@ -154,7 +178,8 @@ Module MsgPeerSite
         Using oContainer As New RSACryptoServiceProvider(2048, New CspParameters With {.KeyContainerName = "CTSIPCKeyContainer1", .Flags = CspProviderFlags.UseMachineKeyStore})
             oPublicKey = oContainer.ExportParameters(False)
         End Using
-        Dim sEncrypted As String = Nothing, sErrors As String = Nothing
+        Dim oConvID As Match = Regex.Match(sReq, "<ConvID>([^<]+)</ConvID>")
+        If oConvID.Success Then moConvKeys(oConvID.Groups(1).Value) = {oKey, oIV}
         If Not FileCryptUtil.AESEncryptString(sReq, oKey, oIV, sEncrypted, sErrors) Then Throw New Exception(sErrors)
         Using oRSA As New RSACryptoServiceProvider
             oRSA.ImportParameters(oPublicKey)

@@ -17,23 +17,11 @@ using UglyToad.PdfPig.Writer;
 
 namespace OfficeAutomation
 {
+    /// <summary>A PowerPoint presentation, and what Word documents and Excel workbooks share.</summary>
     public class OfficeDocument
     {
         private readonly string path;
         public OfficeDocument(string path) { this.path = path; }
-
-        /// <summary>Word's form: the output file comes first.</summary>
-        public void ExportAsFixedFormat(object outputFile, object format, object openAfterExport, object optimizeFor, object range)
-        {
-            WritePdf(Convert.ToString(outputFile));
-        }
-
-        /// <summary>Excel's form: the output file comes second.</summary>
-        public void ExportAsFixedFormat(object type, object fileName, object quality, object includeDocProperties, object ignorePrintAreas,
-                                        object from, object to, object openAfterPublish, object fixedFormatExtClassPtr)
-        {
-            WritePdf(Convert.ToString(fileName));
-        }
 
         /// <summary>PowerPoint's form.</summary>
         public void SaveAs(object fileName, object fileFormat, object embedFonts)
@@ -43,7 +31,7 @@ namespace OfficeAutomation
 
         public void Close(object saveChanges) { }
 
-        private void WritePdf(string outputFile)
+        protected void WritePdf(string outputFile)
         {
             List<string> lines = new List<string> { Path.GetFileName(path) };
             try
@@ -80,18 +68,45 @@ namespace OfficeAutomation
         }
     }
 
+    public class WordDocument : OfficeDocument
+    {
+        public WordDocument(string path) : base(path) { }
+
+        /// <summary>Word's form: the output file comes first.</summary>
+        public void ExportAsFixedFormat(object outputFile, object format, object openAfterExport, object optimizeFor, object range)
+        {
+            WritePdf(Convert.ToString(outputFile));
+        }
+    }
+
+    public class Workbook : OfficeDocument
+    {
+        public Workbook(string path) : base(path) { }
+
+        /// <summary>Excel's form: the output file comes second; all but the type are optional (callers pass Type.Missing).</summary>
+        public void ExportAsFixedFormat(object type, object fileName = null, object quality = null, object includeDocProperties = null, object ignorePrintAreas = null,
+                                        object from = null, object to = null, object openAfterPublish = null, object fixedFormatExtClassPtr = null)
+        {
+            WritePdf(Convert.ToString(fileName));
+        }
+    }
+
     public class DocumentCollection
     {
-        public OfficeDocument Open(object fileName) { return new OfficeDocument(Convert.ToString(fileName)); }
+        private readonly Func<string, OfficeDocument> open;
+        public DocumentCollection(Func<string, OfficeDocument> open) { this.open = open; }
+        public OfficeDocument Open(object fileName) { return open(Convert.ToString(fileName)); }
         public OfficeDocument Open(object fileName, object readOnly, object untitled, object withWindow) { return Open(fileName); }
     }
 
     public class OfficeApplication
     {
-        private readonly DocumentCollection documents = new DocumentCollection();
+        private readonly DocumentCollection documents = new DocumentCollection(path => new WordDocument(path));
+        private readonly DocumentCollection workbooks = new DocumentCollection(path => new Workbook(path));
+        private readonly DocumentCollection presentations = new DocumentCollection(path => new OfficeDocument(path));
         public DocumentCollection Documents { get { return documents; } }
-        public DocumentCollection Workbooks { get { return documents; } }
-        public DocumentCollection Presentations { get { return documents; } }
+        public DocumentCollection Workbooks { get { return workbooks; } }
+        public DocumentCollection Presentations { get { return presentations; } }
         public void Quit() { }
     }
 

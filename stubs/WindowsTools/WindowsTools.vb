@@ -6,8 +6,7 @@ Imports System.Security.Cryptography
 ''' and start a service), dcomperm.exe (-aa / -al AppID set|list, -runas), regtlibv12.exe (type
 ''' library registration), aspnet_regiis.exe (-pc / -pz create or delete the RSA key container for
 ''' real, -pa grant it), CTOutProcCOMInst1/2.exe (/regserver, /unregserver) and java.exe (in
-''' JavaHome/bin: the product's Java test client is not here, so the result file it is given says
-''' so). Groups, members, permissions and registrations are kept in WindowsTools.state in the
+''' JavaHome/bin: the Java test client, JavaTestClient.vb). Groups, members, permissions and registrations are kept in WindowsTools.state in the
 ''' SystemRoot folder, so a later call reads back what an earlier one was told. Exit code 0 on
 ''' success, 2 on failure.
 ''' </summary>
@@ -31,10 +30,7 @@ Module WindowsTools
                 oState.RemoveAll(Function(l) l.StartsWith("comserver" & vbTab & sTool & vbTab))
                 Record(oState, "comserver", sTool, If(sArgs.Contains("/unregserver"), "unregistered", "registered"))
                 iRet = 0
-            Case "java"
-                ' The product's Java test client is not here: the result file says what it was asked.
-                File.WriteAllText(sArgs.Last, "The Java test client is not available here; asked for: " & String.Join(" ", sArgs) & vbCrLf)
-                iRet = 0
+            Case "java" : iRet = JavaTestClient.Run(sArgs)
         End Select
         File.WriteAllLines(msState, oState)
         Return iRet

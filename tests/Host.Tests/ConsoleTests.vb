@@ -233,14 +233,16 @@ Public Class ConsoleTests
         ' Result files are named by the second: the Java run gets a file of its own a second later.
         Threading.Thread.Sleep(1100)
         Find(Of ComboBox)("cbTREntryPoint").SelectedItem = "Java"
+        Dim oEarlier As String() = Directory.GetFiles(sResults)
         Press("btnTRStartTest")
-        Dim bJavaResult As Boolean
-        For i As Integer = 1 To 100
-            bJavaResult = Directory.GetFiles(sResults).Any(Function(f) File.ReadAllText(f).Contains("com.obvezo.TestRoutineClient"))
-            If bJavaResult Then Exit For
+        ' The last run's settings stand: one thread, a session of two calls.
+        Dim sJavaResult As String = String.Empty
+        For i As Integer = 1 To 300
+            sJavaResult = String.Concat(Directory.GetFiles(sResults).Except(oEarlier).Select(Function(f) File.ReadAllText(f)))
+            If sJavaResult.Contains("CALL 2 output array values:") Then Exit For
             Threading.Thread.Sleep(100)
         Next
-        Assert.True(bJavaResult)
+        Assert.Matches("THREAD 1, CALL 2 to BasicRoutineCall1 returns True\r\nTHREAD 1, CALL 2 output array values:\r\n\tHello\r\n\tWorld", sJavaResult)
     End Sub
 
     <Fact>

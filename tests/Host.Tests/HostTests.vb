@@ -52,19 +52,29 @@ Public Class HostTests
 
     <Fact>
     Public Sub ExportPDFReturnsThePdfOfADocument()
-        Dim sDoc As String = Path.Combine(moInstall.Home, "report.docx")
-        Using oZip = IO.Compression.ZipFile.Open(sDoc, IO.Compression.ZipArchiveMode.Create)
-            Using oWriter As New StreamWriter(oZip.CreateEntry("word/document.xml").Open())
-                oWriter.Write("<w:document xmlns:w=""urn:w""><w:body><w:p><w:r><w:t>Quarterly report</w:t></w:r></w:p></w:body></w:document>")
+        ' A Word document (Word's ExportAsFixedFormat) and a workbook with text in two cells (Excel's, optional arguments missing).
+        For Each oDoc In {({"report.docx", "word/document.xml", "<w:document xmlns:w=""urn:w""><w:body><w:p><w:r><w:t>Quarterly report</w:t></w:r></w:p></w:body></w:document>"}, {"Quarterly report"}),
+                          ({"sheet.xlsx", "xl/sharedStrings.xml", "<sst xmlns=""urn:s""><si><t>Revenue</t></si><si><t>Costs</t></si></sst>", _
+                            "xl/worksheets/sheet1.xml", "<worksheet xmlns=""urn:s""><sheetData><row r=""1""><c r=""A1"" t=""s""><v>0</v></c><c r=""B1"" t=""s""><v>1</v></c></row></sheetData></worksheet>"}, {"Revenue", "Costs"})}
+            Dim sDoc As String = Path.Combine(moInstall.Home, oDoc.Item1(0))
+            Using oZip = IO.Compression.ZipFile.Open(sDoc, IO.Compression.ZipArchiveMode.Create)
+                For i As Integer = 1 To oDoc.Item1.Length - 1 Step 2
+                    Using oWriter As New StreamWriter(oZip.CreateEntry(oDoc.Item1(i)).Open())
+                        oWriter.Write(oDoc.Item1(i + 1))
+                    End Using
+                Next
             End Using
-        End Using
-        Dim oOutputs As ArrayList = Nothing, oErrors As ArrayList = Nothing
-        Assert.True(CallRoutine("", "Inst1", "EXPORTPDF", oOutputs, oErrors, sDoc))
-        Assert.Equal("report.pdf", oOutputs(0))
-        Using oPdf = UglyToad.PdfPig.PdfDocument.Open(Convert.FromBase64String(CStr(oOutputs(1))))
-            Assert.Contains("Quarterly report", oPdf.GetPage(1).Text)
-        End Using
-        Assert.False(File.Exists(Path.Combine(moInstall.Home, "report.pdf")))
+            Dim oOutputs As ArrayList = Nothing, oErrors As ArrayList = Nothing
+            Assert.True(CallRoutine("", "Inst1", "EXPORTPDF", oOutputs, oErrors, sDoc), String.Join("; ", oErrors.Cast(Of String)))
+            Dim sPdf As String = Path.ChangeExtension(oDoc.Item1(0), "pdf")
+            Assert.Equal(sPdf, oOutputs(0))
+            Using oPdf = UglyToad.PdfPig.PdfDocument.Open(Convert.FromBase64String(CStr(oOutputs(1))))
+                For Each sText In oDoc.Item2
+                    Assert.Contains(sText, oPdf.GetPage(1).Text)
+                Next
+            End Using
+            Assert.False(File.Exists(Path.Combine(moInstall.Home, sPdf)))
+        Next
     End Sub
 
     <Fact>

@@ -19,6 +19,10 @@ Public Class MsgWorkerTests
         DropRequest("public", "pub", "HELLOWORLD", HostInstall.PIN)
         DropRequest("good", "priv", "HELLOWORLD", HostInstall.PIN)
         DropRequest("chunked", "priv_chunk", "HELLOWORLD", HostInstall.PIN)
+        ' Named like an id (priority 3), it keeps its name; a "c" in a name marks a chat, filed under inq/chat.
+        Dim sOwnID As String = CLng((Date.UtcNow - New Date(1970, 1, 1)).TotalMilliseconds) & "_3_3600"
+        DropRequest(sOwnID, "priv", "HELLOWORLD", HostInstall.PIN)
+        File.WriteAllText(Path.Combine(moInstall.PeerFolder, "requests", "new_pub", "1700000000009_9c_00000001.xml"), "<Chat><ConvID>1700000000009_9c</ConvID><Txt>hi</Txt></Chat>")
         Dim sResponse As String = Path.Combine(moInstall.PeerFolder, "responses", "good.xml")
         Assert.True(HostInstall.WaitForFile(sResponse), "no response")
         Dim oResp As New Xml.XmlDocument
@@ -28,6 +32,10 @@ Public Class MsgWorkerTests
         Assert.True(File.Exists(Path.Combine(moInstall.PeerFolder, "delivered", "good.xml")))
         Assert.True(HostInstall.WaitForFile(Path.Combine(moInstall.PeerFolder, "responses", "chunked.xml")), "no response to the chunked request")
         Assert.False(Directory.Exists(Path.Combine(moInstall.Data, "msgpeerlog", "20200101")))
+        Assert.True(HostInstall.WaitForFile(Path.Combine(moInstall.Data, "inq", "reqarch", sOwnID & ".xml")), "no request kept its name")
+        Dim sChat As String = Path.Combine(moInstall.Data, "inq", "chat", "1700000000009_9c_00000001.xml")
+        Assert.True(HostInstall.WaitForFile(sChat), "no chat")
+        Assert.StartsWith("<msg><PLvl>pub</PLvl>", File.ReadAllText(sChat))
         Assert.False(File.Exists(Path.Combine(moInstall.PeerFolder, "responses", "wrongpin.xml")))
         Assert.False(File.Exists(Path.Combine(moInstall.PeerFolder, "responses", "public.xml")))
     End Sub
