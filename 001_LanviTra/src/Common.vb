@@ -210,13 +210,13 @@ Public Class Common
     End Function
 
     ''' <summary>
-    ''' The routine sName of &lt;Config&gt;\PublishRoutines.config
+    ''' The routine sName of &lt;Config&gt;\PublishRoutines.config, whose names are stored upper-cased
     ''' (//Routines/&lt;name&gt;/{Descr, Status, Privacy, BFile, EFile, InArgs/InArg, OutArgs/OutArg}).
     ''' </summary>
     Public Shared Function GetPublishedRoutineDetails(ByVal sName As String, ByRef oRoutine As PublishedRoutineStruct, ByRef sErrors As String) As Boolean
         Dim oXmlDoc As XmlDocument = LoadConfigFile("PublishRoutines.config", sErrors)
         If oXmlDoc Is Nothing Then Return False
-        Dim oNode As XmlNode = oXmlDoc.SelectSingleNode("//Routines/" & sName)
+        Dim oNode As XmlNode = oXmlDoc.SelectSingleNode("//Routines/" & sName.ToUpper)
         If oNode Is Nothing Then
             sErrors = "Routine " & sName & " is not published"
             Return False
@@ -441,7 +441,7 @@ Public Class Common
         If oManaged Is Nothing OrElse oPublished Is Nothing Then Return False
         oList = New List(Of String)
         For Each oNode As XmlNode In oManaged.SelectNodes("//Routines/*")
-            If oPublished.SelectSingleNode("//Routines/" & oNode.Name) Is Nothing Then oList.Add(oNode.Name)
+            If oPublished.SelectSingleNode("//Routines/" & oNode.Name.ToUpper) Is Nothing Then oList.Add(oNode.Name)
         Next
         Return True
     End Function

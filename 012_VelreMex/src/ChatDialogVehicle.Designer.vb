@@ -24,6 +24,7 @@ Partial Class ChatDialogVehicle
     Private Sub InitializeComponent()
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(ChatDialogVehicle))
         Me.gpRequest = New System.Windows.Forms.GroupBox()
+        Me.btnBackToReq = New System.Windows.Forms.Button()
         Me.lblSrcDealer = New System.Windows.Forms.LinkLabel()
         Me.lblSrcInternet = New System.Windows.Forms.Label()
         Me.txtInput6 = New System.Windows.Forms.TextBox()
@@ -61,6 +62,7 @@ Partial Class ChatDialogVehicle
         '
         'gpRequest
         '
+        Me.gpRequest.Controls.Add(Me.btnBackToReq)
         Me.gpRequest.Controls.Add(Me.lblSrcDealer)
         Me.gpRequest.Controls.Add(Me.lblSrcInternet)
         Me.gpRequest.Controls.Add(Me.txtInput6)
@@ -84,6 +86,15 @@ Partial Class ChatDialogVehicle
         Me.gpRequest.TabIndex = 0
         Me.gpRequest.TabStop = False
         Me.gpRequest.Text = "Original Request"
+        '
+        'btnBackToReq
+        '
+        Me.btnBackToReq.Location = New System.Drawing.Point(440, 20)
+        Me.btnBackToReq.Name = "btnBackToReq"
+        Me.btnBackToReq.Size = New System.Drawing.Size(121, 23)
+        Me.btnBackToReq.TabIndex = 32
+        Me.btnBackToReq.Text = "Back To Request"
+        Me.btnBackToReq.UseVisualStyleBackColor = True
         '
         'lblSrcDealer
         '
@@ -384,6 +395,7 @@ Partial Class ChatDialogVehicle
 
     End Sub
     Friend WithEvents gpRequest As System.Windows.Forms.GroupBox
+    Friend WithEvents btnBackToReq As System.Windows.Forms.Button
     Friend WithEvents txtInput4 As System.Windows.Forms.TextBox
     Friend WithEvents lblInput4 As System.Windows.Forms.Label
     Friend WithEvents txtInput3 As System.Windows.Forms.TextBox

@@ -245,6 +245,11 @@ Public Class ChatDialogVehicle
      ByVal e As System.EventArgs) Handles btnBrowse.Click
         Do_btnBrowse_Click(txtFileName)
     End Sub
+
+    Private Sub btnBackToReq_Click(ByVal sender As System.Object,
+     ByVal e As System.EventArgs) Handles btnBackToReq.Click
+        Do_btnBackToReq_Click()
+    End Sub
     '------------------------------------------------------------
     '   Private Event: btnSend_Click()
     '   Purpose: Sends user selectedchat file or free 

@@ -308,9 +308,10 @@ Public Class TickerBase
     End Function
 
     ''' <summary>
-    ''' Back to the request from its chat: brings the ticker forward.
+    ''' Back to the request from its chat: brings the ticker forward; the form holding the grids
+    ''' selects the request's row.
     ''' </summary>
-    Friend Sub ReSelectReqFromChatDlg(ByVal sReqID As String)
+    Friend Overridable Sub ReSelectReqFromChatDlg(ByVal sReqID As String)
         Me.Activate()
     End Sub
 

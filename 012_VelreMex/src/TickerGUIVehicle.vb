@@ -1191,6 +1191,12 @@ Public Class TickerGUIVehicle
                 If Utils.LoadRequestStructFromFile(sManReqRespID, oRequestStruct, False, oResponseStruct, msRootDataDirectory, sStep) = False Then
                     Throw New Exception(sStep)
                 Else
+                    ' The chat shows the user's own request (its My Requests row, read from outq/man_req)
+                    ' and keeps the answer's key for its files.
+                    Dim oMine As ListViewItem = lvMyRequests.Items.Cast(Of ListViewItem).First(Function(r) r.SubItems(ManRequestColsEnum.ReqID).Text = sReqFile)
+                    oRequestStruct.ReqID = sReqFile
+                    oRequestStruct.ReqTime = New IO.FileInfo(msRootDataDirectory & "outq" & IO.Path.DirectorySeparatorChar & "man_req" & IO.Path.DirectorySeparatorChar & sReqFile & ".xml").CreationTime
+                    oRequestStruct.InputArgList = Enumerable.Range(ManRequestColsEnum.Make, 6).Select(Function(i) oMine.SubItems(i).Text).ToList
                     If Me.LaunchOrFocusChatDialog(sConvID, oRequestStruct, UITypeEnum.Vehicle, sStep) = False Then
                         Throw New Exception(sStep)
                     End If
@@ -1203,6 +1209,23 @@ Public Class TickerGUIVehicle
             MessageBox.Show(ex.Message)
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' Back to the request from its chat: selects its row, in Internet Requests or, for the user's
+    ''' own request, in My Requests.
+    ''' </summary>
+    Friend Overrides Sub ReSelectReqFromChatDlg(ByVal sReqID As String)
+        MyBase.ReSelectReqFromChatDlg(sReqID)
+        For Each oGrid In {(lvRequests, CInt(TickerContext.RequestColsEnum.ReqID), TabPageEnum.Requests), (lvMyRequests, CInt(ManRequestColsEnum.ReqID), TabPageEnum.MyRequests)}
+            Dim oRow As ListViewItem = oGrid.Item1.Items.Cast(Of ListViewItem).FirstOrDefault(Function(r) r.SubItems(oGrid.Item2).Text = sReqID)
+            If oRow Is Nothing Then Continue For
+            tcTickerTabs.SelectedIndex = oGrid.Item3
+            oGrid.Item1.SelectedItems.Clear()
+            oRow.Selected = True
+            oRow.EnsureVisible()
+            Exit For
+        Next
     End Sub
 
     ''' <summary>

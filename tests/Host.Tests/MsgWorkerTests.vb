@@ -19,9 +19,10 @@ Public Class MsgWorkerTests
         DropRequest("public", "pub", "HELLOWORLD", HostInstall.PIN)
         DropRequest("good", "priv", "HELLOWORLD", HostInstall.PIN)
         DropRequest("chunked", "priv_chunk", "HELLOWORLD", HostInstall.PIN)
-        ' Named like an id (priority 3), it keeps its name; a "c" in a name marks a chat, filed under inq/chat.
+        ' Named like an id (priority 3), it keeps its name, and its routine's name is matched whatever its case;
+        ' a "c" in a name marks a chat, filed under inq/chat.
         Dim sOwnID As String = CLng((Date.UtcNow - New Date(1970, 1, 1)).TotalMilliseconds) & "_3_3600"
-        DropRequest(sOwnID, "priv", "HELLOWORLD", HostInstall.PIN)
+        DropRequest(sOwnID, "priv", "HelloWorld", HostInstall.PIN)
         File.WriteAllText(Path.Combine(moInstall.PeerFolder, "requests", "new_pub", "1700000000009_9c_00000001.xml"), "<Chat><ConvID>1700000000009_9c</ConvID><Txt>hi</Txt></Chat>")
         Dim sResponse As String = Path.Combine(moInstall.PeerFolder, "responses", "good.xml")
         Assert.True(HostInstall.WaitForFile(sResponse), "no response")
@@ -32,6 +33,8 @@ Public Class MsgWorkerTests
         Assert.True(File.Exists(Path.Combine(moInstall.PeerFolder, "delivered", "good.xml")))
         Assert.True(HostInstall.WaitForFile(Path.Combine(moInstall.PeerFolder, "responses", "chunked.xml")), "no response to the chunked request")
         Assert.False(Directory.Exists(Path.Combine(moInstall.Data, "msgpeerlog", "20200101")))
+        Assert.True(HostInstall.WaitForFile(Path.Combine(moInstall.PeerFolder, "responses", sOwnID & ".xml")), "no response to " & sOwnID)
+        Assert.Contains("<Ret>true</Ret>", File.ReadAllText(Path.Combine(moInstall.PeerFolder, "responses", sOwnID & ".xml")))
         Assert.True(HostInstall.WaitForFile(Path.Combine(moInstall.Data, "inq", "reqarch", sOwnID & ".xml")), "no request kept its name")
         Dim sChat As String = Path.Combine(moInstall.Data, "inq", "chat", "1700000000009_9c_00000001.xml")
         Assert.True(HostInstall.WaitForFile(sChat), "no chat")

@@ -73,12 +73,17 @@ Public Class TickerTests
         Return Find(Of ListView)(moForm, sGrid).Items.Cast(Of ListViewItem).FirstOrDefault(Function(r) r.SubItems(iCell).Text = sID)
     End Function
 
-    Private Sub SelectRow(ByVal oRow As ListViewItem)
+    Private Shared Function TabOf(ByVal oRow As ListViewItem) As TabPage
         Dim oTab As Control = oRow.ListView
         Do Until TypeOf oTab Is TabPage
             oTab = oTab.Parent
         Loop
-        CType(oTab.Parent, TabControl).SelectedTab = CType(oTab, TabPage)
+        Return CType(oTab, TabPage)
+    End Function
+
+    Private Sub SelectRow(ByVal oRow As ListViewItem)
+        Dim oTab As TabPage = TabOf(oRow)
+        CType(oTab.Parent, TabControl).SelectedTab = oTab
         oRow.ListView.SelectedItems.Clear()
         oRow.Selected = True
         Application.DoEvents()
@@ -86,6 +91,15 @@ Public Class TickerTests
 
     Private Shared Sub DoubleClick(ByVal oControl As Control)
         GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(oControl, {EventArgs.Empty})
+    End Sub
+
+    ''' <summary>Back To Request from a chat, with another tab shown: the request's row is selected on its tab.</summary>
+    Private Sub BackToRequest(ByVal oChat As ChatDialogVehicle, ByVal oRow As ListViewItem)
+        Find(Of TabControl)(moForm, "tcTickerTabs").SelectedIndex = 2
+        oRow.ListView.SelectedItems.Clear()
+        Find(Of Button)(oChat, "btnBackToReq").PerformClick()
+        Assert.True(oRow.Selected)
+        Assert.Same(TabOf(oRow), Find(Of TabControl)(moForm, "tcTickerTabs").SelectedTab)
     End Sub
 
     Private Function PeerFile(ByVal ParamArray sParts As String()) As String
@@ -185,6 +199,9 @@ Public Class TickerTests
         Assert.Equal("35 each", Find(Of TextBox)(moForm, "txtMyRequestsRespTxt").Text)
         DoubleClick(oResponse.ListView)
         Dim oChat As ChatDialogVehicle = Application.OpenForms.OfType(Of ChatDialogVehicle).Single
+        ' It shows the user's own request, and Back To Request selects it in My Requests.
+        Assert.Equal({"Land Rover", "Defender", (Date.Now.Year + 1).ToString}, {"txtInput1", "txtInput2", "txtInput3"}.Select(Function(n) Find(Of TextBox)(oChat, n).Text))
+        BackToRequest(oChat, oMine)
         Assert.Contains("Responding to your request:" & vbLf & "35 each", Find(Of Control)(oChat, "pnlTranscript").Controls.Cast(Of Control).SelectMany(Function(p) p.Controls.Cast(Of Control)).Select(Function(c) c.Text.Replace(vbCrLf, vbLf)))
         Assert.True(Find(Of LinkLabel)(oChat, "lblSrcDealer").Visible)
         Assert.True(WaitFor(Function() Not oMine.Font.Bold))
@@ -224,6 +241,7 @@ Public Class TickerTests
         Assert.False(Row("lvConversations", sConv).Font.Bold)
         Assert.Equal(0, Find(Of TabControl)(moForm, "tcTickerTabs").TabPages(2).ImageIndex)
         Assert.True(File.Exists(Path.Combine(moInstall.Data, "tickerviewed", "txmn_" & sConv & "_00000042")))
+        BackToRequest(oChat, Row("lvRequests", oReq.Item1))
 
         Dim sFile As String = Path.Combine(moInstall.Home, "photo.bin")
         File.WriteAllBytes(sFile, {1, 2, 3})
@@ -238,8 +256,9 @@ Public Class TickerTests
     Public Sub NewRequestsRunTheScriptAndExitEndsTheWindow()
         Dim oDoc As New Xml.XmlDocument
         oDoc.Load(Path.Combine(moInstall.Data, "Config", "PublishRoutines.config"))
-        If oDoc.SelectSingleNode("//Routines/RecordPartSearch") Is Nothing Then
-            oDoc.DocumentElement("Routines").AppendChild(oDoc.ImportNode(New Xml.XmlDocument With {.InnerXml = "<RecordPartSearch><InArgs><InArg><Name>Make</Name></InArg></InArgs></RecordPartSearch>"}.DocumentElement, True))
+        ' Published as the console stores it, upper-cased; the request names it in its own case.
+        If oDoc.SelectSingleNode("//Routines/RECORDPARTSEARCH") Is Nothing Then
+            oDoc.DocumentElement("Routines").AppendChild(oDoc.ImportNode(New Xml.XmlDocument With {.InnerXml = "<RECORDPARTSEARCH><InArgs><InArg><Name>Make</Name></InArg></InArgs></RECORDPARTSEARCH>"}.DocumentElement, True))
             oDoc.Save(Path.Combine(moInstall.Data, "Config", "PublishRoutines.config"))
         End If
         DropRequest("RecordPartSearch", 2, "1700000000006_66c", "web", "shopper", {"Saab"})
