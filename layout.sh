@@ -9,7 +9,7 @@ root=$(cd "$(dirname "$0")" && pwd)
 home=$(realpath -m "$1"); out=bin/Release/net48
 export CTSIPC_HOME="$home" SystemRoot="${SystemRoot:-$root/stubs/WindowsTools/$out/SystemRoot}" MONO_IOMAP=all
 mkdir -p "$home/Bin"
-for p in CTRServer/src/Inst1 CTRServer/src/Inst2 CyleRiaExample/src 003_CTMsgWorker/src 012_VelreMex/src 005_CTUtils/src 002_CTConsole/src; do cp -f "$root/$p/$out/"* "$home/Bin/"; done
+for p in CTRServer/src/Inst1 CTRServer/src/Inst2 CTDsktpInteract/src CyleRiaExample/src 003_CTMsgWorker/src 012_VelreMex/src 005_CTUtils/src 002_CTConsole/src; do cp -f "$root/$p/$out/"* "$home/Bin/"; done
 cp -f "$root"/010_part/src/$out/{HelloWorld,JScriptRuntime}.dll "$root"/013_part/src/$out/TickerOnNewReq.dll \
       "$root"/stubs/OfficeAutomation/$out/OfficeAutomation.dll "$root"/005_CTUtils/src/Resources/CyleRia.dll.config "$home/Bin/"
 # The out-of-process COM servers are not built here: their registration stand-in takes their place.

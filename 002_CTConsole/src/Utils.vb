@@ -1974,7 +1974,7 @@ Friend Class Utils
             If sWinDir.EndsWith(Path.DirectorySeparatorChar) = False Then sWinDir = sWinDir & Path.DirectorySeparatorChar
             ' The full path to Schtasks.exe is built from windir instead of relying on the search
             ' path.
-            sScheduledTaskExe = sWinDir & "system32\Schtasks.exe"
+            sScheduledTaskExe = sWinDir & "System32" & Path.DirectorySeparatorChar & "Schtasks.exe"
 
             '2.  Identify the full path to CTLogonStart.exe
             sProcessingInfo = "Getting Obvezo Home directory"
@@ -2033,7 +2033,7 @@ Friend Class Utils
                 Throw New Exception("Unable to read environmental variable")
             End If
             If sWinDir.EndsWith(Path.DirectorySeparatorChar) = False Then sWinDir = sWinDir & Path.DirectorySeparatorChar
-            sScheduledTaskExe = sWinDir & "system32\Schtasks.exe"
+            sScheduledTaskExe = sWinDir & "System32" & Path.DirectorySeparatorChar & "Schtasks.exe"
 
             '2.  Use the Schedule Task Manager ("Schtasks.exe") to query the scheduled task
             sProcessingInfo = "Creating process to list scheduled tasks"

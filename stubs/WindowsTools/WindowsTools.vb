@@ -5,7 +5,8 @@ Imports System.Security.Cryptography
 ''' the name it is started under: net.exe (localgroup: create, add a member, list; user /ADD; stop
 ''' and start a service), dcomperm.exe (-aa / -al AppID set|list, -runas), regtlibv12.exe (type
 ''' library registration), aspnet_regiis.exe (-pc / -pz create or delete the RSA key container for
-''' real, -pa grant it), CTOutProcCOMInst1/2.exe (/regserver, /unregserver) and java.exe (in
+''' real, -pa grant it), Schtasks.exe (in %windir%\system32: /create and /query a task),
+''' CTOutProcCOMInst1/2.exe (/regserver, /unregserver) and java.exe (in
 ''' JavaHome/bin: the Java test client, JavaTestClient.vb). Groups, members, permissions and registrations are kept in WindowsTools.state in the
 ''' SystemRoot folder, so a later call reads back what an earlier one was told. Exit code 0 on
 ''' success, 2 on failure.
@@ -31,6 +32,7 @@ Module WindowsTools
                 Record(oState, "comserver", sTool, If(sArgs.Contains("/unregserver"), "unregistered", "registered"))
                 iRet = 0
             Case "java" : iRet = JavaTestClient.Run(sArgs)
+            Case "schtasks" : iRet = SchTasks(sArgs, oState)
         End Select
         File.WriteAllLines(msState, oState)
         Return iRet
@@ -115,6 +117,28 @@ Module WindowsTools
         Else
             Return 2
         End If
+        Return 0
+    End Function
+
+    ''' <summary>schtasks /create /tn "name" /tr "program" /sc schedule | /query /tn "name"</summary>
+    Private Function SchTasks(ByVal sArgs() As String, ByVal oState As List(Of String)) As Integer
+        Dim iName As Integer = Array.IndexOf(sArgs, "/tn") + 1
+        If iName = 0 OrElse iName >= sArgs.Length Then Return 2
+        Dim sName As String = sArgs(iName)
+        If sArgs(0).ToLower = "/create" Then
+            Dim iRun As Integer = Array.IndexOf(sArgs, "/tr") + 1, iSchedule As Integer = Array.IndexOf(sArgs, "/sc") + 1
+            If iRun = 0 OrElse iSchedule = 0 OrElse Math.Max(iRun, iSchedule) >= sArgs.Length Then Return 2
+            oState.RemoveAll(Function(l) l.StartsWith("task" & vbTab & sName & vbTab))
+            Record(oState, "task", sName, sArgs(iRun) & " (" & sArgs(iSchedule) & ")")
+            Console.WriteLine("SUCCESS: The scheduled task """ & sName & """ has successfully been created.")
+            Return 0
+        End If
+        Dim sTask As String = Values(oState, "task", sName).FirstOrDefault
+        If sTask Is Nothing Then
+            Console.WriteLine("ERROR: The system cannot find the file specified.")
+            Return 1
+        End If
+        Console.WriteLine("TaskName: " & sName & vbCrLf & "Task To Run: " & sTask)
         Return 0
     End Function
 

@@ -64,7 +64,7 @@ Public Class HostInstall
             New LanviTra.Common.MsgPeerSecureSettingsStruct With {.OrgCode = "org1", .MachineCode = "machine1", .UserName = "user", .Password = "pwd", .PIN = PIN}, sErrors), sErrors)
     End Sub
 
-    Private Sub EditConfig(ByVal sName As String, ByVal oEdit As Action(Of XmlDocument))
+    Friend Sub EditConfig(ByVal sName As String, ByVal oEdit As Action(Of XmlDocument))
         Dim sPath As String = Path.Combine(Data, "Config", sName & ".config")
         Dim oDoc As New XmlDocument
         oDoc.Load(sPath)
@@ -121,7 +121,7 @@ Public Class HostInstall
     End Function
 
     ''' <summary>A program under Mono whose output is read and dropped, so it holds none of the runner's.</summary>
-    Private Shared Function StartMono(ByVal ParamArray sArgs() As String) As Process
+    Friend Shared Function StartMono(ByVal ParamArray sArgs() As String) As Process
         Dim oProcess As Process = Process.Start(New ProcessStartInfo("mono", String.Join(" ", sArgs)) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
         oProcess.BeginOutputReadLine()
         oProcess.BeginErrorReadLine()

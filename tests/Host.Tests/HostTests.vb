@@ -78,6 +78,27 @@ Public Class HostTests
     End Sub
 
     <Fact>
+    Public Sub WithDesktopInteractionCTDsktpInteractStartsTheServer()
+        For Each iPid In moInstall.ServerPids("Inst1")
+            Process.GetProcessById(iPid).Kill()
+        Next
+        Dim oDsktp As Process = HostInstall.StartMono(Path.Combine(moInstall.Home, "Bin", "CTDsktpInteract.exe"))
+        Try
+            moInstall.EditConfig("SystemSettings", Sub(oDoc) oDoc.SelectSingleNode("//Instances/Inst1/App1/ServerDesktopInteract").InnerText = "true")
+            Assert.True(HostInstall.WaitForFile(Path.Combine(Path.GetTempPath(), "CTDsktpInteract" & oDsktp.Id)), "CTDsktpInteract does not serve")
+            Dim oOutputs As ArrayList = Nothing, oErrors As ArrayList = Nothing, oWarnings As ArrayList = Nothing
+            Assert.True(New CyleRia.SessionEntry().BasicRoutineCall1("", "Inst1", "App1", "HELLOWORLD", New ArrayList, New ArrayList, oOutputs, oErrors, oWarnings))
+            ' The server's parent (the fourth field of /proc/<pid>/stat) is CTDsktpInteract.
+            Dim oPids As List(Of Integer) = moInstall.ServerPids("Inst1")
+            Assert.NotEmpty(oPids)
+            Assert.All(oPids, Sub(iPid) Assert.Equal(CStr(oDsktp.Id), File.ReadAllText("/proc/" & iPid & "/stat").Split(" "c)(3)))
+        Finally
+            moInstall.EditConfig("SystemSettings", Sub(oDoc) oDoc.SelectSingleNode("//Instances/Inst1/App1/ServerDesktopInteract").InnerText = "false")
+            oDsktp.Kill()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AnUnregisteredRoutineOrAppIsRefused()
         Dim oOutputs As ArrayList = Nothing, oErrors As ArrayList = Nothing
         Assert.False(CallRoutine("", "Inst1", "NOSUCHROUTINE", oOutputs, oErrors))
