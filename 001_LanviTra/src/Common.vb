@@ -94,6 +94,7 @@ Public Class Common
         Public Instance As String
         Public App As String
         Public ServerDesktopInteract As Boolean
+        Public ServerLogRetention As Integer
     End Structure
 
     ''' <summary>
@@ -391,6 +392,22 @@ Public Class Common
     End Function
 
     ''' <summary>
+    ''' Opens the address kept under sTag in CTGlobal.config (UserGuide, SupportRequest) in the
+    ''' browser, as the console opens the HomeWeb overview.
+    ''' </summary>
+    Public Shared Function OpenGlobalConfigPage(ByVal sTag As String, ByRef sErrors As String) As Boolean
+        Dim sURL As String = GetGlobalConfigSetting(sTag, sErrors)
+        If sURL.Length = 0 Then Return False
+        Try
+            Process.Start(New ProcessStartInfo With {.UseShellExecute = True, .FileName = "iexplore", .Arguments = "-new " & sURL})
+            Return True
+        Catch ex As Exception
+            sErrors = "Unable to open " & sURL & "; " & ex.Message
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
     ''' Every instance/app of SystemSettings.config (Instances/&lt;inst&gt;/&lt;app&gt;).
     ''' </summary>
     Public Shared Function GetSysSettingList(ByRef oList As List(Of SysSettingsStruct), ByRef sErrors As String) As Boolean
@@ -402,6 +419,7 @@ Public Class Common
             oSetting.Instance = oApp.ParentNode.Name
             oSetting.App = oApp.Name
             oSetting.ServerDesktopInteract = oApp("ServerDesktopInteract") IsNot Nothing AndAlso StringIsBooleanTrue(oApp("ServerDesktopInteract").InnerText)
+            oSetting.ServerLogRetention = If(oApp(Constants.SERVERLOGRETENTIONTAG) Is Nothing, Constants.DEFAULTSERVERLOGRETENTION, CInt(Val(oApp(Constants.SERVERLOGRETENTIONTAG).InnerText)))
             oList.Add(oSetting)
         Next
         Return True

@@ -293,6 +293,9 @@ Public Class Constants
     ''' These are tag names, not addresses. The URLs themselves come from the settings file.
     ''' </summary>
     Public Const XMLHWSIGNUPURLTAG As String = "HomeWebSignup"
+    'user guide and support request pages (Help menus)
+    Public Const XMLUSERGUIDEURLTAG As String = "UserGuide"
+    Public Const XMLSUPPORTREQUESTURLTAG As String = "SupportRequest"
     ''' <summary>
     ''' These page names are relative, with no host or path part.
     ''' </summary>

@@ -298,7 +298,10 @@ Partial Public Class CTGUI
     Private Sub txtMngHWOrgCode_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtMngHWOrgCode.TextChanged
         ' Assigning Text here re-raises TextChanged, and the second pass finds the text already
         ' trimmed and lower-cased. Leading and trailing spaces can never be kept.
+        ' The caret stays where the user typed (assigning Text puts it at the start).
+        Dim iCaret As Integer = txtMngHWOrgCode.SelectionStart
         txtMngHWOrgCode.Text = txtMngHWOrgCode.Text.Trim.ToLower
+        txtMngHWOrgCode.SelectionStart = Math.Min(iCaret, txtMngHWOrgCode.TextLength)
         mbMngHWTabChanged = True
         btnMngHWSave.Enabled = True
         btnMngHWRevert.Enabled = True
@@ -306,7 +309,9 @@ Partial Public Class CTGUI
 
     Private Sub txtMngHWMachineCode_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtMngHWMachineCode.TextChanged
         ' Same normalisation as the organisation code.
+        Dim iCaret As Integer = txtMngHWMachineCode.SelectionStart
         txtMngHWMachineCode.Text = txtMngHWMachineCode.Text.Trim.ToLower
+        txtMngHWMachineCode.SelectionStart = Math.Min(iCaret, txtMngHWMachineCode.TextLength)
         mbMngHWTabChanged = True
         btnMngHWSave.Enabled = True
         btnMngHWRevert.Enabled = True

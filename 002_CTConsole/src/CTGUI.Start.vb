@@ -453,149 +453,155 @@ Partial Public Class CTGUI
         Me.tpReqHomeWeb.AutoScroll = True
         Me.tcMainTabs.TabPages.Add(Me.tpReqHomeWeb)
         Me.lblMRFileName.Name = "lblMRFileName"
-        Me.lblMRFileName.SetBounds(8, 8, 230, 24)
+        Me.lblMRFileName.SetBounds(10, 50, 140, 24)
         Me.lblMRFileName.Text = "File Name"
-        Me.tpManageRoutines.Controls.Add(Me.lblMRFileName)
+        Me.gpMRNewRoutines.Controls.Add(Me.lblMRFileName)
         Me.cbMRFileName.Name = "cbMRFileName"
-        Me.cbMRFileName.SetBounds(248, 8, 230, 24)
-        Me.tpManageRoutines.Controls.Add(Me.cbMRFileName)
+        Me.cbMRFileName.SetBounds(158, 50, 300, 24)
+        Me.gpMRNewRoutines.Controls.Add(Me.cbMRFileName)
         Me.btnMRRefreshFileList.Name = "btnMRRefreshFileList"
-        Me.btnMRRefreshFileList.SetBounds(488, 8, 230, 24)
+        Me.btnMRRefreshFileList.SetBounds(466, 50, 140, 24)
         Me.btnMRRefreshFileList.Text = "Refresh File List"
-        Me.tpManageRoutines.Controls.Add(Me.btnMRRefreshFileList)
+        Me.gpMRNewRoutines.Controls.Add(Me.btnMRRefreshFileList)
         Me.lblMRClassName.Name = "lblMRClassName"
-        Me.lblMRClassName.SetBounds(728, 8, 230, 24)
+        Me.lblMRClassName.SetBounds(10, 80, 140, 24)
         Me.lblMRClassName.Text = "Class Name"
-        Me.tpManageRoutines.Controls.Add(Me.lblMRClassName)
+        Me.gpMRNewRoutines.Controls.Add(Me.lblMRClassName)
         Me.cbMRClassName.Name = "cbMRClassName"
-        Me.cbMRClassName.SetBounds(8, 38, 230, 24)
-        Me.tpManageRoutines.Controls.Add(Me.cbMRClassName)
+        Me.cbMRClassName.SetBounds(158, 80, 300, 24)
+        Me.gpMRNewRoutines.Controls.Add(Me.cbMRClassName)
         Me.btnMRSaveRoutine.Name = "btnMRSaveRoutine"
-        Me.btnMRSaveRoutine.SetBounds(248, 38, 230, 24)
+        Me.btnMRSaveRoutine.SetBounds(10, 170, 120, 24)
         Me.btnMRSaveRoutine.Text = "Save Routine"
-        Me.tpManageRoutines.Controls.Add(Me.btnMRSaveRoutine)
+        Me.gpMRNewRoutines.Controls.Add(Me.btnMRSaveRoutine)
         Me.lblMRNewRoutineName.Name = "lblMRNewRoutineName"
-        Me.lblMRNewRoutineName.SetBounds(488, 38, 230, 24)
+        Me.lblMRNewRoutineName.SetBounds(10, 140, 140, 24)
         Me.lblMRNewRoutineName.Text = "New Routine Name"
-        Me.tpManageRoutines.Controls.Add(Me.lblMRNewRoutineName)
+        Me.gpMRNewRoutines.Controls.Add(Me.lblMRNewRoutineName)
         Me.txtMRNewRoutineName.Name = "txtMRNewRoutineName"
-        Me.txtMRNewRoutineName.SetBounds(728, 38, 230, 24)
-        Me.tpManageRoutines.Controls.Add(Me.txtMRNewRoutineName)
+        Me.txtMRNewRoutineName.SetBounds(158, 140, 300, 24)
+        Me.gpMRNewRoutines.Controls.Add(Me.txtMRNewRoutineName)
         Me.lblMRInterface.Name = "lblMRInterface"
-        Me.lblMRInterface.SetBounds(8, 68, 230, 24)
+        Me.lblMRInterface.SetBounds(10, 110, 140, 24)
         Me.lblMRInterface.Text = "Interface"
-        Me.tpManageRoutines.Controls.Add(Me.lblMRInterface)
+        Me.gpMRNewRoutines.Controls.Add(Me.lblMRInterface)
         Me.cbMRInterface.Name = "cbMRInterface"
-        Me.cbMRInterface.SetBounds(248, 68, 230, 24)
-        Me.tpManageRoutines.Controls.Add(Me.cbMRInterface)
+        Me.cbMRInterface.SetBounds(158, 110, 300, 24)
+        Me.gpMRNewRoutines.Controls.Add(Me.cbMRInterface)
         Me.lblEventsApp.Name = "lblEventsApp"
-        Me.lblEventsApp.SetBounds(8, 8, 230, 24)
+        Me.lblEventsApp.SetBounds(334, 8, 110, 24)
         Me.lblEventsApp.Text = "App"
         Me.tpManageEvents.Controls.Add(Me.lblEventsApp)
         Me.cbEventsApp.Name = "cbEventsApp"
-        Me.cbEventsApp.SetBounds(248, 8, 230, 24)
+        Me.cbEventsApp.SetBounds(452, 8, 200, 24)
         Me.tpManageEvents.Controls.Add(Me.cbEventsApp)
         Me.lblEventsInstance.Name = "lblEventsInstance"
-        Me.lblEventsInstance.SetBounds(488, 8, 230, 24)
+        Me.lblEventsInstance.SetBounds(8, 8, 110, 24)
         Me.lblEventsInstance.Text = "Instance"
         Me.tpManageEvents.Controls.Add(Me.lblEventsInstance)
         Me.cbEventsInstance.Name = "cbEventsInstance"
-        Me.cbEventsInstance.SetBounds(728, 8, 230, 24)
+        Me.cbEventsInstance.SetBounds(126, 8, 200, 24)
         Me.tpManageEvents.Controls.Add(Me.cbEventsInstance)
         Me.lblEventsAfterInvoke.Name = "lblEventsAfterInvoke"
-        Me.lblEventsAfterInvoke.SetBounds(8, 38, 230, 24)
+        Me.lblEventsAfterInvoke.SetBounds(334, 98, 110, 24)
         Me.lblEventsAfterInvoke.Text = "After Invoke"
         Me.tpManageEvents.Controls.Add(Me.lblEventsAfterInvoke)
         Me.cbEventsAfterInvoke.Name = "cbEventsAfterInvoke"
-        Me.cbEventsAfterInvoke.SetBounds(248, 38, 230, 24)
+        Me.cbEventsAfterInvoke.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
+        Me.cbEventsAfterInvoke.SetBounds(452, 98, 200, 24)
         Me.tpManageEvents.Controls.Add(Me.cbEventsAfterInvoke)
         Me.lblEventsBeforeInvoke.Name = "lblEventsBeforeInvoke"
-        Me.lblEventsBeforeInvoke.SetBounds(488, 38, 230, 24)
+        Me.lblEventsBeforeInvoke.SetBounds(8, 98, 110, 24)
         Me.lblEventsBeforeInvoke.Text = "Before Invoke"
         Me.tpManageEvents.Controls.Add(Me.lblEventsBeforeInvoke)
         Me.cbEventsBeforeInvoke.Name = "cbEventsBeforeInvoke"
-        Me.cbEventsBeforeInvoke.SetBounds(728, 38, 230, 24)
+        Me.cbEventsBeforeInvoke.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
+        Me.cbEventsBeforeInvoke.SetBounds(126, 98, 200, 24)
         Me.tpManageEvents.Controls.Add(Me.cbEventsBeforeInvoke)
         Me.lblEventsOnSessionEnd.Name = "lblEventsOnSessionEnd"
-        Me.lblEventsOnSessionEnd.SetBounds(8, 68, 230, 24)
+        Me.lblEventsOnSessionEnd.SetBounds(334, 68, 110, 24)
         Me.lblEventsOnSessionEnd.Text = "On Session End"
         Me.tpManageEvents.Controls.Add(Me.lblEventsOnSessionEnd)
         Me.cbEventsOnSessionEnd.Name = "cbEventsOnSessionEnd"
-        Me.cbEventsOnSessionEnd.SetBounds(248, 68, 230, 24)
+        Me.cbEventsOnSessionEnd.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
+        Me.cbEventsOnSessionEnd.SetBounds(452, 68, 200, 24)
         Me.tpManageEvents.Controls.Add(Me.cbEventsOnSessionEnd)
         Me.lblEventsOnSessionStart.Name = "lblEventsOnSessionStart"
-        Me.lblEventsOnSessionStart.SetBounds(488, 68, 230, 24)
+        Me.lblEventsOnSessionStart.SetBounds(8, 68, 110, 24)
         Me.lblEventsOnSessionStart.Text = "On Session Start"
         Me.tpManageEvents.Controls.Add(Me.lblEventsOnSessionStart)
         Me.cbEventsOnSessionStart.Name = "cbEventsOnSessionStart"
-        Me.cbEventsOnSessionStart.SetBounds(728, 68, 230, 24)
+        Me.cbEventsOnSessionStart.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
+        Me.cbEventsOnSessionStart.SetBounds(126, 68, 200, 24)
         Me.tpManageEvents.Controls.Add(Me.cbEventsOnSessionStart)
         Me.lblEventsOnServerEnd.Name = "lblEventsOnServerEnd"
-        Me.lblEventsOnServerEnd.SetBounds(8, 98, 230, 24)
+        Me.lblEventsOnServerEnd.SetBounds(334, 38, 110, 24)
         Me.lblEventsOnServerEnd.Text = "On Server End"
         Me.tpManageEvents.Controls.Add(Me.lblEventsOnServerEnd)
         Me.cbEventsOnServerEnd.Name = "cbEventsOnServerEnd"
-        Me.cbEventsOnServerEnd.SetBounds(248, 98, 230, 24)
+        Me.cbEventsOnServerEnd.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
+        Me.cbEventsOnServerEnd.SetBounds(452, 38, 200, 24)
         Me.tpManageEvents.Controls.Add(Me.cbEventsOnServerEnd)
         Me.lblEventsOnServerStart.Name = "lblEventsOnServerStart"
-        Me.lblEventsOnServerStart.SetBounds(488, 98, 230, 24)
+        Me.lblEventsOnServerStart.SetBounds(8, 38, 110, 24)
         Me.lblEventsOnServerStart.Text = "On Server Start"
         Me.tpManageEvents.Controls.Add(Me.lblEventsOnServerStart)
         Me.cbEventsOnServerStart.Name = "cbEventsOnServerStart"
-        Me.cbEventsOnServerStart.SetBounds(728, 98, 230, 24)
+        Me.cbEventsOnServerStart.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
+        Me.cbEventsOnServerStart.SetBounds(126, 38, 200, 24)
         Me.tpManageEvents.Controls.Add(Me.cbEventsOnServerStart)
         Me.btnEventsRevert.Name = "btnEventsRevert"
-        Me.btnEventsRevert.SetBounds(8, 128, 230, 24)
+        Me.btnEventsRevert.SetBounds(136, 128, 120, 24)
         Me.btnEventsRevert.Text = "Revert"
         Me.tpManageEvents.Controls.Add(Me.btnEventsRevert)
         Me.btnEventsSave.Name = "btnEventsSave"
-        Me.btnEventsSave.SetBounds(248, 128, 230, 24)
+        Me.btnEventsSave.SetBounds(8, 128, 120, 24)
         Me.btnEventsSave.Text = "Save"
         Me.tpManageEvents.Controls.Add(Me.btnEventsSave)
         Me.gpARSourceFile.Name = "gpARSourceFile"
-        Me.gpARSourceFile.SetBounds(8, 8, 230, 24)
+        Me.gpARSourceFile.SetBounds(8, 8, 748, 228)
         Me.gpARSourceFile.Text = "Source File"
         Me.tpAuthorRoutines.Controls.Add(Me.gpARSourceFile)
         Me.lblARBinaryFile.Name = "lblARBinaryFile"
-        Me.lblARBinaryFile.SetBounds(248, 8, 230, 24)
+        Me.lblARBinaryFile.SetBounds(10, 50, 100, 24)
         Me.lblARBinaryFile.Text = "Binary File"
-        Me.tpAuthorRoutines.Controls.Add(Me.lblARBinaryFile)
+        Me.gpARSourceFile.Controls.Add(Me.lblARBinaryFile)
         Me.txtARBinaryFile.Name = "txtARBinaryFile"
-        Me.txtARBinaryFile.SetBounds(488, 8, 230, 24)
+        Me.txtARBinaryFile.SetBounds(118, 50, 300, 24)
         Me.txtARBinaryFile.ReadOnly = True
-        Me.tpAuthorRoutines.Controls.Add(Me.txtARBinaryFile)
+        Me.gpARSourceFile.Controls.Add(Me.txtARBinaryFile)
         Me.lblARSourceFile.Name = "lblARSourceFile"
-        Me.lblARSourceFile.SetBounds(728, 8, 230, 24)
+        Me.lblARSourceFile.SetBounds(10, 20, 100, 24)
         Me.lblARSourceFile.Text = "Source File"
-        Me.tpAuthorRoutines.Controls.Add(Me.lblARSourceFile)
+        Me.gpARSourceFile.Controls.Add(Me.lblARSourceFile)
         Me.cbARSourceFile.Name = "cbARSourceFile"
-        Me.cbARSourceFile.SetBounds(8, 38, 230, 24)
-        Me.tpAuthorRoutines.Controls.Add(Me.cbARSourceFile)
+        Me.cbARSourceFile.SetBounds(118, 20, 300, 24)
+        Me.gpARSourceFile.Controls.Add(Me.cbARSourceFile)
         Me.btnARAddRef.Name = "btnARAddRef"
-        Me.btnARAddRef.SetBounds(248, 38, 230, 24)
+        Me.btnARAddRef.SetBounds(618, 80, 120, 24)
         Me.btnARAddRef.Text = "Add Ref"
-        Me.tpAuthorRoutines.Controls.Add(Me.btnARAddRef)
+        Me.gpARSourceFile.Controls.Add(Me.btnARAddRef)
         Me.btnARDeleteRef.Name = "btnARDeleteRef"
-        Me.btnARDeleteRef.SetBounds(488, 38, 230, 24)
+        Me.btnARDeleteRef.SetBounds(618, 112, 120, 24)
         Me.btnARDeleteRef.Text = "Delete Ref"
-        Me.tpAuthorRoutines.Controls.Add(Me.btnARDeleteRef)
+        Me.gpARSourceFile.Controls.Add(Me.btnARDeleteRef)
         Me.lblARBrowseFrom.Name = "lblARBrowseFrom"
-        Me.lblARBrowseFrom.SetBounds(728, 38, 230, 24)
+        Me.lblARBrowseFrom.SetBounds(10, 196, 100, 24)
         Me.lblARBrowseFrom.Text = "Browse From"
-        Me.tpAuthorRoutines.Controls.Add(Me.lblARBrowseFrom)
+        Me.gpARSourceFile.Controls.Add(Me.lblARBrowseFrom)
         Me.cbARBrowseFrom.Name = "cbARBrowseFrom"
-        Me.cbARBrowseFrom.SetBounds(8, 68, 230, 24)
-        Me.tpAuthorRoutines.Controls.Add(Me.cbARBrowseFrom)
+        Me.cbARBrowseFrom.SetBounds(118, 196, 500, 24)
+        Me.gpARSourceFile.Controls.Add(Me.cbARBrowseFrom)
         Me.btnARDeleteSourceFile.Name = "btnARDeleteSourceFile"
-        Me.btnARDeleteSourceFile.SetBounds(248, 68, 230, 24)
+        Me.btnARDeleteSourceFile.SetBounds(574, 20, 140, 24)
         Me.btnARDeleteSourceFile.Text = "Delete Source File"
-        Me.tpAuthorRoutines.Controls.Add(Me.btnARDeleteSourceFile)
+        Me.gpARSourceFile.Controls.Add(Me.btnARDeleteSourceFile)
         Me.btnARNewSourceFile.Name = "btnARNewSourceFile"
-        Me.btnARNewSourceFile.SetBounds(488, 68, 230, 24)
+        Me.btnARNewSourceFile.SetBounds(426, 20, 140, 24)
         Me.btnARNewSourceFile.Text = "New Source File"
-        Me.tpAuthorRoutines.Controls.Add(Me.btnARNewSourceFile)
+        Me.gpARSourceFile.Controls.Add(Me.btnARNewSourceFile)
         Me.lvARReferences.Name = "lvARReferences"
-        Me.lvARReferences.SetBounds(8, 98, 940, 200)
+        Me.lvARReferences.SetBounds(10, 80, 600, 110)
         Me.lvARReferences.View = System.Windows.Forms.View.Details
         Me.lvARReferences.MultiSelect = False
         Me.lvARReferences.HideSelection = False
@@ -603,59 +609,59 @@ Partial Public Class CTGUI
         Me.chPathAndFile.Text = "Path and File"
         Me.chPathAndFile.Width = 900
         Me.lvARReferences.Columns.AddRange(New System.Windows.Forms.ColumnHeader() {Me.chPathAndFile})
-        Me.tpAuthorRoutines.Controls.Add(Me.lvARReferences)
+        Me.gpARSourceFile.Controls.Add(Me.lvARReferences)
         Me.txtARSourceText.Name = "txtARSourceText"
-        Me.txtARSourceText.SetBounds(8, 308, 940, 200)
+        Me.txtARSourceText.SetBounds(8, 242, 940, 280)
         Me.txtARSourceText.Multiline = True
         Me.txtARSourceText.ScrollBars = System.Windows.Forms.ScrollBars.Both
         Me.txtARSourceText.WordWrap = False
         Me.tpAuthorRoutines.Controls.Add(Me.txtARSourceText)
         Me.btnARRevert.Name = "btnARRevert"
-        Me.btnARRevert.SetBounds(8, 518, 230, 24)
+        Me.btnARRevert.SetBounds(284, 528, 120, 24)
         Me.btnARRevert.Text = "Revert"
         Me.tpAuthorRoutines.Controls.Add(Me.btnARRevert)
         Me.btnARSave.Name = "btnARSave"
-        Me.btnARSave.SetBounds(248, 518, 230, 24)
+        Me.btnARSave.SetBounds(8, 528, 120, 24)
         Me.btnARSave.Text = "Save"
         Me.tpAuthorRoutines.Controls.Add(Me.btnARSave)
         Me.btnARSaveAndCompile.Name = "btnARSaveAndCompile"
-        Me.btnARSaveAndCompile.SetBounds(488, 518, 230, 24)
+        Me.btnARSaveAndCompile.SetBounds(136, 528, 140, 24)
         Me.btnARSaveAndCompile.Text = "Save And Compile"
         Me.tpAuthorRoutines.Controls.Add(Me.btnARSaveAndCompile)
         Me.lblSysSetServerCallCountThresh.Name = "lblSysSetServerCallCountThresh"
-        Me.lblSysSetServerCallCountThresh.SetBounds(8, 8, 230, 24)
+        Me.lblSysSetServerCallCountThresh.SetBounds(10, 170, 200, 24)
         Me.lblSysSetServerCallCountThresh.Text = "Server Call Count Thresh"
-        Me.tpSystemSettings.Controls.Add(Me.lblSysSetServerCallCountThresh)
+        Me.gpSysSetApp.Controls.Add(Me.lblSysSetServerCallCountThresh)
         Me.nmSysSetServerCallCountThresh.Name = "nmSysSetServerCallCountThresh"
-        Me.nmSysSetServerCallCountThresh.SetBounds(248, 8, 230, 24)
+        Me.nmSysSetServerCallCountThresh.SetBounds(218, 170, 100, 24)
         Me.nmSysSetServerCallCountThresh.Maximum = 100000
-        Me.tpSystemSettings.Controls.Add(Me.nmSysSetServerCallCountThresh)
+        Me.gpSysSetApp.Controls.Add(Me.nmSysSetServerCallCountThresh)
         Me.lblSysSetServerIdleThresh.Name = "lblSysSetServerIdleThresh"
-        Me.lblSysSetServerIdleThresh.SetBounds(488, 8, 230, 24)
+        Me.lblSysSetServerIdleThresh.SetBounds(10, 140, 200, 24)
         Me.lblSysSetServerIdleThresh.Text = "Server Idle Thresh"
-        Me.tpSystemSettings.Controls.Add(Me.lblSysSetServerIdleThresh)
+        Me.gpSysSetApp.Controls.Add(Me.lblSysSetServerIdleThresh)
         Me.nmSysSetServerIdleThresh.Name = "nmSysSetServerIdleThresh"
-        Me.nmSysSetServerIdleThresh.SetBounds(728, 8, 230, 24)
+        Me.nmSysSetServerIdleThresh.SetBounds(218, 140, 100, 24)
         Me.nmSysSetServerIdleThresh.Maximum = 100000
-        Me.tpSystemSettings.Controls.Add(Me.nmSysSetServerIdleThresh)
+        Me.gpSysSetApp.Controls.Add(Me.nmSysSetServerIdleThresh)
         Me.lblSysSetServerRunTimeThresh.Name = "lblSysSetServerRunTimeThresh"
-        Me.lblSysSetServerRunTimeThresh.SetBounds(8, 38, 230, 24)
+        Me.lblSysSetServerRunTimeThresh.SetBounds(10, 200, 200, 24)
         Me.lblSysSetServerRunTimeThresh.Text = "Server Run Time Thresh"
-        Me.tpSystemSettings.Controls.Add(Me.lblSysSetServerRunTimeThresh)
+        Me.gpSysSetApp.Controls.Add(Me.lblSysSetServerRunTimeThresh)
         Me.nmSysSetServerRunTimeThresh.Name = "nmSysSetServerRunTimeThresh"
-        Me.nmSysSetServerRunTimeThresh.SetBounds(248, 38, 230, 24)
+        Me.nmSysSetServerRunTimeThresh.SetBounds(218, 200, 100, 24)
         Me.nmSysSetServerRunTimeThresh.Maximum = 100000
-        Me.tpSystemSettings.Controls.Add(Me.nmSysSetServerRunTimeThresh)
+        Me.gpSysSetApp.Controls.Add(Me.nmSysSetServerRunTimeThresh)
         Me.nmSysSetServerMaxConcurrSessions.Name = "nmSysSetServerMaxConcurrSessions"
-        Me.nmSysSetServerMaxConcurrSessions.SetBounds(488, 38, 230, 24)
+        Me.nmSysSetServerMaxConcurrSessions.SetBounds(218, 230, 100, 24)
         Me.nmSysSetServerMaxConcurrSessions.Maximum = 100000
-        Me.tpSystemSettings.Controls.Add(Me.nmSysSetServerMaxConcurrSessions)
+        Me.gpSysSetApp.Controls.Add(Me.nmSysSetServerMaxConcurrSessions)
         Me.nmSysSetSessionIdleThresh.Name = "nmSysSetSessionIdleThresh"
-        Me.nmSysSetSessionIdleThresh.SetBounds(728, 38, 230, 24)
+        Me.nmSysSetSessionIdleThresh.SetBounds(218, 260, 100, 24)
         Me.nmSysSetSessionIdleThresh.Maximum = 100000
-        Me.tpSystemSettings.Controls.Add(Me.nmSysSetSessionIdleThresh)
+        Me.gpSysSetApp.Controls.Add(Me.nmSysSetSessionIdleThresh)
         Me.lvServerStatProcesses.Name = "lvServerStatProcesses"
-        Me.lvServerStatProcesses.SetBounds(8, 8, 940, 200)
+        Me.lvServerStatProcesses.SetBounds(10, 50, 920, 200)
         Me.lvServerStatProcesses.View = System.Windows.Forms.View.Details
         Me.lvServerStatProcesses.MultiSelect = False
         Me.lvServerStatProcesses.HideSelection = False
@@ -675,117 +681,113 @@ Partial Public Class CTGUI
         Me.chServerStatLastInvocation.Text = "Last Invocation"
         Me.chServerStatLastInvocation.Width = 128
         Me.lvServerStatProcesses.Columns.AddRange(New System.Windows.Forms.ColumnHeader() {Me.chServerStatProcessName, Me.chServerStatProcessID, Me.chServerStatStatus, Me.chServerStatStartTime, Me.chServerStatSessionCount, Me.chServerStatCallCount, Me.chServerStatLastInvocation})
-        Me.tpServerStatus.Controls.Add(Me.lvServerStatProcesses)
+        Me.gpServerStatApp.Controls.Add(Me.lvServerStatProcesses)
         Me.gpServerStatApp.Name = "gpServerStatApp"
-        Me.gpServerStatApp.SetBounds(8, 218, 230, 24)
+        Me.gpServerStatApp.SetBounds(8, 8, 940, 288)
         Me.gpServerStatApp.Text = "App"
         Me.tpServerStatus.Controls.Add(Me.gpServerStatApp)
         Me.lblServerStatApp.Name = "lblServerStatApp"
-        Me.lblServerStatApp.SetBounds(248, 218, 230, 24)
+        Me.lblServerStatApp.SetBounds(296, 20, 40, 24)
         Me.lblServerStatApp.Text = "App"
-        Me.tpServerStatus.Controls.Add(Me.lblServerStatApp)
+        Me.gpServerStatApp.Controls.Add(Me.lblServerStatApp)
         Me.cbServerStatApp.Name = "cbServerStatApp"
-        Me.cbServerStatApp.SetBounds(488, 218, 230, 24)
-        Me.tpServerStatus.Controls.Add(Me.cbServerStatApp)
+        Me.cbServerStatApp.SetBounds(344, 20, 200, 24)
+        Me.gpServerStatApp.Controls.Add(Me.cbServerStatApp)
         Me.lblReqHWComments.Name = "lblReqHWComments"
-        Me.lblReqHWComments.SetBounds(8, 8, 230, 24)
+        Me.lblReqHWComments.SetBounds(8, 334, 110, 24)
         Me.lblReqHWComments.Text = "Comments"
         Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWComments)
         Me.txtReqHWComments.Name = "txtReqHWComments"
-        Me.txtReqHWComments.SetBounds(8, 38, 940, 120)
+        Me.txtReqHWComments.SetBounds(8, 364, 940, 80)
         Me.txtReqHWComments.Multiline = True
         Me.txtReqHWComments.ScrollBars = System.Windows.Forms.ScrollBars.Both
         Me.txtReqHWComments.WordWrap = False
         Me.tpReqHomeWeb.Controls.Add(Me.txtReqHWComments)
         Me.btnReqHWSubmit.Name = "btnReqHWSubmit"
-        Me.btnReqHWSubmit.SetBounds(8, 158, 230, 24)
+        Me.btnReqHWSubmit.SetBounds(8, 450, 120, 24)
         Me.btnReqHWSubmit.Text = "Submit"
         Me.tpReqHomeWeb.Controls.Add(Me.btnReqHWSubmit)
         Me.lblReqHWOverview.Name = "lblReqHWOverview"
-        Me.lblReqHWOverview.SetBounds(248, 158, 230, 24)
-        Me.lblReqHWOverview.Text = "Overview"
-        Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWOverview)
-        Me.lblReqHWOverview.Name = "lblReqHWOverview"
-        Me.lblReqHWOverview.SetBounds(488, 158, 230, 24)
+        Me.lblReqHWOverview.SetBounds(136, 450, 200, 24)
         Me.lblReqHWOverview.Text = "Overview"
         Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWOverview)
         Me.lblReqHWEmail2.Name = "lblReqHWEmail2"
-        Me.lblReqHWEmail2.SetBounds(728, 158, 230, 24)
+        Me.lblReqHWEmail2.SetBounds(334, 214, 110, 24)
         Me.lblReqHWEmail2.Text = "Email2"
         Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWEmail2)
         Me.txtReqHWEmail2.Name = "txtReqHWEmail2"
-        Me.txtReqHWEmail2.SetBounds(8, 188, 230, 24)
+        Me.txtReqHWEmail2.SetBounds(452, 214, 200, 24)
         Me.tpReqHomeWeb.Controls.Add(Me.txtReqHWEmail2)
         Me.lblReqHWPostal.Name = "lblReqHWPostal"
-        Me.lblReqHWPostal.SetBounds(248, 188, 230, 24)
+        Me.lblReqHWPostal.SetBounds(8, 184, 110, 24)
         Me.lblReqHWPostal.Text = "Postal"
         Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWPostal)
         Me.txtReqHWPostal.Name = "txtReqHWPostal"
-        Me.txtReqHWPostal.SetBounds(488, 188, 230, 24)
+        Me.txtReqHWPostal.SetBounds(126, 184, 200, 24)
         Me.tpReqHomeWeb.Controls.Add(Me.txtReqHWPostal)
         Me.lblMngHWMachineCode.Name = "lblMngHWMachineCode"
-        Me.lblMngHWMachineCode.SetBounds(8, 8, 230, 24)
+        Me.lblMngHWMachineCode.SetBounds(334, 8, 110, 24)
         Me.lblMngHWMachineCode.Text = "Machine Code"
         Me.tpManageHW.Controls.Add(Me.lblMngHWMachineCode)
         Me.txtMngHWMachineCode.Name = "txtMngHWMachineCode"
-        Me.txtMngHWMachineCode.SetBounds(248, 8, 230, 24)
+        Me.txtMngHWMachineCode.SetBounds(452, 8, 200, 24)
         Me.tpManageHW.Controls.Add(Me.txtMngHWMachineCode)
         Me.lblMngHWOrgCode.Name = "lblMngHWOrgCode"
-        Me.lblMngHWOrgCode.SetBounds(488, 8, 230, 24)
+        Me.lblMngHWOrgCode.SetBounds(8, 8, 110, 24)
         Me.lblMngHWOrgCode.Text = "Org Code"
         Me.tpManageHW.Controls.Add(Me.lblMngHWOrgCode)
         Me.txtMngHWOrgCode.Name = "txtMngHWOrgCode"
-        Me.txtMngHWOrgCode.SetBounds(728, 8, 230, 24)
+        Me.txtMngHWOrgCode.SetBounds(126, 8, 200, 24)
         Me.tpManageHW.Controls.Add(Me.txtMngHWOrgCode)
         Me.btnMngHWRevert.Name = "btnMngHWRevert"
-        Me.btnMngHWRevert.SetBounds(8, 38, 230, 24)
+        Me.btnMngHWRevert.SetBounds(136, 456, 120, 24)
         Me.btnMngHWRevert.Text = "Revert"
         Me.btnMngHWRevert.Enabled = False
         Me.tpManageHW.Controls.Add(Me.btnMngHWRevert)
         Me.btnMngHWSave.Name = "btnMngHWSave"
-        Me.btnMngHWSave.SetBounds(248, 38, 230, 24)
+        Me.btnMngHWSave.SetBounds(8, 456, 120, 24)
         Me.btnMngHWSave.Text = "Save"
         Me.btnMngHWSave.Enabled = False
         Me.tpManageHW.Controls.Add(Me.btnMngHWSave)
         Me.lblMngHWPIN2.Name = "lblMngHWPIN2"
-        Me.lblMngHWPIN2.SetBounds(488, 38, 230, 24)
+        Me.lblMngHWPIN2.SetBounds(334, 68, 110, 24)
         Me.lblMngHWPIN2.Text = "PIN2"
         Me.lblMngHWPIN2.Visible = False
         Me.tpManageHW.Controls.Add(Me.lblMngHWPIN2)
         Me.txtMngHWPIN2.Name = "txtMngHWPIN2"
-        Me.txtMngHWPIN2.SetBounds(728, 38, 230, 24)
+        Me.txtMngHWPIN2.SetBounds(452, 68, 200, 24)
         Me.txtMngHWPIN2.UseSystemPasswordChar = True
         Me.txtMngHWPIN2.Visible = False
         Me.tpManageHW.Controls.Add(Me.txtMngHWPIN2)
         Me.lblMngHWPIN.Name = "lblMngHWPIN"
-        Me.lblMngHWPIN.SetBounds(8, 68, 230, 24)
+        Me.lblMngHWPIN.SetBounds(8, 68, 110, 24)
         Me.lblMngHWPIN.Text = "PIN"
         Me.tpManageHW.Controls.Add(Me.lblMngHWPIN)
         Me.txtMngHWPIN.Name = "txtMngHWPIN"
-        Me.txtMngHWPIN.SetBounds(248, 68, 230, 24)
+        Me.txtMngHWPIN.SetBounds(126, 68, 200, 24)
         Me.txtMngHWPIN.UseSystemPasswordChar = True
         Me.tpManageHW.Controls.Add(Me.txtMngHWPIN)
         Me.lblMngHWPwd.Name = "lblMngHWPwd"
-        Me.lblMngHWPwd.SetBounds(488, 68, 230, 24)
+        Me.lblMngHWPwd.SetBounds(334, 38, 110, 24)
         Me.lblMngHWPwd.Text = "Pwd"
         Me.tpManageHW.Controls.Add(Me.lblMngHWPwd)
         Me.txtMngHWPwd.Name = "txtMngHWPwd"
-        Me.txtMngHWPwd.SetBounds(728, 68, 230, 24)
+        Me.txtMngHWPwd.SetBounds(452, 38, 200, 24)
         Me.txtMngHWPwd.UseSystemPasswordChar = True
         Me.tpManageHW.Controls.Add(Me.txtMngHWPwd)
         Me.lblMngHWUName.Name = "lblMngHWUName"
-        Me.lblMngHWUName.SetBounds(8, 98, 230, 24)
+        Me.lblMngHWUName.SetBounds(8, 38, 110, 24)
         Me.lblMngHWUName.Text = "U Name"
         Me.tpManageHW.Controls.Add(Me.lblMngHWUName)
         Me.txtMngHWUName.Name = "txtMngHWUName"
-        Me.txtMngHWUName.SetBounds(248, 98, 230, 24)
+        Me.txtMngHWUName.SetBounds(126, 38, 200, 24)
         Me.tpManageHW.Controls.Add(Me.txtMngHWUName)
         Me.btnMngHWVerify.Name = "btnMngHWVerify"
-        Me.btnMngHWVerify.SetBounds(488, 98, 230, 24)
+        Me.btnMngHWVerify.SetBounds(8, 98, 120, 24)
         Me.btnMngHWVerify.Text = "Verify"
         Me.tpManageHW.Controls.Add(Me.btnMngHWVerify)
         Me.lvPubRtPublishedRoutines.Name = "lvPubRtPublishedRoutines"
-        Me.lvPubRtPublishedRoutines.SetBounds(8, 8, 940, 200)
+        Me.lvPubRtPublishedRoutines.SetBounds(8, 38, 940, 140)
         Me.lvPubRtPublishedRoutines.View = System.Windows.Forms.View.Details
         Me.lvPubRtPublishedRoutines.MultiSelect = False
         Me.lvPubRtPublishedRoutines.HideSelection = False
@@ -801,79 +803,79 @@ Partial Public Class CTGUI
         Me.lvPubRtPublishedRoutines.Columns.AddRange(New System.Windows.Forms.ColumnHeader() {Me.chPubRtName, Me.chPubRtDescr, Me.chPubRtStatus, Me.chPubRtPrivacy})
         Me.tpPublishRoutines.Controls.Add(Me.lvPubRtPublishedRoutines)
         Me.btnPubRtPublishNew.Name = "btnPubRtPublishNew"
-        Me.btnPubRtPublishNew.SetBounds(8, 218, 230, 24)
+        Me.btnPubRtPublishNew.SetBounds(8, 184, 120, 24)
         Me.btnPubRtPublishNew.Text = "Publish New"
         Me.tpPublishRoutines.Controls.Add(Me.btnPubRtPublishNew)
         Me.btnPubRtDelete.Name = "btnPubRtDelete"
-        Me.btnPubRtDelete.SetBounds(248, 218, 230, 24)
+        Me.btnPubRtDelete.SetBounds(136, 184, 120, 24)
         Me.btnPubRtDelete.Text = "Delete"
         Me.tpPublishRoutines.Controls.Add(Me.btnPubRtDelete)
         Me.lblPubRtRoutinePrivacy.Name = "lblPubRtRoutinePrivacy"
-        Me.lblPubRtRoutinePrivacy.SetBounds(488, 218, 230, 24)
+        Me.lblPubRtRoutinePrivacy.SetBounds(630, 214, 110, 24)
         Me.lblPubRtRoutinePrivacy.Text = "Routine Privacy"
         Me.tpPublishRoutines.Controls.Add(Me.lblPubRtRoutinePrivacy)
         Me.cbPubRtRoutinePrivacy.Name = "cbPubRtRoutinePrivacy"
-        Me.cbPubRtRoutinePrivacy.SetBounds(728, 218, 230, 24)
+        Me.cbPubRtRoutinePrivacy.SetBounds(748, 214, 120, 24)
         Me.tpPublishRoutines.Controls.Add(Me.cbPubRtRoutinePrivacy)
         Me.lblPubRtRoutineStatus.Name = "lblPubRtRoutineStatus"
-        Me.lblPubRtRoutineStatus.SetBounds(8, 248, 230, 24)
+        Me.lblPubRtRoutineStatus.SetBounds(384, 214, 110, 24)
         Me.lblPubRtRoutineStatus.Text = "Routine Status"
         Me.tpPublishRoutines.Controls.Add(Me.lblPubRtRoutineStatus)
         Me.cbPubRtRoutineStatus.Name = "cbPubRtRoutineStatus"
-        Me.cbPubRtRoutineStatus.SetBounds(248, 248, 230, 24)
+        Me.cbPubRtRoutineStatus.SetBounds(502, 214, 120, 24)
         Me.tpPublishRoutines.Controls.Add(Me.cbPubRtRoutineStatus)
         Me.lblPubRtRoutineName.Name = "lblPubRtRoutineName"
-        Me.lblPubRtRoutineName.SetBounds(488, 248, 230, 24)
+        Me.lblPubRtRoutineName.SetBounds(8, 214, 110, 24)
         Me.lblPubRtRoutineName.Text = "Routine Name"
         Me.tpPublishRoutines.Controls.Add(Me.lblPubRtRoutineName)
         Me.txtPubRtRoutineName.Name = "txtPubRtRoutineName"
-        Me.txtPubRtRoutineName.SetBounds(728, 248, 230, 24)
+        Me.txtPubRtRoutineName.SetBounds(126, 214, 250, 24)
         Me.txtPubRtRoutineName.ReadOnly = True
         Me.tpPublishRoutines.Controls.Add(Me.txtPubRtRoutineName)
         Me.btnPubRtSync.Name = "btnPubRtSync"
-        Me.btnPubRtSync.SetBounds(8, 278, 230, 24)
+        Me.btnPubRtSync.SetBounds(264, 184, 120, 24)
         Me.btnPubRtSync.Text = "Sync"
         Me.tpPublishRoutines.Controls.Add(Me.btnPubRtSync)
         Me.btnPubRtSave.Name = "btnPubRtSave"
-        Me.btnPubRtSave.SetBounds(248, 278, 230, 24)
+        Me.btnPubRtSave.SetBounds(8, 508, 120, 24)
         Me.btnPubRtSave.Text = "Save"
         Me.btnPubRtSave.Enabled = False
         Me.tpPublishRoutines.Controls.Add(Me.btnPubRtSave)
         Me.gpPubRtArgs.Name = "gpPubRtArgs"
-        Me.gpPubRtArgs.SetBounds(488, 278, 230, 24)
+        Me.gpPubRtArgs.SetBounds(216, 294, 614, 208)
         Me.gpPubRtArgs.Text = "Args"
         Me.tpPublishRoutines.Controls.Add(Me.gpPubRtArgs)
         Me.pbPubRtMoveDown.Name = "pbPubRtMoveDown"
-        Me.pbPubRtMoveDown.SetBounds(728, 278, 230, 24)
+        Me.pbPubRtMoveDown.SetBounds(578, 76, 24, 20)
         Me.pbPubRtMoveDown.Image = GlyphImage("v")
         Me.pbPubRtMoveDown.SizeMode = System.Windows.Forms.PictureBoxSizeMode.CenterImage
-        Me.tpPublishRoutines.Controls.Add(Me.pbPubRtMoveDown)
+        Me.gpPubRtArgs.Controls.Add(Me.pbPubRtMoveDown)
         Me.pbPubRtMoveUp.Name = "pbPubRtMoveUp"
-        Me.pbPubRtMoveUp.SetBounds(8, 308, 230, 24)
+        Me.pbPubRtMoveUp.SetBounds(578, 48, 24, 20)
         Me.pbPubRtMoveUp.Image = GlyphImage("^")
         Me.pbPubRtMoveUp.SizeMode = System.Windows.Forms.PictureBoxSizeMode.CenterImage
-        Me.tpPublishRoutines.Controls.Add(Me.pbPubRtMoveUp)
+        Me.gpPubRtArgs.Controls.Add(Me.pbPubRtMoveUp)
         Me.pbPubRtPageDown.Name = "pbPubRtPageDown"
-        Me.pbPubRtPageDown.SetBounds(248, 308, 230, 24)
+        Me.pbPubRtPageDown.SetBounds(578, 104, 24, 20)
         Me.pbPubRtPageDown.Image = GlyphImage("vv")
         Me.pbPubRtPageDown.SizeMode = System.Windows.Forms.PictureBoxSizeMode.CenterImage
-        Me.tpPublishRoutines.Controls.Add(Me.pbPubRtPageDown)
+        Me.gpPubRtArgs.Controls.Add(Me.pbPubRtPageDown)
         Me.pbPubRtPageUp.Name = "pbPubRtPageUp"
-        Me.pbPubRtPageUp.SetBounds(488, 308, 230, 24)
+        Me.pbPubRtPageUp.SetBounds(578, 20, 24, 20)
         Me.pbPubRtPageUp.Image = GlyphImage("^^")
         Me.pbPubRtPageUp.SizeMode = System.Windows.Forms.PictureBoxSizeMode.CenterImage
-        Me.tpPublishRoutines.Controls.Add(Me.pbPubRtPageUp)
+        Me.gpPubRtArgs.Controls.Add(Me.pbPubRtPageUp)
         Me.btnPubRtDeleteArg.Name = "btnPubRtDeleteArg"
-        Me.btnPubRtDeleteArg.SetBounds(728, 308, 230, 24)
+        Me.btnPubRtDeleteArg.SetBounds(484, 146, 120, 24)
         Me.btnPubRtDeleteArg.Text = "Delete Arg"
-        Me.tpPublishRoutines.Controls.Add(Me.btnPubRtDeleteArg)
+        Me.gpPubRtArgs.Controls.Add(Me.btnPubRtDeleteArg)
         Me.btnPubRtNewArg.Name = "btnPubRtNewArg"
-        Me.btnPubRtNewArg.SetBounds(8, 338, 230, 24)
+        Me.btnPubRtNewArg.SetBounds(356, 146, 120, 24)
         Me.btnPubRtNewArg.Text = "New Arg"
-        Me.tpPublishRoutines.Controls.Add(Me.btnPubRtNewArg)
+        Me.gpPubRtArgs.Controls.Add(Me.btnPubRtNewArg)
         Me.tcPubRtArgs.Name = "tcPubRtArgs"
-        Me.tcPubRtArgs.SetBounds(8, 368, 940, 200)
-        Me.tpPublishRoutines.Controls.Add(Me.tcPubRtArgs)
+        Me.tcPubRtArgs.SetBounds(10, 20, 560, 120)
+        Me.gpPubRtArgs.Controls.Add(Me.tcPubRtArgs)
         Me.tpPubRtInputs.Name = "tpPubRtInputs"
         Me.tpPubRtInputs.SetBounds(8, 8, 230, 24)
         Me.tpPubRtInputs.Text = "Inputs"
@@ -883,35 +885,35 @@ Partial Public Class CTGUI
         Me.tpPubRtOutputs.Text = "Outputs"
         Me.tcPubRtArgs.TabPages.Add(Me.tpPubRtOutputs)
         Me.lblPubRtRoutineDescr.Name = "lblPubRtRoutineDescr"
-        Me.lblPubRtRoutineDescr.SetBounds(8, 578, 230, 24)
+        Me.lblPubRtRoutineDescr.SetBounds(8, 244, 110, 24)
         Me.lblPubRtRoutineDescr.Text = "Routine Descr"
         Me.tpPublishRoutines.Controls.Add(Me.lblPubRtRoutineDescr)
         Me.txtPubRtRoutineDescr.Name = "txtPubRtRoutineDescr"
-        Me.txtPubRtRoutineDescr.SetBounds(8, 608, 940, 120)
+        Me.txtPubRtRoutineDescr.SetBounds(126, 244, 600, 44)
         Me.txtPubRtRoutineDescr.Multiline = True
         Me.txtPubRtRoutineDescr.ScrollBars = System.Windows.Forms.ScrollBars.Both
         Me.txtPubRtRoutineDescr.WordWrap = False
         Me.tpPublishRoutines.Controls.Add(Me.txtPubRtRoutineDescr)
         Me.btnPubRtCancel.Name = "btnPubRtCancel"
-        Me.btnPubRtCancel.SetBounds(8, 728, 230, 24)
+        Me.btnPubRtCancel.SetBounds(136, 508, 120, 24)
         Me.btnPubRtCancel.Text = "Cancel"
         Me.btnPubRtCancel.Enabled = False
         Me.tpPublishRoutines.Controls.Add(Me.btnPubRtCancel)
         Me.lblPubRtArgDescr.Name = "lblPubRtArgDescr"
-        Me.lblPubRtArgDescr.SetBounds(248, 728, 230, 24)
+        Me.lblPubRtArgDescr.SetBounds(10, 176, 80, 24)
         Me.lblPubRtArgDescr.Text = "Arg Descr"
-        Me.tpPublishRoutines.Controls.Add(Me.lblPubRtArgDescr)
+        Me.gpPubRtArgs.Controls.Add(Me.lblPubRtArgDescr)
         Me.txtPubRtArgDescr.Name = "txtPubRtArgDescr"
-        Me.txtPubRtArgDescr.SetBounds(488, 728, 230, 24)
-        Me.tpPublishRoutines.Controls.Add(Me.txtPubRtArgDescr)
+        Me.txtPubRtArgDescr.SetBounds(98, 176, 504, 24)
+        Me.gpPubRtArgs.Controls.Add(Me.txtPubRtArgDescr)
         Me.lblPubRtArgName.Name = "lblPubRtArgName"
-        Me.lblPubRtArgName.SetBounds(728, 728, 230, 24)
+        Me.lblPubRtArgName.SetBounds(10, 146, 80, 24)
         Me.lblPubRtArgName.Text = "Arg Name"
-        Me.tpPublishRoutines.Controls.Add(Me.lblPubRtArgName)
+        Me.gpPubRtArgs.Controls.Add(Me.lblPubRtArgName)
         Me.txtPubRtArgName.Name = "txtPubRtArgName"
-        Me.txtPubRtArgName.SetBounds(8, 758, 230, 24)
+        Me.txtPubRtArgName.SetBounds(98, 146, 250, 24)
         Me.txtPubRtArgName.ReadOnly = True
-        Me.tpPublishRoutines.Controls.Add(Me.txtPubRtArgName)
+        Me.gpPubRtArgs.Controls.Add(Me.txtPubRtArgName)
         Me.lvPubRtInArgs.Name = "lvPubRtInArgs"
         Me.lvPubRtInArgs.Dock = System.Windows.Forms.DockStyle.Fill
         Me.lvPubRtInArgs.View = System.Windows.Forms.View.Details
@@ -937,331 +939,327 @@ Partial Public Class CTGUI
         Me.lvPubRtOutArgs.Columns.AddRange(New System.Windows.Forms.ColumnHeader() {Me.chPubRtOutArgName, Me.chPubRtOutArgDescr})
         Me.tpPubRtOutputs.Controls.Add(Me.lvPubRtOutArgs)
         Me.chkSysSetServerDesktop.Name = "chkSysSetServerDesktop"
-        Me.chkSysSetServerDesktop.SetBounds(8, 68, 230, 24)
+        Me.chkSysSetServerDesktop.SetBounds(218, 320, 180, 24)
         Me.chkSysSetServerDesktop.Text = "Server Desktop"
-        Me.tpSystemSettings.Controls.Add(Me.chkSysSetServerDesktop)
+        Me.gpSysSetApp.Controls.Add(Me.chkSysSetServerDesktop)
         Me.gpPubRtFile.Name = "gpPubRtFile"
-        Me.gpPubRtFile.SetBounds(248, 758, 230, 24)
+        Me.gpPubRtFile.SetBounds(8, 294, 200, 112)
         Me.gpPubRtFile.Text = "File"
         Me.tpPublishRoutines.Controls.Add(Me.gpPubRtFile)
         Me.rbPubRtEmailsFile.Name = "rbPubRtEmailsFile"
-        Me.rbPubRtEmailsFile.SetBounds(488, 758, 230, 24)
+        Me.rbPubRtEmailsFile.SetBounds(10, 80, 180, 24)
         Me.rbPubRtEmailsFile.Text = "Emails File"
-        Me.tpPublishRoutines.Controls.Add(Me.rbPubRtEmailsFile)
+        Me.gpPubRtFile.Controls.Add(Me.rbPubRtEmailsFile)
         Me.rbPubRtRendersFile.Name = "rbPubRtRendersFile"
-        Me.rbPubRtRendersFile.SetBounds(728, 758, 230, 24)
+        Me.rbPubRtRendersFile.SetBounds(10, 50, 180, 24)
         Me.rbPubRtRendersFile.Text = "Renders File"
-        Me.tpPublishRoutines.Controls.Add(Me.rbPubRtRendersFile)
+        Me.gpPubRtFile.Controls.Add(Me.rbPubRtRendersFile)
         Me.rbPubRtNoFile.Name = "rbPubRtNoFile"
-        Me.rbPubRtNoFile.SetBounds(8, 788, 230, 24)
+        Me.rbPubRtNoFile.SetBounds(10, 20, 180, 24)
         Me.rbPubRtNoFile.Text = "No File"
-        Me.tpPublishRoutines.Controls.Add(Me.rbPubRtNoFile)
+        Me.gpPubRtFile.Controls.Add(Me.rbPubRtNoFile)
         Me.gpMngHWProxy.Name = "gpMngHWProxy"
-        Me.gpMngHWProxy.SetBounds(728, 98, 230, 24)
+        Me.gpMngHWProxy.SetBounds(8, 128, 348, 322)
         Me.gpMngHWProxy.Text = "Proxy"
         Me.tpManageHW.Controls.Add(Me.gpMngHWProxy)
         Me.lblMngHWProxyServer.Name = "lblMngHWProxyServer"
-        Me.lblMngHWProxyServer.SetBounds(8, 128, 230, 24)
+        Me.lblMngHWProxyServer.SetBounds(10, 50, 120, 24)
         Me.lblMngHWProxyServer.Text = "Proxy Server"
-        Me.tpManageHW.Controls.Add(Me.lblMngHWProxyServer)
+        Me.gpMngHWProxy.Controls.Add(Me.lblMngHWProxyServer)
         Me.txtMngHWProxyServer.Name = "txtMngHWProxyServer"
-        Me.txtMngHWProxyServer.SetBounds(248, 128, 230, 24)
-        Me.tpManageHW.Controls.Add(Me.txtMngHWProxyServer)
+        Me.txtMngHWProxyServer.SetBounds(138, 50, 200, 24)
+        Me.gpMngHWProxy.Controls.Add(Me.txtMngHWProxyServer)
         Me.chkMngHWProxySSL.Name = "chkMngHWProxySSL"
-        Me.chkMngHWProxySSL.SetBounds(488, 128, 230, 24)
+        Me.chkMngHWProxySSL.SetBounds(10, 110, 180, 24)
         Me.chkMngHWProxySSL.Text = "Proxy SSL"
-        Me.tpManageHW.Controls.Add(Me.chkMngHWProxySSL)
+        Me.gpMngHWProxy.Controls.Add(Me.chkMngHWProxySSL)
         Me.lblMngHWProxyPort.Name = "lblMngHWProxyPort"
-        Me.lblMngHWProxyPort.SetBounds(728, 128, 230, 24)
+        Me.lblMngHWProxyPort.SetBounds(10, 80, 120, 24)
         Me.lblMngHWProxyPort.Text = "Proxy Port"
-        Me.tpManageHW.Controls.Add(Me.lblMngHWProxyPort)
+        Me.gpMngHWProxy.Controls.Add(Me.lblMngHWProxyPort)
         Me.txtMngHWProxyPort.Name = "txtMngHWProxyPort"
-        Me.txtMngHWProxyPort.SetBounds(8, 158, 230, 24)
-        Me.tpManageHW.Controls.Add(Me.txtMngHWProxyPort)
+        Me.txtMngHWProxyPort.SetBounds(138, 80, 100, 24)
+        Me.gpMngHWProxy.Controls.Add(Me.txtMngHWProxyPort)
         Me.chkMngHWUseProxy.Name = "chkMngHWUseProxy"
-        Me.chkMngHWUseProxy.SetBounds(248, 158, 230, 24)
+        Me.chkMngHWUseProxy.SetBounds(10, 20, 180, 24)
         Me.chkMngHWUseProxy.Text = "Use Proxy"
-        Me.tpManageHW.Controls.Add(Me.chkMngHWUseProxy)
+        Me.gpMngHWProxy.Controls.Add(Me.chkMngHWUseProxy)
         Me.gpMngHWFTP.Name = "gpMngHWFTP"
-        Me.gpMngHWFTP.SetBounds(488, 158, 230, 24)
+        Me.gpMngHWFTP.SetBounds(364, 128, 358, 262)
         Me.gpMngHWFTP.Text = "FTP"
         Me.tpManageHW.Controls.Add(Me.gpMngHWFTP)
         Me.lblMngHWFTPDownloadsDir.Name = "lblMngHWFTPDownloadsDir"
-        Me.lblMngHWFTPDownloadsDir.SetBounds(728, 158, 230, 24)
+        Me.lblMngHWFTPDownloadsDir.SetBounds(10, 170, 130, 24)
         Me.lblMngHWFTPDownloadsDir.Text = "FTP Downloads Dir"
-        Me.tpManageHW.Controls.Add(Me.lblMngHWFTPDownloadsDir)
+        Me.gpMngHWFTP.Controls.Add(Me.lblMngHWFTPDownloadsDir)
         Me.txtMngHWFTPDownloadsDir.Name = "txtMngHWFTPDownloadsDir"
-        Me.txtMngHWFTPDownloadsDir.SetBounds(8, 188, 230, 24)
-        Me.tpManageHW.Controls.Add(Me.txtMngHWFTPDownloadsDir)
+        Me.txtMngHWFTPDownloadsDir.SetBounds(148, 170, 200, 24)
+        Me.gpMngHWFTP.Controls.Add(Me.txtMngHWFTPDownloadsDir)
         Me.lblMngHWFTPUploadsDir.Name = "lblMngHWFTPUploadsDir"
-        Me.lblMngHWFTPUploadsDir.SetBounds(248, 188, 230, 24)
+        Me.lblMngHWFTPUploadsDir.SetBounds(10, 140, 130, 24)
         Me.lblMngHWFTPUploadsDir.Text = "FTP Uploads Dir"
-        Me.tpManageHW.Controls.Add(Me.lblMngHWFTPUploadsDir)
+        Me.gpMngHWFTP.Controls.Add(Me.lblMngHWFTPUploadsDir)
         Me.txtMngHWFTPUploadsDir.Name = "txtMngHWFTPUploadsDir"
-        Me.txtMngHWFTPUploadsDir.SetBounds(488, 188, 230, 24)
-        Me.tpManageHW.Controls.Add(Me.txtMngHWFTPUploadsDir)
+        Me.txtMngHWFTPUploadsDir.SetBounds(148, 140, 200, 24)
+        Me.gpMngHWFTP.Controls.Add(Me.txtMngHWFTPUploadsDir)
         Me.chkMngHWFTPUseProxy.Name = "chkMngHWFTPUseProxy"
-        Me.chkMngHWFTPUseProxy.SetBounds(728, 188, 230, 24)
+        Me.chkMngHWFTPUseProxy.SetBounds(10, 230, 180, 24)
         Me.chkMngHWFTPUseProxy.Text = "FTP Use Proxy"
-        Me.tpManageHW.Controls.Add(Me.chkMngHWFTPUseProxy)
+        Me.gpMngHWFTP.Controls.Add(Me.chkMngHWFTPUseProxy)
         Me.lblMngHWFTPPwd.Name = "lblMngHWFTPPwd"
-        Me.lblMngHWFTPPwd.SetBounds(8, 218, 230, 24)
+        Me.lblMngHWFTPPwd.SetBounds(10, 110, 130, 24)
         Me.lblMngHWFTPPwd.Text = "FTP Pwd"
-        Me.tpManageHW.Controls.Add(Me.lblMngHWFTPPwd)
+        Me.gpMngHWFTP.Controls.Add(Me.lblMngHWFTPPwd)
         Me.txtMngHWFTPPwd.Name = "txtMngHWFTPPwd"
-        Me.txtMngHWFTPPwd.SetBounds(248, 218, 230, 24)
+        Me.txtMngHWFTPPwd.SetBounds(148, 110, 200, 24)
         Me.txtMngHWFTPPwd.UseSystemPasswordChar = True
-        Me.tpManageHW.Controls.Add(Me.txtMngHWFTPPwd)
+        Me.gpMngHWFTP.Controls.Add(Me.txtMngHWFTPPwd)
         Me.lblMngHWFTPUser.Name = "lblMngHWFTPUser"
-        Me.lblMngHWFTPUser.SetBounds(488, 218, 230, 24)
+        Me.lblMngHWFTPUser.SetBounds(10, 80, 130, 24)
         Me.lblMngHWFTPUser.Text = "FTP User"
-        Me.tpManageHW.Controls.Add(Me.lblMngHWFTPUser)
+        Me.gpMngHWFTP.Controls.Add(Me.lblMngHWFTPUser)
         Me.txtMngHWFTPUser.Name = "txtMngHWFTPUser"
-        Me.txtMngHWFTPUser.SetBounds(728, 218, 230, 24)
-        Me.tpManageHW.Controls.Add(Me.txtMngHWFTPUser)
+        Me.txtMngHWFTPUser.SetBounds(148, 80, 200, 24)
+        Me.gpMngHWFTP.Controls.Add(Me.txtMngHWFTPUser)
         Me.chkMngHWFTPSSL.Name = "chkMngHWFTPSSL"
-        Me.chkMngHWFTPSSL.SetBounds(8, 248, 230, 24)
+        Me.chkMngHWFTPSSL.SetBounds(10, 200, 180, 24)
         Me.chkMngHWFTPSSL.Text = "FTPSSL"
-        Me.tpManageHW.Controls.Add(Me.chkMngHWFTPSSL)
+        Me.gpMngHWFTP.Controls.Add(Me.chkMngHWFTPSSL)
         Me.lblMngHWFTPPort.Name = "lblMngHWFTPPort"
-        Me.lblMngHWFTPPort.SetBounds(248, 248, 230, 24)
+        Me.lblMngHWFTPPort.SetBounds(10, 50, 130, 24)
         Me.lblMngHWFTPPort.Text = "FTP Port"
-        Me.tpManageHW.Controls.Add(Me.lblMngHWFTPPort)
+        Me.gpMngHWFTP.Controls.Add(Me.lblMngHWFTPPort)
         Me.txtMngHWFTPPort.Name = "txtMngHWFTPPort"
-        Me.txtMngHWFTPPort.SetBounds(488, 248, 230, 24)
-        Me.tpManageHW.Controls.Add(Me.txtMngHWFTPPort)
+        Me.txtMngHWFTPPort.SetBounds(148, 50, 100, 24)
+        Me.gpMngHWFTP.Controls.Add(Me.txtMngHWFTPPort)
         Me.lblMngHWFTPServer.Name = "lblMngHWFTPServer"
-        Me.lblMngHWFTPServer.SetBounds(728, 248, 230, 24)
+        Me.lblMngHWFTPServer.SetBounds(10, 20, 130, 24)
         Me.lblMngHWFTPServer.Text = "FTP Server"
-        Me.tpManageHW.Controls.Add(Me.lblMngHWFTPServer)
+        Me.gpMngHWFTP.Controls.Add(Me.lblMngHWFTPServer)
         Me.txtMngHWFTPServer.Name = "txtMngHWFTPServer"
-        Me.txtMngHWFTPServer.SetBounds(8, 278, 230, 24)
-        Me.tpManageHW.Controls.Add(Me.txtMngHWFTPServer)
+        Me.txtMngHWFTPServer.SetBounds(148, 20, 200, 24)
+        Me.gpMngHWFTP.Controls.Add(Me.txtMngHWFTPServer)
         Me.lblMngHWProxyBypass2.Name = "lblMngHWProxyBypass2"
-        Me.lblMngHWProxyBypass2.SetBounds(248, 278, 230, 24)
+        Me.lblMngHWProxyBypass2.SetBounds(10, 290, 120, 24)
         Me.lblMngHWProxyBypass2.Text = "Proxy Bypass2"
-        Me.tpManageHW.Controls.Add(Me.lblMngHWProxyBypass2)
+        Me.gpMngHWProxy.Controls.Add(Me.lblMngHWProxyBypass2)
         Me.txtMngHWProxyBypass2.Name = "txtMngHWProxyBypass2"
-        Me.txtMngHWProxyBypass2.SetBounds(488, 278, 230, 24)
-        Me.tpManageHW.Controls.Add(Me.txtMngHWProxyBypass2)
+        Me.txtMngHWProxyBypass2.SetBounds(138, 290, 200, 24)
+        Me.gpMngHWProxy.Controls.Add(Me.txtMngHWProxyBypass2)
         Me.lblMngHWProxyBypass1.Name = "lblMngHWProxyBypass1"
-        Me.lblMngHWProxyBypass1.SetBounds(728, 278, 230, 24)
+        Me.lblMngHWProxyBypass1.SetBounds(10, 260, 120, 24)
         Me.lblMngHWProxyBypass1.Text = "Proxy Bypass1"
-        Me.tpManageHW.Controls.Add(Me.lblMngHWProxyBypass1)
+        Me.gpMngHWProxy.Controls.Add(Me.lblMngHWProxyBypass1)
         Me.txtMngHWProxyBypass1.Name = "txtMngHWProxyBypass1"
-        Me.txtMngHWProxyBypass1.SetBounds(8, 308, 230, 24)
-        Me.tpManageHW.Controls.Add(Me.txtMngHWProxyBypass1)
+        Me.txtMngHWProxyBypass1.SetBounds(138, 260, 200, 24)
+        Me.gpMngHWProxy.Controls.Add(Me.txtMngHWProxyBypass1)
         Me.chkMngHWProxyBypassLocal.Name = "chkMngHWProxyBypassLocal"
-        Me.chkMngHWProxyBypassLocal.SetBounds(248, 308, 230, 24)
+        Me.chkMngHWProxyBypassLocal.SetBounds(10, 230, 180, 24)
         Me.chkMngHWProxyBypassLocal.Text = "Proxy Bypass Local"
-        Me.tpManageHW.Controls.Add(Me.chkMngHWProxyBypassLocal)
+        Me.gpMngHWProxy.Controls.Add(Me.chkMngHWProxyBypassLocal)
         Me.lblMngHWProxyPwd.Name = "lblMngHWProxyPwd"
-        Me.lblMngHWProxyPwd.SetBounds(488, 308, 230, 24)
+        Me.lblMngHWProxyPwd.SetBounds(10, 200, 120, 24)
         Me.lblMngHWProxyPwd.Text = "Proxy Pwd"
-        Me.tpManageHW.Controls.Add(Me.lblMngHWProxyPwd)
+        Me.gpMngHWProxy.Controls.Add(Me.lblMngHWProxyPwd)
         Me.txtMngHWProxyPwd.Name = "txtMngHWProxyPwd"
-        Me.txtMngHWProxyPwd.SetBounds(728, 308, 230, 24)
+        Me.txtMngHWProxyPwd.SetBounds(138, 200, 200, 24)
         Me.txtMngHWProxyPwd.UseSystemPasswordChar = True
-        Me.tpManageHW.Controls.Add(Me.txtMngHWProxyPwd)
+        Me.gpMngHWProxy.Controls.Add(Me.txtMngHWProxyPwd)
         Me.lblMngHWProxyUser.Name = "lblMngHWProxyUser"
-        Me.lblMngHWProxyUser.SetBounds(8, 338, 230, 24)
+        Me.lblMngHWProxyUser.SetBounds(10, 170, 120, 24)
         Me.lblMngHWProxyUser.Text = "Proxy User"
-        Me.tpManageHW.Controls.Add(Me.lblMngHWProxyUser)
+        Me.gpMngHWProxy.Controls.Add(Me.lblMngHWProxyUser)
         Me.txtMngHWProxyUser.Name = "txtMngHWProxyUser"
-        Me.txtMngHWProxyUser.SetBounds(248, 338, 230, 24)
-        Me.tpManageHW.Controls.Add(Me.txtMngHWProxyUser)
+        Me.txtMngHWProxyUser.SetBounds(138, 170, 200, 24)
+        Me.gpMngHWProxy.Controls.Add(Me.txtMngHWProxyUser)
         Me.chkMngHWProxyDefaultCreds.Name = "chkMngHWProxyDefaultCreds"
-        Me.chkMngHWProxyDefaultCreds.SetBounds(488, 338, 230, 24)
+        Me.chkMngHWProxyDefaultCreds.SetBounds(10, 140, 180, 24)
         Me.chkMngHWProxyDefaultCreds.Text = "Proxy Default Creds"
-        Me.tpManageHW.Controls.Add(Me.chkMngHWProxyDefaultCreds)
+        Me.gpMngHWProxy.Controls.Add(Me.chkMngHWProxyDefaultCreds)
         Me.lblReqHWSecQuest.Name = "lblReqHWSecQuest"
-        Me.lblReqHWSecQuest.SetBounds(728, 188, 230, 24)
+        Me.lblReqHWSecQuest.SetBounds(8, 304, 110, 24)
         Me.lblReqHWSecQuest.Text = "Sec Quest"
         Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWSecQuest)
         Me.cbReqHWSecQuest.Name = "cbReqHWSecQuest"
-        Me.cbReqHWSecQuest.SetBounds(8, 218, 230, 24)
+        Me.cbReqHWSecQuest.SetBounds(126, 304, 200, 24)
         Me.tpReqHomeWeb.Controls.Add(Me.cbReqHWSecQuest)
         Me.lblReqHWPassword.Name = "lblReqHWPassword"
-        Me.lblReqHWPassword.SetBounds(248, 218, 230, 24)
+        Me.lblReqHWPassword.SetBounds(8, 244, 110, 24)
         Me.lblReqHWPassword.Text = "Password"
         Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWPassword)
         Me.txtReqHWPassword.Name = "txtReqHWPassword"
-        Me.txtReqHWPassword.SetBounds(488, 218, 230, 24)
+        Me.txtReqHWPassword.SetBounds(126, 244, 200, 24)
         Me.txtReqHWPassword.UseSystemPasswordChar = True
         Me.tpReqHomeWeb.Controls.Add(Me.txtReqHWPassword)
         Me.lblReqHWSecAnswer.Name = "lblReqHWSecAnswer"
-        Me.lblReqHWSecAnswer.SetBounds(728, 218, 230, 24)
+        Me.lblReqHWSecAnswer.SetBounds(334, 304, 110, 24)
         Me.lblReqHWSecAnswer.Text = "Sec Answer"
         Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWSecAnswer)
         Me.txtReqHWSecAnswer.Name = "txtReqHWSecAnswer"
-        Me.txtReqHWSecAnswer.SetBounds(8, 248, 230, 24)
+        Me.txtReqHWSecAnswer.SetBounds(452, 304, 200, 24)
         Me.tpReqHomeWeb.Controls.Add(Me.txtReqHWSecAnswer)
         Me.lblReqHWPassword2.Name = "lblReqHWPassword2"
-        Me.lblReqHWPassword2.SetBounds(248, 248, 230, 24)
+        Me.lblReqHWPassword2.SetBounds(334, 244, 110, 24)
         Me.lblReqHWPassword2.Text = "Password2"
         Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWPassword2)
         Me.txtReqHWPassword2.Name = "txtReqHWPassword2"
-        Me.txtReqHWPassword2.SetBounds(488, 248, 230, 24)
+        Me.txtReqHWPassword2.SetBounds(452, 244, 200, 24)
         Me.txtReqHWPassword2.UseSystemPasswordChar = True
         Me.tpReqHomeWeb.Controls.Add(Me.txtReqHWPassword2)
         Me.lblMngHWURL.Name = "lblMngHWURL"
-        Me.lblMngHWURL.SetBounds(728, 338, 230, 24)
-        Me.lblMngHWURL.Text = "URL"
-        Me.tpManageHW.Controls.Add(Me.lblMngHWURL)
-        Me.lblMngHWURL.Name = "lblMngHWURL"
-        Me.lblMngHWURL.SetBounds(8, 368, 230, 24)
+        Me.lblMngHWURL.SetBounds(136, 98, 300, 24)
         Me.lblMngHWURL.Text = "URL"
         Me.tpManageHW.Controls.Add(Me.lblMngHWURL)
         Me.gpSysSetApp.Name = "gpSysSetApp"
-        Me.gpSysSetApp.SetBounds(248, 68, 230, 24)
+        Me.gpSysSetApp.SetBounds(8, 38, 536, 382)
         Me.gpSysSetApp.Text = "App"
         Me.tpSystemSettings.Controls.Add(Me.gpSysSetApp)
         Me.btnSysSetDeleteApp.Name = "btnSysSetDeleteApp"
-        Me.btnSysSetDeleteApp.SetBounds(488, 68, 230, 24)
+        Me.btnSysSetDeleteApp.SetBounds(678, 8, 120, 24)
         Me.btnSysSetDeleteApp.Text = "Delete App"
         Me.tpSystemSettings.Controls.Add(Me.btnSysSetDeleteApp)
         Me.btnSysSetAddApp.Name = "btnSysSetAddApp"
-        Me.btnSysSetAddApp.SetBounds(728, 68, 230, 24)
+        Me.btnSysSetAddApp.SetBounds(550, 8, 120, 24)
         Me.btnSysSetAddApp.Text = "Add App"
         Me.tpSystemSettings.Controls.Add(Me.btnSysSetAddApp)
         Me.nmSysSetSessTimeout.Name = "nmSysSetSessTimeout"
-        Me.nmSysSetSessTimeout.SetBounds(8, 98, 230, 24)
+        Me.nmSysSetSessTimeout.SetBounds(218, 20, 100, 24)
         Me.nmSysSetSessTimeout.Maximum = 100000
-        Me.tpSystemSettings.Controls.Add(Me.nmSysSetSessTimeout)
+        Me.gpSysSetApp.Controls.Add(Me.nmSysSetSessTimeout)
         Me.nmSysSetRemoteProcCount.Name = "nmSysSetRemoteProcCount"
-        Me.nmSysSetRemoteProcCount.SetBounds(248, 98, 230, 24)
+        Me.nmSysSetRemoteProcCount.SetBounds(218, 50, 100, 24)
         Me.nmSysSetRemoteProcCount.Maximum = 100000
-        Me.tpSystemSettings.Controls.Add(Me.nmSysSetRemoteProcCount)
+        Me.gpSysSetApp.Controls.Add(Me.nmSysSetRemoteProcCount)
         Me.lblSysSetCliLogLev.Name = "lblSysSetCliLogLev"
-        Me.lblSysSetCliLogLev.SetBounds(488, 98, 230, 24)
+        Me.lblSysSetCliLogLev.SetBounds(10, 80, 200, 24)
         Me.lblSysSetCliLogLev.Text = "Cli Log Lev"
-        Me.tpSystemSettings.Controls.Add(Me.lblSysSetCliLogLev)
+        Me.gpSysSetApp.Controls.Add(Me.lblSysSetCliLogLev)
         Me.cbSysSetCliLogLev.Name = "cbSysSetCliLogLev"
-        Me.cbSysSetCliLogLev.SetBounds(728, 98, 230, 24)
-        Me.tpSystemSettings.Controls.Add(Me.cbSysSetCliLogLev)
+        Me.cbSysSetCliLogLev.SetBounds(218, 80, 200, 24)
+        Me.gpSysSetApp.Controls.Add(Me.cbSysSetCliLogLev)
         Me.btnSysSetRevert.Name = "btnSysSetRevert"
-        Me.btnSysSetRevert.SetBounds(8, 128, 230, 24)
+        Me.btnSysSetRevert.SetBounds(138, 350, 120, 24)
         Me.btnSysSetRevert.Text = "Revert"
-        Me.tpSystemSettings.Controls.Add(Me.btnSysSetRevert)
+        Me.gpSysSetApp.Controls.Add(Me.btnSysSetRevert)
         Me.btnSysSetSave.Name = "btnSysSetSave"
-        Me.btnSysSetSave.SetBounds(248, 128, 230, 24)
+        Me.btnSysSetSave.SetBounds(10, 350, 120, 24)
         Me.btnSysSetSave.Text = "Save"
-        Me.tpSystemSettings.Controls.Add(Me.btnSysSetSave)
+        Me.gpSysSetApp.Controls.Add(Me.btnSysSetSave)
         Me.lblSysSetServLogLev.Name = "lblSysSetServLogLev"
-        Me.lblSysSetServLogLev.SetBounds(488, 128, 230, 24)
+        Me.lblSysSetServLogLev.SetBounds(10, 110, 200, 24)
         Me.lblSysSetServLogLev.Text = "Serv Log Lev"
-        Me.tpSystemSettings.Controls.Add(Me.lblSysSetServLogLev)
+        Me.gpSysSetApp.Controls.Add(Me.lblSysSetServLogLev)
         Me.cbSysSetServLogLev.Name = "cbSysSetServLogLev"
-        Me.cbSysSetServLogLev.SetBounds(728, 128, 230, 24)
-        Me.tpSystemSettings.Controls.Add(Me.cbSysSetServLogLev)
+        Me.cbSysSetServLogLev.SetBounds(218, 110, 200, 24)
+        Me.gpSysSetApp.Controls.Add(Me.cbSysSetServLogLev)
         Me.lblSysSetInstance.Name = "lblSysSetInstance"
-        Me.lblSysSetInstance.SetBounds(8, 158, 230, 24)
+        Me.lblSysSetInstance.SetBounds(8, 8, 70, 24)
         Me.lblSysSetInstance.Text = "Instance"
         Me.tpSystemSettings.Controls.Add(Me.lblSysSetInstance)
         Me.cbSysSetInstance.Name = "cbSysSetInstance"
-        Me.cbSysSetInstance.SetBounds(248, 158, 230, 24)
+        Me.cbSysSetInstance.SetBounds(86, 8, 200, 24)
         Me.tpSystemSettings.Controls.Add(Me.cbSysSetInstance)
         Me.lblSysSetApp.Name = "lblSysSetApp"
-        Me.lblSysSetApp.SetBounds(488, 158, 230, 24)
+        Me.lblSysSetApp.SetBounds(294, 8, 40, 24)
         Me.lblSysSetApp.Text = "App"
         Me.tpSystemSettings.Controls.Add(Me.lblSysSetApp)
         Me.cbSysSetApp.Name = "cbSysSetApp"
-        Me.cbSysSetApp.SetBounds(728, 158, 230, 24)
+        Me.cbSysSetApp.SetBounds(342, 8, 200, 24)
         Me.tpSystemSettings.Controls.Add(Me.cbSysSetApp)
         Me.btnLogicSetDeleteSetting.Name = "btnLogicSetDeleteSetting"
-        Me.btnLogicSetDeleteSetting.SetBounds(8, 8, 230, 24)
+        Me.btnLogicSetDeleteSetting.SetBounds(422, 38, 120, 24)
         Me.btnLogicSetDeleteSetting.Text = "Delete Setting"
         Me.tpLogicSettings.Controls.Add(Me.btnLogicSetDeleteSetting)
         Me.btnLogicSetAddSetting.Name = "btnLogicSetAddSetting"
-        Me.btnLogicSetAddSetting.SetBounds(248, 8, 230, 24)
+        Me.btnLogicSetAddSetting.SetBounds(294, 38, 120, 24)
         Me.btnLogicSetAddSetting.Text = "Add Setting"
         Me.tpLogicSettings.Controls.Add(Me.btnLogicSetAddSetting)
         Me.lblLogicSetValue.Name = "lblLogicSetValue"
-        Me.lblLogicSetValue.SetBounds(488, 8, 230, 24)
+        Me.lblLogicSetValue.SetBounds(8, 68, 70, 24)
         Me.lblLogicSetValue.Text = "Value"
         Me.tpLogicSettings.Controls.Add(Me.lblLogicSetValue)
         Me.txtLogicSetValue.Name = "txtLogicSetValue"
-        Me.txtLogicSetValue.SetBounds(728, 8, 230, 24)
+        Me.txtLogicSetValue.SetBounds(86, 68, 456, 24)
         Me.tpLogicSettings.Controls.Add(Me.txtLogicSetValue)
         Me.lblLogicSetApp.Name = "lblLogicSetApp"
-        Me.lblLogicSetApp.SetBounds(8, 38, 230, 24)
+        Me.lblLogicSetApp.SetBounds(294, 8, 40, 24)
         Me.lblLogicSetApp.Text = "App"
         Me.tpLogicSettings.Controls.Add(Me.lblLogicSetApp)
         Me.cbLogicSetApp.Name = "cbLogicSetApp"
-        Me.cbLogicSetApp.SetBounds(248, 38, 230, 24)
+        Me.cbLogicSetApp.SetBounds(342, 8, 200, 24)
         Me.tpLogicSettings.Controls.Add(Me.cbLogicSetApp)
         Me.lblLogicSetInstance.Name = "lblLogicSetInstance"
-        Me.lblLogicSetInstance.SetBounds(488, 38, 230, 24)
+        Me.lblLogicSetInstance.SetBounds(8, 8, 70, 24)
         Me.lblLogicSetInstance.Text = "Instance"
         Me.tpLogicSettings.Controls.Add(Me.lblLogicSetInstance)
         Me.cbLogicSetInstance.Name = "cbLogicSetInstance"
-        Me.cbLogicSetInstance.SetBounds(728, 38, 230, 24)
+        Me.cbLogicSetInstance.SetBounds(86, 8, 200, 24)
         Me.tpLogicSettings.Controls.Add(Me.cbLogicSetInstance)
         Me.btnLogicSetRevert.Name = "btnLogicSetRevert"
-        Me.btnLogicSetRevert.SetBounds(8, 68, 230, 24)
+        Me.btnLogicSetRevert.SetBounds(136, 98, 120, 24)
         Me.btnLogicSetRevert.Text = "Revert"
         Me.tpLogicSettings.Controls.Add(Me.btnLogicSetRevert)
         Me.btnLogicSetSave.Name = "btnLogicSetSave"
-        Me.btnLogicSetSave.SetBounds(248, 68, 230, 24)
+        Me.btnLogicSetSave.SetBounds(8, 98, 120, 24)
         Me.btnLogicSetSave.Text = "Save"
         Me.tpLogicSettings.Controls.Add(Me.btnLogicSetSave)
         Me.lblLogicSetSetting.Name = "lblLogicSetSetting"
-        Me.lblLogicSetSetting.SetBounds(488, 68, 230, 24)
+        Me.lblLogicSetSetting.SetBounds(8, 38, 70, 24)
         Me.lblLogicSetSetting.Text = "Setting"
         Me.tpLogicSettings.Controls.Add(Me.lblLogicSetSetting)
         Me.cbLogicSetSetting.Name = "cbLogicSetSetting"
-        Me.cbLogicSetSetting.SetBounds(728, 68, 230, 24)
+        Me.cbLogicSetSetting.SetBounds(86, 38, 200, 24)
         Me.tpLogicSettings.Controls.Add(Me.cbLogicSetSetting)
         Me.lblServerSetSetting.Name = "lblServerSetSetting"
-        Me.lblServerSetSetting.SetBounds(8, 8, 230, 24)
+        Me.lblServerSetSetting.SetBounds(8, 38, 70, 24)
         Me.lblServerSetSetting.Text = "Setting"
         Me.tpServerSettings.Controls.Add(Me.lblServerSetSetting)
         Me.cbServerSetSetting.Name = "cbServerSetSetting"
-        Me.cbServerSetSetting.SetBounds(248, 8, 230, 24)
+        Me.cbServerSetSetting.SetBounds(86, 38, 200, 24)
         Me.tpServerSettings.Controls.Add(Me.cbServerSetSetting)
         Me.lblServerSetApp.Name = "lblServerSetApp"
-        Me.lblServerSetApp.SetBounds(488, 8, 230, 24)
+        Me.lblServerSetApp.SetBounds(294, 8, 40, 24)
         Me.lblServerSetApp.Text = "App"
         Me.tpServerSettings.Controls.Add(Me.lblServerSetApp)
         Me.cbServerSetApp.Name = "cbServerSetApp"
-        Me.cbServerSetApp.SetBounds(728, 8, 230, 24)
+        Me.cbServerSetApp.SetBounds(342, 8, 200, 24)
         Me.tpServerSettings.Controls.Add(Me.cbServerSetApp)
         Me.lblServerSetInstance.Name = "lblServerSetInstance"
-        Me.lblServerSetInstance.SetBounds(8, 38, 230, 24)
+        Me.lblServerSetInstance.SetBounds(8, 8, 70, 24)
         Me.lblServerSetInstance.Text = "Instance"
         Me.tpServerSettings.Controls.Add(Me.lblServerSetInstance)
         Me.cbServerSetInstance.Name = "cbServerSetInstance"
-        Me.cbServerSetInstance.SetBounds(248, 38, 230, 24)
+        Me.cbServerSetInstance.SetBounds(86, 8, 200, 24)
         Me.tpServerSettings.Controls.Add(Me.cbServerSetInstance)
         Me.btnServerSetRevert.Name = "btnServerSetRevert"
-        Me.btnServerSetRevert.SetBounds(488, 38, 230, 24)
+        Me.btnServerSetRevert.SetBounds(136, 98, 120, 24)
         Me.btnServerSetRevert.Text = "Revert"
         Me.tpServerSettings.Controls.Add(Me.btnServerSetRevert)
         Me.btnServerSetSave.Name = "btnServerSetSave"
-        Me.btnServerSetSave.SetBounds(728, 38, 230, 24)
+        Me.btnServerSetSave.SetBounds(8, 98, 120, 24)
         Me.btnServerSetSave.Text = "Save"
         Me.tpServerSettings.Controls.Add(Me.btnServerSetSave)
         Me.lblServerSetValue.Name = "lblServerSetValue"
-        Me.lblServerSetValue.SetBounds(8, 68, 230, 24)
+        Me.lblServerSetValue.SetBounds(8, 68, 70, 24)
         Me.lblServerSetValue.Text = "Value"
         Me.tpServerSettings.Controls.Add(Me.lblServerSetValue)
         Me.txtServerSetValue.Name = "txtServerSetValue"
-        Me.txtServerSetValue.SetBounds(248, 68, 230, 24)
+        Me.txtServerSetValue.SetBounds(86, 68, 456, 24)
         Me.tpServerSettings.Controls.Add(Me.txtServerSetValue)
         Me.btnServerSetDeleteSetting.Name = "btnServerSetDeleteSetting"
-        Me.btnServerSetDeleteSetting.SetBounds(488, 68, 230, 24)
+        Me.btnServerSetDeleteSetting.SetBounds(422, 38, 120, 24)
         Me.btnServerSetDeleteSetting.Text = "Delete Setting"
         Me.tpServerSettings.Controls.Add(Me.btnServerSetDeleteSetting)
         Me.btnServerSetAddSetting.Name = "btnServerSetAddSetting"
-        Me.btnServerSetAddSetting.SetBounds(728, 68, 230, 24)
+        Me.btnServerSetAddSetting.SetBounds(294, 38, 120, 24)
         Me.btnServerSetAddSetting.Text = "Add Setting"
         Me.tpServerSettings.Controls.Add(Me.btnServerSetAddSetting)
         Me.gpMRExistingRoutines.Name = "gpMRExistingRoutines"
-        Me.gpMRExistingRoutines.SetBounds(488, 68, 230, 24)
+        Me.gpMRExistingRoutines.SetBounds(8, 8, 940, 258)
         Me.gpMRExistingRoutines.Text = "Existing Routines"
         Me.tpManageRoutines.Controls.Add(Me.gpMRExistingRoutines)
         Me.lvMRExistingRoutines.Name = "lvMRExistingRoutines"
-        Me.lvMRExistingRoutines.SetBounds(8, 98, 940, 200)
+        Me.lvMRExistingRoutines.SetBounds(10, 20, 920, 200)
         Me.lvMRExistingRoutines.View = System.Windows.Forms.View.Details
         Me.lvMRExistingRoutines.MultiSelect = False
         Me.lvMRExistingRoutines.HideSelection = False
@@ -1277,87 +1275,87 @@ Partial Public Class CTGUI
         Me.chMREvents.Text = "Events"
         Me.chMREvents.Width = 180
         Me.lvMRExistingRoutines.Columns.AddRange(New System.Windows.Forms.ColumnHeader() {Me.chMRName, Me.chMRFile, Me.chMRClass, Me.chMRInterface, Me.chMREvents})
-        Me.tpManageRoutines.Controls.Add(Me.lvMRExistingRoutines)
+        Me.gpMRExistingRoutines.Controls.Add(Me.lvMRExistingRoutines)
         Me.btnMRRefreshList.Name = "btnMRRefreshList"
-        Me.btnMRRefreshList.SetBounds(8, 308, 230, 24)
+        Me.btnMRRefreshList.SetBounds(10, 226, 120, 24)
         Me.btnMRRefreshList.Text = "Refresh List"
-        Me.tpManageRoutines.Controls.Add(Me.btnMRRefreshList)
+        Me.gpMRExistingRoutines.Controls.Add(Me.btnMRRefreshList)
         Me.btnMRDeleteRoutine.Name = "btnMRDeleteRoutine"
-        Me.btnMRDeleteRoutine.SetBounds(248, 308, 230, 24)
+        Me.btnMRDeleteRoutine.SetBounds(138, 226, 120, 24)
         Me.btnMRDeleteRoutine.Text = "Delete Routine"
-        Me.tpManageRoutines.Controls.Add(Me.btnMRDeleteRoutine)
+        Me.gpMRExistingRoutines.Controls.Add(Me.btnMRDeleteRoutine)
         Me.gpMRNewRoutines.Name = "gpMRNewRoutines"
-        Me.gpMRNewRoutines.SetBounds(488, 308, 230, 24)
+        Me.gpMRNewRoutines.SetBounds(8, 272, 620, 202)
         Me.gpMRNewRoutines.Text = "New Routines"
         Me.tpManageRoutines.Controls.Add(Me.gpMRNewRoutines)
         Me.lblServerStatInstance.Name = "lblServerStatInstance"
-        Me.lblServerStatInstance.SetBounds(728, 218, 230, 24)
+        Me.lblServerStatInstance.SetBounds(10, 20, 70, 24)
         Me.lblServerStatInstance.Text = "Instance"
-        Me.tpServerStatus.Controls.Add(Me.lblServerStatInstance)
+        Me.gpServerStatApp.Controls.Add(Me.lblServerStatInstance)
         Me.cbServerStatInstance.Name = "cbServerStatInstance"
-        Me.cbServerStatInstance.SetBounds(8, 248, 230, 24)
-        Me.tpServerStatus.Controls.Add(Me.cbServerStatInstance)
+        Me.cbServerStatInstance.SetBounds(88, 20, 200, 24)
+        Me.gpServerStatApp.Controls.Add(Me.cbServerStatInstance)
         Me.btnServerStatTerminate.Name = "btnServerStatTerminate"
-        Me.btnServerStatTerminate.SetBounds(248, 248, 230, 24)
+        Me.btnServerStatTerminate.SetBounds(266, 256, 120, 24)
         Me.btnServerStatTerminate.Text = "Terminate"
-        Me.tpServerStatus.Controls.Add(Me.btnServerStatTerminate)
+        Me.gpServerStatApp.Controls.Add(Me.btnServerStatTerminate)
         Me.btnServerStatInitShutdown.Name = "btnServerStatInitShutdown"
-        Me.btnServerStatInitShutdown.SetBounds(488, 248, 230, 24)
+        Me.btnServerStatInitShutdown.SetBounds(138, 256, 120, 24)
         Me.btnServerStatInitShutdown.Text = "Init Shutdown"
-        Me.tpServerStatus.Controls.Add(Me.btnServerStatInitShutdown)
+        Me.gpServerStatApp.Controls.Add(Me.btnServerStatInitShutdown)
         Me.btnServerStatStartServer.Name = "btnServerStatStartServer"
-        Me.btnServerStatStartServer.SetBounds(728, 248, 230, 24)
+        Me.btnServerStatStartServer.SetBounds(10, 256, 120, 24)
         Me.btnServerStatStartServer.Text = "Start Server"
-        Me.tpServerStatus.Controls.Add(Me.btnServerStatStartServer)
+        Me.gpServerStatApp.Controls.Add(Me.btnServerStatStartServer)
         Me.lblSysSetServerLogRetention.Name = "lblSysSetServerLogRetention"
-        Me.lblSysSetServerLogRetention.SetBounds(8, 188, 230, 24)
+        Me.lblSysSetServerLogRetention.SetBounds(10, 290, 200, 24)
         Me.lblSysSetServerLogRetention.Text = "Server Log Retention"
-        Me.tpSystemSettings.Controls.Add(Me.lblSysSetServerLogRetention)
+        Me.gpSysSetApp.Controls.Add(Me.lblSysSetServerLogRetention)
         Me.nmSysSetServerLogRetention.Name = "nmSysSetServerLogRetention"
-        Me.nmSysSetServerLogRetention.SetBounds(248, 188, 230, 24)
+        Me.nmSysSetServerLogRetention.SetBounds(218, 290, 100, 24)
         Me.nmSysSetServerLogRetention.Maximum = 100000
-        Me.tpSystemSettings.Controls.Add(Me.nmSysSetServerLogRetention)
+        Me.gpSysSetApp.Controls.Add(Me.nmSysSetServerLogRetention)
         Me.gpTRTestCaseName.Name = "gpTRTestCaseName"
-        Me.gpTRTestCaseName.SetBounds(8, 8, 230, 24)
+        Me.gpTRTestCaseName.SetBounds(8, 8, 664, 52)
         Me.gpTRTestCaseName.Text = "Test Case Name"
         Me.tpTestRoutines.Controls.Add(Me.gpTRTestCaseName)
         Me.btnTRDeleteTestCase.Name = "btnTRDeleteTestCase"
-        Me.btnTRDeleteTestCase.SetBounds(248, 8, 230, 24)
+        Me.btnTRDeleteTestCase.SetBounds(534, 20, 120, 24)
         Me.btnTRDeleteTestCase.Text = "Delete Test Case"
-        Me.tpTestRoutines.Controls.Add(Me.btnTRDeleteTestCase)
+        Me.gpTRTestCaseName.Controls.Add(Me.btnTRDeleteTestCase)
         Me.btnTRNewTestCase.Name = "btnTRNewTestCase"
-        Me.btnTRNewTestCase.SetBounds(488, 8, 230, 24)
+        Me.btnTRNewTestCase.SetBounds(406, 20, 120, 24)
         Me.btnTRNewTestCase.Text = "New Test Case"
-        Me.tpTestRoutines.Controls.Add(Me.btnTRNewTestCase)
+        Me.gpTRTestCaseName.Controls.Add(Me.btnTRNewTestCase)
         Me.cbTRTestCases.Name = "cbTRTestCases"
-        Me.cbTRTestCases.SetBounds(728, 8, 230, 24)
-        Me.tpTestRoutines.Controls.Add(Me.cbTRTestCases)
+        Me.cbTRTestCases.SetBounds(98, 20, 300, 24)
+        Me.gpTRTestCaseName.Controls.Add(Me.cbTRTestCases)
         Me.gpTRParams.Name = "gpTRParams"
-        Me.gpTRParams.SetBounds(8, 38, 230, 24)
+        Me.gpTRParams.SetBounds(8, 66, 452, 238)
         Me.gpTRParams.Text = "Params"
         Me.tpTestRoutines.Controls.Add(Me.gpTRParams)
         Me.pbTRPageUp.Name = "pbTRPageUp"
-        Me.pbTRPageUp.SetBounds(248, 38, 230, 24)
+        Me.pbTRPageUp.SetBounds(418, 20, 24, 20)
         Me.pbTRPageUp.Image = GlyphImage("^^")
         Me.pbTRPageUp.SizeMode = System.Windows.Forms.PictureBoxSizeMode.CenterImage
-        Me.tpTestRoutines.Controls.Add(Me.pbTRPageUp)
+        Me.gpTRParams.Controls.Add(Me.pbTRPageUp)
         Me.pbTRMoveDown.Name = "pbTRMoveDown"
-        Me.pbTRMoveDown.SetBounds(488, 38, 230, 24)
+        Me.pbTRMoveDown.SetBounds(418, 76, 24, 20)
         Me.pbTRMoveDown.Image = GlyphImage("v")
         Me.pbTRMoveDown.SizeMode = System.Windows.Forms.PictureBoxSizeMode.CenterImage
-        Me.tpTestRoutines.Controls.Add(Me.pbTRMoveDown)
+        Me.gpTRParams.Controls.Add(Me.pbTRMoveDown)
         Me.pbTRMoveUp.Name = "pbTRMoveUp"
-        Me.pbTRMoveUp.SetBounds(728, 38, 230, 24)
+        Me.pbTRMoveUp.SetBounds(418, 48, 24, 20)
         Me.pbTRMoveUp.Image = GlyphImage("^")
         Me.pbTRMoveUp.SizeMode = System.Windows.Forms.PictureBoxSizeMode.CenterImage
-        Me.tpTestRoutines.Controls.Add(Me.pbTRMoveUp)
+        Me.gpTRParams.Controls.Add(Me.pbTRMoveUp)
         Me.pbTRPageDown.Name = "pbTRPageDown"
-        Me.pbTRPageDown.SetBounds(8, 68, 230, 24)
+        Me.pbTRPageDown.SetBounds(418, 104, 24, 20)
         Me.pbTRPageDown.Image = GlyphImage("vv")
         Me.pbTRPageDown.SizeMode = System.Windows.Forms.PictureBoxSizeMode.CenterImage
-        Me.tpTestRoutines.Controls.Add(Me.pbTRPageDown)
+        Me.gpTRParams.Controls.Add(Me.pbTRPageDown)
         Me.lvTRParams.Name = "lvTRParams"
-        Me.lvTRParams.SetBounds(8, 98, 940, 200)
+        Me.lvTRParams.SetBounds(10, 20, 400, 150)
         Me.lvTRParams.View = System.Windows.Forms.View.Details
         Me.lvTRParams.MultiSelect = False
         Me.lvTRParams.HideSelection = False
@@ -1365,116 +1363,116 @@ Partial Public Class CTGUI
         Me.chTRParam.Text = "Parameter"
         Me.chTRParam.Width = 900
         Me.lvTRParams.Columns.AddRange(New System.Windows.Forms.ColumnHeader() {Me.chTRParam})
-        Me.tpTestRoutines.Controls.Add(Me.lvTRParams)
+        Me.gpTRParams.Controls.Add(Me.lvTRParams)
         Me.btnTRDeleteParam.Name = "btnTRDeleteParam"
-        Me.btnTRDeleteParam.SetBounds(8, 308, 230, 24)
+        Me.btnTRDeleteParam.SetBounds(120, 206, 102, 24)
         Me.btnTRDeleteParam.Text = "Delete Param"
-        Me.tpTestRoutines.Controls.Add(Me.btnTRDeleteParam)
+        Me.gpTRParams.Controls.Add(Me.btnTRDeleteParam)
         Me.btnTRRevertParam.Name = "btnTRRevertParam"
-        Me.btnTRRevertParam.SetBounds(248, 308, 230, 24)
+        Me.btnTRRevertParam.SetBounds(340, 206, 102, 24)
         Me.btnTRRevertParam.Text = "Revert Param"
-        Me.tpTestRoutines.Controls.Add(Me.btnTRRevertParam)
+        Me.gpTRParams.Controls.Add(Me.btnTRRevertParam)
         Me.btnTRSaveParam.Name = "btnTRSaveParam"
-        Me.btnTRSaveParam.SetBounds(488, 308, 230, 24)
+        Me.btnTRSaveParam.SetBounds(230, 206, 102, 24)
         Me.btnTRSaveParam.Text = "Save Param"
-        Me.tpTestRoutines.Controls.Add(Me.btnTRSaveParam)
+        Me.gpTRParams.Controls.Add(Me.btnTRSaveParam)
         Me.txtTRParamText.Name = "txtTRParamText"
-        Me.txtTRParamText.SetBounds(728, 308, 230, 24)
-        Me.tpTestRoutines.Controls.Add(Me.txtTRParamText)
+        Me.txtTRParamText.SetBounds(10, 176, 432, 24)
+        Me.gpTRParams.Controls.Add(Me.txtTRParamText)
         Me.btnTRNewParam.Name = "btnTRNewParam"
-        Me.btnTRNewParam.SetBounds(8, 338, 230, 24)
+        Me.btnTRNewParam.SetBounds(10, 206, 102, 24)
         Me.btnTRNewParam.Text = "New Param"
-        Me.tpTestRoutines.Controls.Add(Me.btnTRNewParam)
+        Me.gpTRParams.Controls.Add(Me.btnTRNewParam)
         Me.gpTRRoutine.Name = "gpTRRoutine"
-        Me.gpTRRoutine.SetBounds(248, 338, 230, 24)
+        Me.gpTRRoutine.SetBounds(468, 66, 438, 292)
         Me.gpTRRoutine.Text = "Routine"
         Me.tpTestRoutines.Controls.Add(Me.gpTRRoutine)
         Me.lblTRRoutine.Name = "lblTRRoutine"
-        Me.lblTRRoutine.SetBounds(488, 338, 230, 24)
+        Me.lblTRRoutine.SetBounds(10, 80, 150, 24)
         Me.lblTRRoutine.Text = "Routine"
-        Me.tpTestRoutines.Controls.Add(Me.lblTRRoutine)
+        Me.gpTRRoutine.Controls.Add(Me.lblTRRoutine)
         Me.cbTRRoutine.Name = "cbTRRoutine"
-        Me.cbTRRoutine.SetBounds(728, 338, 230, 24)
-        Me.tpTestRoutines.Controls.Add(Me.cbTRRoutine)
+        Me.cbTRRoutine.SetBounds(168, 80, 200, 24)
+        Me.gpTRRoutine.Controls.Add(Me.cbTRRoutine)
         Me.lblTRApp.Name = "lblTRApp"
-        Me.lblTRApp.SetBounds(8, 368, 230, 24)
+        Me.lblTRApp.SetBounds(10, 50, 150, 24)
         Me.lblTRApp.Text = "App"
-        Me.tpTestRoutines.Controls.Add(Me.lblTRApp)
+        Me.gpTRRoutine.Controls.Add(Me.lblTRApp)
         Me.cbTRApp.Name = "cbTRApp"
-        Me.cbTRApp.SetBounds(248, 368, 230, 24)
-        Me.tpTestRoutines.Controls.Add(Me.cbTRApp)
+        Me.cbTRApp.SetBounds(168, 50, 200, 24)
+        Me.gpTRRoutine.Controls.Add(Me.cbTRApp)
         Me.lblTRInstance.Name = "lblTRInstance"
-        Me.lblTRInstance.SetBounds(488, 368, 230, 24)
+        Me.lblTRInstance.SetBounds(10, 20, 150, 24)
         Me.lblTRInstance.Text = "Instance"
-        Me.tpTestRoutines.Controls.Add(Me.lblTRInstance)
+        Me.gpTRRoutine.Controls.Add(Me.lblTRInstance)
         Me.cbTRInstance.Name = "cbTRInstance"
-        Me.cbTRInstance.SetBounds(728, 368, 230, 24)
-        Me.tpTestRoutines.Controls.Add(Me.cbTRInstance)
+        Me.cbTRInstance.SetBounds(168, 20, 200, 24)
+        Me.gpTRRoutine.Controls.Add(Me.cbTRInstance)
         Me.lblTREntryPoint.Name = "lblTREntryPoint"
-        Me.lblTREntryPoint.SetBounds(8, 398, 230, 24)
+        Me.lblTREntryPoint.SetBounds(10, 110, 150, 24)
         Me.lblTREntryPoint.Text = "Entry Point"
-        Me.tpTestRoutines.Controls.Add(Me.lblTREntryPoint)
+        Me.gpTRRoutine.Controls.Add(Me.lblTREntryPoint)
         Me.cbTREntryPoint.Name = "cbTREntryPoint"
-        Me.cbTREntryPoint.SetBounds(248, 398, 230, 24)
-        Me.tpTestRoutines.Controls.Add(Me.cbTREntryPoint)
+        Me.cbTREntryPoint.SetBounds(168, 110, 200, 24)
+        Me.gpTRRoutine.Controls.Add(Me.cbTREntryPoint)
         Me.lblTRNumThreads.Name = "lblTRNumThreads"
-        Me.lblTRNumThreads.SetBounds(488, 398, 230, 24)
+        Me.lblTRNumThreads.SetBounds(10, 140, 150, 24)
         Me.lblTRNumThreads.Text = "Num Threads"
-        Me.tpTestRoutines.Controls.Add(Me.lblTRNumThreads)
+        Me.gpTRRoutine.Controls.Add(Me.lblTRNumThreads)
         Me.nmTRNumThreads.Name = "nmTRNumThreads"
-        Me.nmTRNumThreads.SetBounds(728, 398, 230, 24)
+        Me.nmTRNumThreads.SetBounds(168, 140, 100, 24)
         Me.nmTRNumThreads.Maximum = 100000
         Me.nmTRNumThreads.Minimum = 1
-        Me.tpTestRoutines.Controls.Add(Me.nmTRNumThreads)
+        Me.gpTRRoutine.Controls.Add(Me.nmTRNumThreads)
         Me.lblTRNumCallsPerSession.Name = "lblTRNumCallsPerSession"
-        Me.lblTRNumCallsPerSession.SetBounds(8, 428, 230, 24)
+        Me.lblTRNumCallsPerSession.SetBounds(10, 170, 150, 24)
         Me.lblTRNumCallsPerSession.Text = "Num Calls Per Session"
-        Me.tpTestRoutines.Controls.Add(Me.lblTRNumCallsPerSession)
+        Me.gpTRRoutine.Controls.Add(Me.lblTRNumCallsPerSession)
         Me.nmTRNumCallsPerSession.Name = "nmTRNumCallsPerSession"
-        Me.nmTRNumCallsPerSession.SetBounds(248, 428, 230, 24)
+        Me.nmTRNumCallsPerSession.SetBounds(168, 170, 100, 24)
         Me.nmTRNumCallsPerSession.Maximum = 100000
         Me.nmTRNumCallsPerSession.Minimum = 1
-        Me.tpTestRoutines.Controls.Add(Me.nmTRNumCallsPerSession)
+        Me.gpTRRoutine.Controls.Add(Me.nmTRNumCallsPerSession)
         Me.chkTRSingleCall.Name = "chkTRSingleCall"
-        Me.chkTRSingleCall.SetBounds(488, 428, 230, 24)
+        Me.chkTRSingleCall.SetBounds(276, 170, 120, 24)
         Me.chkTRSingleCall.Text = "Single Call"
-        Me.tpTestRoutines.Controls.Add(Me.chkTRSingleCall)
+        Me.gpTRRoutine.Controls.Add(Me.chkTRSingleCall)
         Me.lblTRJavaCmdLineArgs.Name = "lblTRJavaCmdLineArgs"
-        Me.lblTRJavaCmdLineArgs.SetBounds(728, 428, 230, 24)
+        Me.lblTRJavaCmdLineArgs.SetBounds(10, 230, 150, 24)
         Me.lblTRJavaCmdLineArgs.Text = "Java Cmd Line Args"
-        Me.tpTestRoutines.Controls.Add(Me.lblTRJavaCmdLineArgs)
+        Me.gpTRRoutine.Controls.Add(Me.lblTRJavaCmdLineArgs)
         Me.txtTRJavaCmdLineArgs.Name = "txtTRJavaCmdLineArgs"
-        Me.txtTRJavaCmdLineArgs.SetBounds(8, 458, 230, 24)
-        Me.tpTestRoutines.Controls.Add(Me.txtTRJavaCmdLineArgs)
+        Me.txtTRJavaCmdLineArgs.SetBounds(168, 230, 260, 24)
+        Me.gpTRRoutine.Controls.Add(Me.txtTRJavaCmdLineArgs)
         Me.lblTRJavaHomeDir.Name = "lblTRJavaHomeDir"
-        Me.lblTRJavaHomeDir.SetBounds(248, 458, 230, 24)
+        Me.lblTRJavaHomeDir.SetBounds(10, 200, 150, 24)
         Me.lblTRJavaHomeDir.Text = "Java Home Dir"
-        Me.tpTestRoutines.Controls.Add(Me.lblTRJavaHomeDir)
+        Me.gpTRRoutine.Controls.Add(Me.lblTRJavaHomeDir)
         Me.txtTRJavaHomeDir.Name = "txtTRJavaHomeDir"
-        Me.txtTRJavaHomeDir.SetBounds(488, 458, 230, 24)
-        Me.tpTestRoutines.Controls.Add(Me.txtTRJavaHomeDir)
+        Me.txtTRJavaHomeDir.SetBounds(168, 200, 260, 24)
+        Me.gpTRRoutine.Controls.Add(Me.txtTRJavaHomeDir)
         Me.txtTROutput.Name = "txtTROutput"
-        Me.txtTROutput.SetBounds(8, 488, 940, 120)
+        Me.txtTROutput.SetBounds(8, 394, 940, 120)
         Me.txtTROutput.Multiline = True
         Me.txtTROutput.ScrollBars = System.Windows.Forms.ScrollBars.Both
         Me.txtTROutput.WordWrap = False
         Me.txtTROutput.ReadOnly = True
         Me.tpTestRoutines.Controls.Add(Me.txtTROutput)
         Me.pbTRRefreshRoutines.Name = "pbTRRefreshRoutines"
-        Me.pbTRRefreshRoutines.SetBounds(8, 608, 230, 24)
+        Me.pbTRRefreshRoutines.SetBounds(376, 80, 24, 20)
         Me.pbTRRefreshRoutines.Image = GlyphImage("R")
         Me.pbTRRefreshRoutines.SizeMode = System.Windows.Forms.PictureBoxSizeMode.CenterImage
-        Me.tpTestRoutines.Controls.Add(Me.pbTRRefreshRoutines)
+        Me.gpTRRoutine.Controls.Add(Me.pbTRRefreshRoutines)
         Me.btnTRStartTest.Name = "btnTRStartTest"
-        Me.btnTRStartTest.SetBounds(248, 608, 230, 24)
+        Me.btnTRStartTest.SetBounds(10, 260, 120, 24)
         Me.btnTRStartTest.Text = "Start Test"
-        Me.tpTestRoutines.Controls.Add(Me.btnTRStartTest)
+        Me.gpTRRoutine.Controls.Add(Me.btnTRStartTest)
         Me.gpServerStatCOM.Name = "gpServerStatCOM"
-        Me.gpServerStatCOM.SetBounds(8, 278, 230, 24)
+        Me.gpServerStatCOM.SetBounds(8, 302, 940, 178)
         Me.gpServerStatCOM.Text = "COM"
         Me.tpServerStatus.Controls.Add(Me.gpServerStatCOM)
         Me.lvServerStatCOMProcs.Name = "lvServerStatCOMProcs"
-        Me.lvServerStatCOMProcs.SetBounds(8, 308, 940, 200)
+        Me.lvServerStatCOMProcs.SetBounds(10, 20, 920, 120)
         Me.lvServerStatCOMProcs.View = System.Windows.Forms.View.Details
         Me.lvServerStatCOMProcs.MultiSelect = False
         Me.lvServerStatCOMProcs.HideSelection = False
@@ -1484,140 +1482,140 @@ Partial Public Class CTGUI
         Me.chServerStatCOMProcID.Text = "PID"
         Me.chServerStatCOMProcID.Width = 450
         Me.lvServerStatCOMProcs.Columns.AddRange(New System.Windows.Forms.ColumnHeader() {Me.chServerStatCOMProcName, Me.chServerStatCOMProcID})
-        Me.tpServerStatus.Controls.Add(Me.lvServerStatCOMProcs)
+        Me.gpServerStatCOM.Controls.Add(Me.lvServerStatCOMProcs)
         Me.btnServerStatEndCOMProc.Name = "btnServerStatEndCOMProc"
-        Me.btnServerStatEndCOMProc.SetBounds(8, 518, 230, 24)
+        Me.btnServerStatEndCOMProc.SetBounds(138, 146, 120, 24)
         Me.btnServerStatEndCOMProc.Text = "End COM Proc"
-        Me.tpServerStatus.Controls.Add(Me.btnServerStatEndCOMProc)
+        Me.gpServerStatCOM.Controls.Add(Me.btnServerStatEndCOMProc)
         Me.btnServerStatRefreshCOM.Name = "btnServerStatRefreshCOM"
-        Me.btnServerStatRefreshCOM.SetBounds(248, 518, 230, 24)
+        Me.btnServerStatRefreshCOM.SetBounds(10, 146, 120, 24)
         Me.btnServerStatRefreshCOM.Text = "Refresh COM"
-        Me.tpServerStatus.Controls.Add(Me.btnServerStatRefreshCOM)
+        Me.gpServerStatCOM.Controls.Add(Me.btnServerStatRefreshCOM)
         Me.pnlReqHWInstruct.Name = "pnlReqHWInstruct"
-        Me.pnlReqHWInstruct.SetBounds(8, 278, 940, 120)
+        Me.pnlReqHWInstruct.SetBounds(8, 8, 940, 50)
         Me.tpReqHomeWeb.Controls.Add(Me.pnlReqHWInstruct)
         Me.lblReqHWFName.Name = "lblReqHWFName"
-        Me.lblReqHWFName.SetBounds(8, 398, 230, 24)
+        Me.lblReqHWFName.SetBounds(8, 94, 110, 24)
         Me.lblReqHWFName.Text = "F Name"
         Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWFName)
         Me.txtReqHWFName.Name = "txtReqHWFName"
-        Me.txtReqHWFName.SetBounds(248, 398, 230, 24)
+        Me.txtReqHWFName.SetBounds(126, 94, 200, 24)
         Me.tpReqHomeWeb.Controls.Add(Me.txtReqHWFName)
         Me.lblReqHWState.Name = "lblReqHWState"
-        Me.lblReqHWState.SetBounds(488, 398, 230, 24)
+        Me.lblReqHWState.SetBounds(334, 154, 110, 24)
         Me.lblReqHWState.Text = "State"
         Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWState)
         Me.txtReqHWState.Name = "txtReqHWState"
-        Me.txtReqHWState.SetBounds(728, 398, 230, 24)
+        Me.txtReqHWState.SetBounds(452, 154, 200, 24)
         Me.tpReqHomeWeb.Controls.Add(Me.txtReqHWState)
         Me.lblReqHWCity.Name = "lblReqHWCity"
-        Me.lblReqHWCity.SetBounds(8, 428, 230, 24)
+        Me.lblReqHWCity.SetBounds(8, 154, 110, 24)
         Me.lblReqHWCity.Text = "City"
         Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWCity)
         Me.txtReqHWCity.Name = "txtReqHWCity"
-        Me.txtReqHWCity.SetBounds(248, 428, 230, 24)
+        Me.txtReqHWCity.SetBounds(126, 154, 200, 24)
         Me.tpReqHomeWeb.Controls.Add(Me.txtReqHWCity)
         Me.lblReqHWAddr2.Name = "lblReqHWAddr2"
-        Me.lblReqHWAddr2.SetBounds(488, 428, 230, 24)
+        Me.lblReqHWAddr2.SetBounds(334, 124, 110, 24)
         Me.lblReqHWAddr2.Text = "Addr2"
         Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWAddr2)
         Me.txtReqHWAddr2.Name = "txtReqHWAddr2"
-        Me.txtReqHWAddr2.SetBounds(728, 428, 230, 24)
+        Me.txtReqHWAddr2.SetBounds(452, 124, 200, 24)
         Me.tpReqHomeWeb.Controls.Add(Me.txtReqHWAddr2)
         Me.lblReqHWAddr1.Name = "lblReqHWAddr1"
-        Me.lblReqHWAddr1.SetBounds(8, 458, 230, 24)
+        Me.lblReqHWAddr1.SetBounds(8, 124, 110, 24)
         Me.lblReqHWAddr1.Text = "Addr1"
         Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWAddr1)
         Me.txtReqHWAddr1.Name = "txtReqHWAddr1"
-        Me.txtReqHWAddr1.SetBounds(248, 458, 230, 24)
+        Me.txtReqHWAddr1.SetBounds(126, 124, 200, 24)
         Me.tpReqHomeWeb.Controls.Add(Me.txtReqHWAddr1)
         Me.lblReqHWLName.Name = "lblReqHWLName"
-        Me.lblReqHWLName.SetBounds(488, 458, 230, 24)
+        Me.lblReqHWLName.SetBounds(334, 94, 110, 24)
         Me.lblReqHWLName.Text = "L Name"
         Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWLName)
         Me.txtReqHWLName.Name = "txtReqHWLName"
-        Me.txtReqHWLName.SetBounds(728, 458, 230, 24)
+        Me.txtReqHWLName.SetBounds(452, 94, 200, 24)
         Me.tpReqHomeWeb.Controls.Add(Me.txtReqHWLName)
         Me.lblReqHWEmail.Name = "lblReqHWEmail"
-        Me.lblReqHWEmail.SetBounds(8, 488, 230, 24)
+        Me.lblReqHWEmail.SetBounds(8, 214, 110, 24)
         Me.lblReqHWEmail.Text = "Email"
         Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWEmail)
         Me.txtReqHWEmail.Name = "txtReqHWEmail"
-        Me.txtReqHWEmail.SetBounds(248, 488, 230, 24)
+        Me.txtReqHWEmail.SetBounds(126, 214, 200, 24)
         Me.tpReqHomeWeb.Controls.Add(Me.txtReqHWEmail)
         Me.lblReqHWPhone.Name = "lblReqHWPhone"
-        Me.lblReqHWPhone.SetBounds(488, 488, 230, 24)
+        Me.lblReqHWPhone.SetBounds(334, 184, 110, 24)
         Me.lblReqHWPhone.Text = "Phone"
         Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWPhone)
         Me.txtReqHWPhone.Name = "txtReqHWPhone"
-        Me.txtReqHWPhone.SetBounds(728, 488, 230, 24)
+        Me.txtReqHWPhone.SetBounds(452, 184, 200, 24)
         Me.tpReqHomeWeb.Controls.Add(Me.txtReqHWPhone)
         Me.lblMRBinPath.Name = "lblMRBinPath"
-        Me.lblMRBinPath.SetBounds(728, 308, 230, 24)
+        Me.lblMRBinPath.SetBounds(10, 20, 600, 24)
         Me.lblMRBinPath.Text = "Bin Path"
-        Me.tpManageRoutines.Controls.Add(Me.lblMRBinPath)
+        Me.gpMRNewRoutines.Controls.Add(Me.lblMRBinPath)
         Me.lblSysSetServerCallCountUnits.Name = "lblSysSetServerCallCountUnits"
-        Me.lblSysSetServerCallCountUnits.SetBounds(488, 188, 230, 24)
+        Me.lblSysSetServerCallCountUnits.SetBounds(326, 170, 200, 24)
         Me.lblSysSetServerCallCountUnits.Text = "Server Call Count Units"
-        Me.tpSystemSettings.Controls.Add(Me.lblSysSetServerCallCountUnits)
+        Me.gpSysSetApp.Controls.Add(Me.lblSysSetServerCallCountUnits)
         Me.lblSysSetServerIdleUnits.Name = "lblSysSetServerIdleUnits"
-        Me.lblSysSetServerIdleUnits.SetBounds(728, 188, 230, 24)
+        Me.lblSysSetServerIdleUnits.SetBounds(326, 140, 200, 24)
         Me.lblSysSetServerIdleUnits.Text = "Server Idle Units"
-        Me.tpSystemSettings.Controls.Add(Me.lblSysSetServerIdleUnits)
+        Me.gpSysSetApp.Controls.Add(Me.lblSysSetServerIdleUnits)
         Me.lblSysSetServerRunTimeUnits.Name = "lblSysSetServerRunTimeUnits"
-        Me.lblSysSetServerRunTimeUnits.SetBounds(8, 218, 230, 24)
+        Me.lblSysSetServerRunTimeUnits.SetBounds(326, 200, 200, 24)
         Me.lblSysSetServerRunTimeUnits.Text = "Server Run Time Units"
-        Me.tpSystemSettings.Controls.Add(Me.lblSysSetServerRunTimeUnits)
+        Me.gpSysSetApp.Controls.Add(Me.lblSysSetServerRunTimeUnits)
         Me.lblSysSetMaxConcurrSessionsUnits.Name = "lblSysSetMaxConcurrSessionsUnits"
-        Me.lblSysSetMaxConcurrSessionsUnits.SetBounds(248, 218, 230, 24)
+        Me.lblSysSetMaxConcurrSessionsUnits.SetBounds(326, 230, 200, 24)
         Me.lblSysSetMaxConcurrSessionsUnits.Text = "Max Concurr Sessions Units"
-        Me.tpSystemSettings.Controls.Add(Me.lblSysSetMaxConcurrSessionsUnits)
+        Me.gpSysSetApp.Controls.Add(Me.lblSysSetMaxConcurrSessionsUnits)
         Me.lblSysSetMaxConcurSessions.Name = "lblSysSetMaxConcurSessions"
-        Me.lblSysSetMaxConcurSessions.SetBounds(488, 218, 230, 24)
+        Me.lblSysSetMaxConcurSessions.SetBounds(10, 230, 200, 24)
         Me.lblSysSetMaxConcurSessions.Text = "Max Concur Sessions"
-        Me.tpSystemSettings.Controls.Add(Me.lblSysSetMaxConcurSessions)
+        Me.gpSysSetApp.Controls.Add(Me.lblSysSetMaxConcurSessions)
         Me.lblSysSetSessionIdleUnits.Name = "lblSysSetSessionIdleUnits"
-        Me.lblSysSetSessionIdleUnits.SetBounds(728, 218, 230, 24)
+        Me.lblSysSetSessionIdleUnits.SetBounds(326, 260, 200, 24)
         Me.lblSysSetSessionIdleUnits.Text = "Session Idle Units"
-        Me.tpSystemSettings.Controls.Add(Me.lblSysSetSessionIdleUnits)
+        Me.gpSysSetApp.Controls.Add(Me.lblSysSetSessionIdleUnits)
         Me.lblARLineNumber.Name = "lblARLineNumber"
-        Me.lblARLineNumber.SetBounds(728, 518, 230, 24)
+        Me.lblARLineNumber.SetBounds(412, 528, 140, 24)
         Me.lblARLineNumber.Text = "Line Number"
         Me.tpAuthorRoutines.Controls.Add(Me.lblARLineNumber)
         Me.lblPubRtRoutineList.Name = "lblPubRtRoutineList"
-        Me.lblPubRtRoutineList.SetBounds(248, 788, 230, 24)
+        Me.lblPubRtRoutineList.SetBounds(8, 8, 140, 24)
         Me.lblPubRtRoutineList.Text = "Routine List"
         Me.tpPublishRoutines.Controls.Add(Me.lblPubRtRoutineList)
         Me.lblSysSetServerDesktop.Name = "lblSysSetServerDesktop"
-        Me.lblSysSetServerDesktop.SetBounds(8, 248, 230, 24)
+        Me.lblSysSetServerDesktop.SetBounds(10, 320, 200, 24)
         Me.lblSysSetServerDesktop.Text = "Server Desktop"
-        Me.tpSystemSettings.Controls.Add(Me.lblSysSetServerDesktop)
+        Me.gpSysSetApp.Controls.Add(Me.lblSysSetServerDesktop)
         Me.lblReqHWPwdInstruct.Name = "lblReqHWPwdInstruct"
-        Me.lblReqHWPwdInstruct.SetBounds(8, 518, 230, 24)
+        Me.lblReqHWPwdInstruct.SetBounds(8, 274, 600, 24)
         Me.lblReqHWPwdInstruct.Text = "Pwd Instruct"
         Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWPwdInstruct)
         Me.lblSysSetGetSessTimeout.Name = "lblSysSetGetSessTimeout"
-        Me.lblSysSetGetSessTimeout.SetBounds(248, 248, 230, 24)
+        Me.lblSysSetGetSessTimeout.SetBounds(10, 20, 200, 24)
         Me.lblSysSetGetSessTimeout.Text = "Get Sess Timeout"
-        Me.tpSystemSettings.Controls.Add(Me.lblSysSetGetSessTimeout)
+        Me.gpSysSetApp.Controls.Add(Me.lblSysSetGetSessTimeout)
         Me.lblSysSetSessTimeoutUnits.Name = "lblSysSetSessTimeoutUnits"
-        Me.lblSysSetSessTimeoutUnits.SetBounds(488, 248, 230, 24)
+        Me.lblSysSetSessTimeoutUnits.SetBounds(326, 20, 200, 24)
         Me.lblSysSetSessTimeoutUnits.Text = "Sess Timeout Units"
-        Me.tpSystemSettings.Controls.Add(Me.lblSysSetSessTimeoutUnits)
+        Me.gpSysSetApp.Controls.Add(Me.lblSysSetSessTimeoutUnits)
         Me.lblSysSetTrgtSrvCount.Name = "lblSysSetTrgtSrvCount"
-        Me.lblSysSetTrgtSrvCount.SetBounds(728, 248, 230, 24)
+        Me.lblSysSetTrgtSrvCount.SetBounds(10, 50, 200, 24)
         Me.lblSysSetTrgtSrvCount.Text = "Trgt Srv Count"
-        Me.tpSystemSettings.Controls.Add(Me.lblSysSetTrgtSrvCount)
+        Me.gpSysSetApp.Controls.Add(Me.lblSysSetTrgtSrvCount)
         Me.lblSysSetServerLogRetentionUnits.Name = "lblSysSetServerLogRetentionUnits"
-        Me.lblSysSetServerLogRetentionUnits.SetBounds(8, 278, 230, 24)
+        Me.lblSysSetServerLogRetentionUnits.SetBounds(326, 290, 200, 24)
         Me.lblSysSetServerLogRetentionUnits.Text = "Server Log Retention Units"
-        Me.tpSystemSettings.Controls.Add(Me.lblSysSetServerLogRetentionUnits)
+        Me.gpSysSetApp.Controls.Add(Me.lblSysSetServerLogRetentionUnits)
         Me.lblTRTestCase.Name = "lblTRTestCase"
-        Me.lblTRTestCase.SetBounds(488, 608, 230, 24)
+        Me.lblTRTestCase.SetBounds(10, 20, 80, 24)
         Me.lblTRTestCase.Text = "Test Case"
-        Me.tpTestRoutines.Controls.Add(Me.lblTRTestCase)
+        Me.gpTRTestCaseName.Controls.Add(Me.lblTRTestCase)
         Me.lblTRSessionOutput.Name = "lblTRSessionOutput"
-        Me.lblTRSessionOutput.SetBounds(728, 608, 230, 24)
+        Me.lblTRSessionOutput.SetBounds(8, 364, 140, 24)
         Me.lblTRSessionOutput.Text = "Session Output"
         Me.tpTestRoutines.Controls.Add(Me.lblTRSessionOutput)
         Me.lblReqHWInstruct.Name = "lblReqHWInstruct"
@@ -1625,13 +1623,13 @@ Partial Public Class CTGUI
         Me.lblReqHWInstruct.Text = "Instruct"
         Me.pnlReqHWInstruct.Controls.Add(Me.lblReqHWInstruct)
         Me.lblReqHWAlreadySet.Name = "lblReqHWAlreadySet"
-        Me.lblReqHWAlreadySet.SetBounds(248, 518, 230, 24)
+        Me.lblReqHWAlreadySet.SetBounds(8, 64, 600, 24)
         Me.lblReqHWAlreadySet.Text = "Already Set"
         Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWAlreadySet)
         Me.cbTREntryPoint.Items.AddRange(New Object() {".NET", "Out Of Proc COM", "Java"})
         Me.Name = "CTGUI"
         Me.Text = "CT Console"
-        Me.ClientSize = New System.Drawing.Size(1000, 720)
+        Me.ClientSize = New System.Drawing.Size(980, 618)
         Me.Controls.Add(Me.tcMainTabs)
         Me.Controls.Add(Me.MenuStrip1)
         Me.MainMenuStrip = Me.MenuStrip1
@@ -1731,6 +1729,32 @@ Partial Public Class CTGUI
 
     Private Sub MainDialogs_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs) Handles moAbout.FormClosed, moMainSetRunAs.FormClosed, moMainAddUserToGroups.FormClosed, moMainAddKeyContPermissions.FormClosed, moMainEnterUnlockCode.FormClosed
         CType(sender, Form).Dispose()
+    End Sub
+
+    ''' <summary>
+    ''' Removes, for every instance and app of SystemSettings.config, the dated log folders
+    ''' (&lt;data&gt;\&lt;instance&gt;\ServerState\&lt;app&gt;\Log\&lt;yyyymmdd&gt;) older than the app's
+    ''' ServerLogRetention, by the servers' own rule, and says what was removed and what failed.
+    ''' </summary>
+    Private Sub LogFileCleanupToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles LogFileCleanupToolStripMenuItem.Click
+        Dim oSettings As List(Of Common.SysSettingsStruct) = Nothing, sErrors As String = String.Empty
+        Dim oRemoved As New List(Of String), oFailed As New List(Of String)
+        If Not Common.GetSysSettingList(oSettings, sErrors) Then
+            MessageBox.Show("Error retrieving system settings: " & sErrors)
+            Exit Sub
+        End If
+        For Each oApp In oSettings
+            Dim sLogDir As String = msRootDataDirectory & Path.Combine(oApp.Instance, "ServerState", oApp.App, "Log")
+            If Not CTSHost.HostContext.RemoveOldLogDirectories(sLogDir, oApp.ServerLogRetention, oRemoved, sErrors) Then oFailed.Add(oApp.Instance & "/" & oApp.App & ": " & sErrors)
+        Next
+        MessageBox.Show(If(oRemoved.Count = 0, "No log folder was older than its app's retention.", "Removed:" & vbCrLf & String.Join(vbCrLf, oRemoved)) & _
+                        If(oFailed.Count = 0, String.Empty, vbCrLf & vbCrLf & "Failed:" & vbCrLf & String.Join(vbCrLf, oFailed)), "Log File Cleanup")
+    End Sub
+
+    ''' <summary>The user guide and the support request open in the browser at their addresses in CTGlobal.config.</summary>
+    Private Sub HelpPageToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles UserGuideToolStripMenuItem.Click, SubmitSupportRequestToolStripMenuItem.Click
+        Dim sErrors As String = String.Empty
+        If Not Common.OpenGlobalConfigPage(If(sender Is UserGuideToolStripMenuItem, Constants.XMLUSERGUIDEURLTAG, Constants.XMLSUPPORTREQUESTURLTAG), sErrors) Then MessageBox.Show(sErrors)
     End Sub
 
     Private Sub OpenServicesAppletToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles OpenServicesAppletToolStripMenuItem.Click

@@ -1944,12 +1944,20 @@ Public Class HostContext
         Return bRes
     End Function
 
+    Private Function PerformLogDirectoryCleanup(ByVal sDirectory As String, ByRef sErrors As String) As Boolean
+        Dim bRes As Boolean = RemoveOldLogDirectories(sDirectory, Me.miServerLogRetentionDays, New List(Of String), sErrors)
+        If Not bRes Then moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "PerformLogDirectoryCleanup: " & sErrors)
+        Return bRes
+    End Function
+
     ''' <summary>
     ''' Deletes each subfolder of the Log folder whose name sorts before a cutoff day, which is the
     ''' current UTC day minus the retention days. The comparison is on names, so any subfolder whose
-    ''' name sorts before the cutoff is removed, whether or not it is a date.
+    ''' name sorts before the cutoff is removed, whether or not it is a date. The servers run it on
+    ''' their own Log folder; the console's Log File Cleanup runs it on every app's. Each folder
+    ''' removed is added to oRemoved.
     ''' </summary>
-    Private Function PerformLogDirectoryCleanup(ByVal sDirectory As String, ByRef sErrors As String) As Boolean
+    Public Shared Function RemoveOldLogDirectories(ByVal sDirectory As String, ByVal iRetentionDays As Integer, ByVal oRemoved As List(Of String), ByRef sErrors As String) As Boolean
         Dim bRes As Boolean
         Dim sMsg As String = String.Empty
         sErrors = String.Empty
@@ -1962,7 +1970,7 @@ Public Class HostContext
 
             sMsg = "Performing date addition in accordance with log retention setting"
             dCheck = Now.ToUniversalTime
-            dCheck = DateAdd(DateInterval.Day, -1 * Me.miServerLogRetentionDays, dCheck)
+            dCheck = DateAdd(DateInterval.Day, -1 * iRetentionDays, dCheck)
 
             sMsg = "Constructing directory name from current date"
             ' The cutoff is built as year, two-digit month and two-digit day; month 3 and day 7
@@ -1989,6 +1997,7 @@ Public Class HostContext
                     End Try
                     Try
                         IO.Directory.Delete(sTempDir, True)
+                        oRemoved.Add(sTempDir)
                     Catch oDIREx As Exception
                     End Try
                 End If
@@ -1998,7 +2007,6 @@ Public Class HostContext
 
         Catch oEx As Exception
             sErrors = sMsg & "; " & oEx.Message
-            moLogUtil.LogOutput(LanviTra.Constants.LogLevel.Errors, LanviTra.Constants.LogOpType.ServerOperation, "PerformLogDirectoryCleanup: " & sMsg & "; " & oEx.Message)
         End Try
 
         Return bRes

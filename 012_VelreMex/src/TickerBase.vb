@@ -229,12 +229,17 @@ Public Class TickerBase
     End Sub
 
     ''' <summary>
-    ''' Neither the user guide nor the support request has a target in this code.
+    ''' The user guide and the support request open in the browser at their addresses in
+    ''' CTGlobal.config, as in the console.
     ''' </summary>
     Protected Sub Do_UserGuideToolStripMenuItem_Click()
+        Dim sErrors As String = String.Empty
+        If Not Common.OpenGlobalConfigPage(Constants.XMLUSERGUIDEURLTAG, sErrors) Then MessageBox.Show(sErrors)
     End Sub
 
     Protected Sub Do_SubmitSupportRequestToolStripMenuItem_Click()
+        Dim sErrors As String = String.Empty
+        If Not Common.OpenGlobalConfigPage(Constants.XMLSUPPORTREQUESTURLTAG, sErrors) Then MessageBox.Show(sErrors)
     End Sub
 
     Protected Sub Do_lvConversations_SelectedIndexChanged(ByVal lvConversations As ListView)

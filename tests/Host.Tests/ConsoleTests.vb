@@ -187,21 +187,34 @@ Public Class ConsoleTests
     End Sub
 
     <Fact>
+    Public Sub LogFileCleanupRemovesTheLogFoldersPastRetention()
+        Dim sLog As String = Path.Combine(moInstall.Data, "Inst1", "ServerState", "App1", "Log")
+        Dim sOld As String = Path.Combine(sLog, Date.UtcNow.AddDays(-30).ToString("yyyyMMdd")), sToday As String = Path.Combine(sLog, Date.UtcNow.ToString("yyyyMMdd"))
+        Directory.CreateDirectory(sOld)
+        Directory.CreateDirectory(sToday)
+        Using oScript As New DialogScript(moForm)
+            MenuItem("LogFileCleanupToolStripMenuItem").PerformClick()
+            Assert.Contains("Removed:" & vbCrLf & sOld, oScript.Seen.Single)
+        End Using
+        Assert.False(Directory.Exists(sOld))
+        Assert.True(Directory.Exists(sToday))
+    End Sub
+
+    <Fact>
     Public Sub MenusOpenAndCloseTheDialogs()
-        Dim oItems = moForm.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).SelectMany(Function(m) m.DropDownItems.OfType(Of ToolStripMenuItem))
         For Each sItem In {"AboutToolStripMenuItem", "SetRunAsToolStripMenuItem", "AddUserToGroupsToolStripMenuItem", "AddKeyContPermissionsToolStripMenuItem", "EnterUnlockCodeToolStripMenuItem"}
             Dim oShown As Form = Nothing
             Using oScript As New DialogScript(moForm, Sub(oDialog)
                                                           oShown = oDialog
                                                           oDialog.BeginInvoke(New Action(AddressOf oDialog.Close))
                                                       End Sub)
-                oItems.First(Function(i) i.Name = sItem).PerformClick()
+                MenuItem(sItem).PerformClick()
                 Assert.Single(oScript.Seen)
             End Using
             ' A closed modal dialog is only hidden: the FormClosed handler disposes of it.
             Assert.True(oShown.IsDisposed, sItem)
         Next
-        oItems.First(Function(i) i.Name = "ExitToolStripMenuItem").PerformClick()
+        MenuItem("ExitToolStripMenuItem").PerformClick()
         Assert.True(moForm.IsDisposed)
     End Sub
     ''' <summary>Runs a test from the Test Routines tab and waits for its output to end.</summary>
@@ -285,8 +298,11 @@ Public Class ConsoleTests
         Press("btnMRSaveRoutine", DialogScript.Answer("OK"))
         Assert.Equal("HelloWorld.dll", Config("ManageRoutines").SelectSingleNode("//Routines/HELLO2/File").InnerText)
         Find(Of ComboBox)("cbEventsInstance").SelectedItem = "Inst2"
+        Assert.Equal("POOLSETUP", Find(Of ComboBox)("cbEventsOnServerStart").Text)
         Find(Of ComboBox)("cbEventsInstance").SelectedItem = "Inst1"
         Find(Of ComboBox)("cbEventsApp").SelectedItem = "App1"
+        ' Inst1's App1 has no events saved: no combo keeps Inst2's routine names.
+        Assert.All({"OnServerStart", "OnServerEnd", "OnSessionStart", "OnSessionEnd", "BeforeInvoke", "AfterInvoke"}, Sub(e) Assert.Equal("", Find(Of ComboBox)("cbEvents" & e).Text))
         Dim cbBefore = Find(Of ComboBox)("cbEventsBeforeInvoke")
         Assert.DoesNotContain("HELLO2", Find(Of ComboBox)("cbEventsOnServerStart").Items.Cast(Of String))
         cbBefore.SelectedItem = cbBefore.Items.Cast(Of String).Single(Function(c) c = "HELLO2")
@@ -311,6 +327,13 @@ Public Class ConsoleTests
         Find(Of TextBox)("txtARSourceText").Text &= "// edited" & vbCrLf
         Press("btnARSave", DialogScript.Answer("Yes"), DialogScript.Answer("OK"))
         Assert.Contains("// edited", File.ReadAllText(sSource))
+        ' Add Ref: the shipped filter is one the file dialog takes; the DLL picked becomes a reference of the source.
+        Dim sRef As String = Path.Combine(moInstall.Home, "Bin", "HelloWorld.dll")
+        Press("btnARAddRef", Sub(oDialog)
+                                 AllOf(oDialog).First(Function(c) c.GetType Is GetType(ComboBox) AndAlso c.Text.Length = 0).Text = sRef
+                                 DialogScript.Click(oDialog, "Open")
+                             End Sub)
+        Assert.Contains(sRef, Find(Of ListView)("lvARReferences").Items.Cast(Of ListViewItem).Select(Function(i) i.Text))
         Dim oSeen = Press("btnARSaveAndCompile", DialogScript.Answer("Yes"))
         Assert.Contains(oSeen, Function(x) x.Contains("JScript .NET compiler is not available"))
         Press("btnARDeleteSourceFile", DialogScript.Answer("Yes"), DialogScript.Answer("OK"))
@@ -378,7 +401,19 @@ Public Class ConsoleTests
         Dim sBrowsed As String = Path.Combine(Environment.GetEnvironmentVariable("SystemRoot"), "browsed.log")
         Assert.True(HostInstall.WaitForFile(sBrowsed))
         Assert.Contains("/index.php", File.ReadAllText(sBrowsed))
+        ' Help/User Guide and Help/Submit Support Request open their addresses of CTGlobal.config.
+        MenuItem("UserGuideToolStripMenuItem").PerformClick()
+        MenuItem("SubmitSupportRequestToolStripMenuItem").PerformClick()
+        Assert.True(Threading.SpinWait.SpinUntil(Function() File.ReadAllText(sBrowsed).Contains("/userguide.php") AndAlso File.ReadAllText(sBrowsed).Contains("/supportrequest.php"), 10000))
     End Sub
+
+    Private Shared Function AllOf(ByVal oParent As Control) As IEnumerable(Of Control)
+        Return oParent.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(AllOf(c)))
+    End Function
+
+    Private Function MenuItem(ByVal sName As String) As ToolStripMenuItem
+        Return moForm.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).SelectMany(Function(m) m.DropDownItems.OfType(Of ToolStripMenuItem)).First(Function(i) i.Name = sName)
+    End Function
 
     ''' <summary>Fills a dialog's text boxes, ticks its check boxes and clicks the named button; the dialog closes once no message box is left.</summary>
     Private Shared Function Operate(ByVal sButton As String, ByVal ParamArray sNamesAndTexts() As String) As Action(Of Form)
