@@ -26,6 +26,7 @@ Partial Public Class CTGUI
     Friend WithEvents AddUserToGroupsToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents AddKeyContPermissionsToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents EnterUnlockCodeToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents lblSysSetSessionIdleThresh As System.Windows.Forms.Label
 
     ''' <summary>
     ''' The arrow and refresh pictures of the picture-box buttons, drawn as text.
@@ -97,6 +98,7 @@ Partial Public Class CTGUI
         Me.nmSysSetServerMaxConcurrSessions = New System.Windows.Forms.NumericUpDown
         Me.lblSysSetMaxConcurSessions = New System.Windows.Forms.Label
         Me.lblSysSetSessionIdleUnits = New System.Windows.Forms.Label
+        Me.lblSysSetSessionIdleThresh = New System.Windows.Forms.Label
         Me.nmSysSetSessionIdleThresh = New System.Windows.Forms.NumericUpDown
         Me.lblARLineNumber = New System.Windows.Forms.Label
         Me.lvServerStatProcesses = New System.Windows.Forms.ListView
@@ -656,6 +658,10 @@ Partial Public Class CTGUI
         Me.nmSysSetServerMaxConcurrSessions.SetBounds(218, 230, 100, 24)
         Me.nmSysSetServerMaxConcurrSessions.Maximum = 100000
         Me.gpSysSetApp.Controls.Add(Me.nmSysSetServerMaxConcurrSessions)
+        Me.lblSysSetSessionIdleThresh.Name = "lblSysSetSessionIdleThresh"
+        Me.lblSysSetSessionIdleThresh.SetBounds(10, 260, 200, 24)
+        Me.lblSysSetSessionIdleThresh.Text = "Session Idle Thresh"
+        Me.gpSysSetApp.Controls.Add(Me.lblSysSetSessionIdleThresh)
         Me.nmSysSetSessionIdleThresh.Name = "nmSysSetSessionIdleThresh"
         Me.nmSysSetSessionIdleThresh.SetBounds(218, 260, 100, 24)
         Me.nmSysSetSessionIdleThresh.Maximum = 100000
@@ -1108,7 +1114,7 @@ Partial Public Class CTGUI
         Me.tpReqHomeWeb.Controls.Add(Me.txtReqHWPassword2)
         Me.lblMngHWURL.Name = "lblMngHWURL"
         Me.lblMngHWURL.SetBounds(136, 98, 300, 24)
-        Me.lblMngHWURL.Text = "URL"
+        Me.lblMngHWURL.Text = "Open this machine's HomeWeb page"
         Me.tpManageHW.Controls.Add(Me.lblMngHWURL)
         Me.gpSysSetApp.Name = "gpSysSetApp"
         Me.gpSysSetApp.SetBounds(8, 38, 536, 382)
@@ -1422,7 +1428,6 @@ Partial Public Class CTGUI
         Me.nmTRNumThreads.Name = "nmTRNumThreads"
         Me.nmTRNumThreads.SetBounds(168, 140, 100, 24)
         Me.nmTRNumThreads.Maximum = 100000
-        Me.nmTRNumThreads.Minimum = 1
         Me.gpTRRoutine.Controls.Add(Me.nmTRNumThreads)
         Me.lblTRNumCallsPerSession.Name = "lblTRNumCallsPerSession"
         Me.lblTRNumCallsPerSession.SetBounds(10, 170, 150, 24)
@@ -1431,7 +1436,6 @@ Partial Public Class CTGUI
         Me.nmTRNumCallsPerSession.Name = "nmTRNumCallsPerSession"
         Me.nmTRNumCallsPerSession.SetBounds(168, 170, 100, 24)
         Me.nmTRNumCallsPerSession.Maximum = 100000
-        Me.nmTRNumCallsPerSession.Minimum = 1
         Me.gpTRRoutine.Controls.Add(Me.nmTRNumCallsPerSession)
         Me.chkTRSingleCall.Name = "chkTRSingleCall"
         Me.chkTRSingleCall.SetBounds(276, 170, 120, 24)
@@ -1552,23 +1556,23 @@ Partial Public Class CTGUI
         Me.tpReqHomeWeb.Controls.Add(Me.txtReqHWPhone)
         Me.lblMRBinPath.Name = "lblMRBinPath"
         Me.lblMRBinPath.SetBounds(10, 20, 600, 24)
-        Me.lblMRBinPath.Text = "Bin Path"
+        Me.lblMRBinPath.Text = "Routine files are listed from the Bin folder under Development in the data directory."
         Me.gpMRNewRoutines.Controls.Add(Me.lblMRBinPath)
         Me.lblSysSetServerCallCountUnits.Name = "lblSysSetServerCallCountUnits"
         Me.lblSysSetServerCallCountUnits.SetBounds(326, 170, 200, 24)
-        Me.lblSysSetServerCallCountUnits.Text = "Server Call Count Units"
+        Me.lblSysSetServerCallCountUnits.Text = "calls"
         Me.gpSysSetApp.Controls.Add(Me.lblSysSetServerCallCountUnits)
         Me.lblSysSetServerIdleUnits.Name = "lblSysSetServerIdleUnits"
         Me.lblSysSetServerIdleUnits.SetBounds(326, 140, 200, 24)
-        Me.lblSysSetServerIdleUnits.Text = "Server Idle Units"
+        Me.lblSysSetServerIdleUnits.Text = "seconds"
         Me.gpSysSetApp.Controls.Add(Me.lblSysSetServerIdleUnits)
         Me.lblSysSetServerRunTimeUnits.Name = "lblSysSetServerRunTimeUnits"
         Me.lblSysSetServerRunTimeUnits.SetBounds(326, 200, 200, 24)
-        Me.lblSysSetServerRunTimeUnits.Text = "Server Run Time Units"
+        Me.lblSysSetServerRunTimeUnits.Text = "seconds"
         Me.gpSysSetApp.Controls.Add(Me.lblSysSetServerRunTimeUnits)
         Me.lblSysSetMaxConcurrSessionsUnits.Name = "lblSysSetMaxConcurrSessionsUnits"
         Me.lblSysSetMaxConcurrSessionsUnits.SetBounds(326, 230, 200, 24)
-        Me.lblSysSetMaxConcurrSessionsUnits.Text = "Max Concurr Sessions Units"
+        Me.lblSysSetMaxConcurrSessionsUnits.Text = "sessions"
         Me.gpSysSetApp.Controls.Add(Me.lblSysSetMaxConcurrSessionsUnits)
         Me.lblSysSetMaxConcurSessions.Name = "lblSysSetMaxConcurSessions"
         Me.lblSysSetMaxConcurSessions.SetBounds(10, 230, 200, 24)
@@ -1576,7 +1580,7 @@ Partial Public Class CTGUI
         Me.gpSysSetApp.Controls.Add(Me.lblSysSetMaxConcurSessions)
         Me.lblSysSetSessionIdleUnits.Name = "lblSysSetSessionIdleUnits"
         Me.lblSysSetSessionIdleUnits.SetBounds(326, 260, 200, 24)
-        Me.lblSysSetSessionIdleUnits.Text = "Session Idle Units"
+        Me.lblSysSetSessionIdleUnits.Text = "seconds"
         Me.gpSysSetApp.Controls.Add(Me.lblSysSetSessionIdleUnits)
         Me.lblARLineNumber.Name = "lblARLineNumber"
         Me.lblARLineNumber.SetBounds(412, 528, 140, 24)
@@ -1592,7 +1596,7 @@ Partial Public Class CTGUI
         Me.gpSysSetApp.Controls.Add(Me.lblSysSetServerDesktop)
         Me.lblReqHWPwdInstruct.Name = "lblReqHWPwdInstruct"
         Me.lblReqHWPwdInstruct.SetBounds(8, 274, 600, 24)
-        Me.lblReqHWPwdInstruct.Text = "Pwd Instruct"
+        Me.lblReqHWPwdInstruct.Text = "Enter the e-mail address and the password twice each; both entries must match."
         Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWPwdInstruct)
         Me.lblSysSetGetSessTimeout.Name = "lblSysSetGetSessTimeout"
         Me.lblSysSetGetSessTimeout.SetBounds(10, 20, 200, 24)
@@ -1600,7 +1604,7 @@ Partial Public Class CTGUI
         Me.gpSysSetApp.Controls.Add(Me.lblSysSetGetSessTimeout)
         Me.lblSysSetSessTimeoutUnits.Name = "lblSysSetSessTimeoutUnits"
         Me.lblSysSetSessTimeoutUnits.SetBounds(326, 20, 200, 24)
-        Me.lblSysSetSessTimeoutUnits.Text = "Sess Timeout Units"
+        Me.lblSysSetSessTimeoutUnits.Text = "seconds"
         Me.gpSysSetApp.Controls.Add(Me.lblSysSetSessTimeoutUnits)
         Me.lblSysSetTrgtSrvCount.Name = "lblSysSetTrgtSrvCount"
         Me.lblSysSetTrgtSrvCount.SetBounds(10, 50, 200, 24)
@@ -1608,7 +1612,7 @@ Partial Public Class CTGUI
         Me.gpSysSetApp.Controls.Add(Me.lblSysSetTrgtSrvCount)
         Me.lblSysSetServerLogRetentionUnits.Name = "lblSysSetServerLogRetentionUnits"
         Me.lblSysSetServerLogRetentionUnits.SetBounds(326, 290, 200, 24)
-        Me.lblSysSetServerLogRetentionUnits.Text = "Server Log Retention Units"
+        Me.lblSysSetServerLogRetentionUnits.Text = "days"
         Me.gpSysSetApp.Controls.Add(Me.lblSysSetServerLogRetentionUnits)
         Me.lblTRTestCase.Name = "lblTRTestCase"
         Me.lblTRTestCase.SetBounds(10, 20, 80, 24)
@@ -1620,11 +1624,11 @@ Partial Public Class CTGUI
         Me.tpTestRoutines.Controls.Add(Me.lblTRSessionOutput)
         Me.lblReqHWInstruct.Name = "lblReqHWInstruct"
         Me.lblReqHWInstruct.Dock = System.Windows.Forms.DockStyle.Fill
-        Me.lblReqHWInstruct.Text = "Instruct"
+        Me.lblReqHWInstruct.Text = "To request HomeWeb for this machine, fill in every field below (Address 2 and Comments may be left empty) and press Submit."
         Me.pnlReqHWInstruct.Controls.Add(Me.lblReqHWInstruct)
         Me.lblReqHWAlreadySet.Name = "lblReqHWAlreadySet"
         Me.lblReqHWAlreadySet.SetBounds(8, 64, 600, 24)
-        Me.lblReqHWAlreadySet.Text = "Already Set"
+        Me.lblReqHWAlreadySet.Text = "If HomeWeb is already set up for this machine, use the Manage HomeWeb tab instead."
         Me.tpReqHomeWeb.Controls.Add(Me.lblReqHWAlreadySet)
         Me.cbTREntryPoint.Items.AddRange(New Object() {".NET", "Out Of Proc COM", "Java"})
         Me.Name = "CTGUI"

@@ -239,6 +239,8 @@ Public Class ConsoleTests
         Dim sResults As String = Path.Combine(moInstall.Data, "Development", "TestResults")
         Assert.Contains(Directory.GetFiles(sResults), Function(f) Text.RegularExpressions.Regex.IsMatch(Path.GetFileName(f), "^\d{14}_\d+\.txt$") AndAlso File.ReadAllText(f).Contains("Hello"))
         Assert.Contains("returns True", RunTest("Inst1", "HELLOWORLD", ".NET", 1, 0))
+        Find(Of NumericUpDown)("nmTRNumThreads").Value = 0
+        Assert.Contains(Press("btnTRStartTest"), Function(x) x.Contains("Please enter a number of threads/sessions."))
         For Each sInstance In {"Inst1", "Inst2"}
             Assert.Contains("World", RunTest(sInstance, "HELLOWORLD", "Out Of Proc COM", 1, 2))
         Next
