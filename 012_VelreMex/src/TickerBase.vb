@@ -278,7 +278,7 @@ Public Class TickerBase
     ''' <summary>
     ''' Brings the conversation's open dialog forward, or opens a new one.
     ''' </summary>
-    Friend Function LaunchOrFocusChatDialog(ByVal sConvID As String, ByVal oRequestStruct As TickerContext.RequestStruct, _
+    Friend Overridable Function LaunchOrFocusChatDialog(ByVal sConvID As String, ByVal oRequestStruct As TickerContext.RequestStruct, _
                                             ByVal eUIType As UITypeEnum, ByRef sErrors As String) As Boolean
 
         Dim oDialog As ChatDlgBase

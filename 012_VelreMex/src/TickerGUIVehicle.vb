@@ -1191,12 +1191,6 @@ Public Class TickerGUIVehicle
                 If Utils.LoadRequestStructFromFile(sManReqRespID, oRequestStruct, False, oResponseStruct, msRootDataDirectory, sStep) = False Then
                     Throw New Exception(sStep)
                 Else
-                    ' The chat shows the user's own request (its My Requests row, read from outq/man_req)
-                    ' and keeps the answer's key for its files.
-                    Dim oMine As ListViewItem = lvMyRequests.Items.Cast(Of ListViewItem).First(Function(r) r.SubItems(ManRequestColsEnum.ReqID).Text = sReqFile)
-                    oRequestStruct.ReqID = sReqFile
-                    oRequestStruct.ReqTime = New IO.FileInfo(msRootDataDirectory & "outq" & IO.Path.DirectorySeparatorChar & "man_req" & IO.Path.DirectorySeparatorChar & sReqFile & ".xml").CreationTime
-                    oRequestStruct.InputArgList = Enumerable.Range(ManRequestColsEnum.Make, 6).Select(Function(i) oMine.SubItems(i).Text).ToList
                     If Me.LaunchOrFocusChatDialog(sConvID, oRequestStruct, UITypeEnum.Vehicle, sStep) = False Then
                         Throw New Exception(sStep)
                     End If
@@ -1212,6 +1206,25 @@ Public Class TickerGUIVehicle
     End Sub
 
     ''' <summary>
+    ''' A dealer's answer (StartNetworkChat) opens its chat, from the Chats tab or from My Requests,
+    ''' with the user's own request: its My Requests row, read from outq/man_req. The answer's key
+    ''' is kept for the chat's files.
+    ''' </summary>
+    Friend Overrides Function LaunchOrFocusChatDialog(ByVal sConvID As String, ByVal oRequestStruct As TickerContext.RequestStruct, _
+                                                      ByVal eUIType As UITypeEnum, ByRef sErrors As String) As Boolean
+        If oRequestStruct.Routine.ToUpper = INITIATECHATROUTINE.ToUpper Then
+            Dim sOwnReqID As String = oRequestStruct.InputArgList(0)
+            Dim oMine As ListViewItem = lvMyRequests.Items.Cast(Of ListViewItem).FirstOrDefault(Function(r) r.SubItems(ManRequestColsEnum.ReqID).Text = sOwnReqID)
+            If oMine IsNot Nothing Then
+                oRequestStruct.ReqID = sOwnReqID
+                oRequestStruct.ReqTime = New IO.FileInfo(msRootDataDirectory & "outq" & IO.Path.DirectorySeparatorChar & "man_req" & IO.Path.DirectorySeparatorChar & sOwnReqID & ".xml").CreationTime
+                oRequestStruct.InputArgList = Enumerable.Range(ManRequestColsEnum.Make, 6).Select(Function(i) oMine.SubItems(i).Text).ToList
+            End If
+        End If
+        Return MyBase.LaunchOrFocusChatDialog(sConvID, oRequestStruct, eUIType, sErrors)
+    End Function
+
+    ''' <summary>
     ''' Back to the request from its chat: selects its row, in Internet Requests or, for the user's
     ''' own request, in My Requests.
     ''' </summary>
@@ -1221,8 +1234,11 @@ Public Class TickerGUIVehicle
             Dim oRow As ListViewItem = oGrid.Item1.Items.Cast(Of ListViewItem).FirstOrDefault(Function(r) r.SubItems(oGrid.Item2).Text = sReqID)
             If oRow Is Nothing Then Continue For
             tcTickerTabs.SelectedIndex = oGrid.Item3
-            oGrid.Item1.SelectedItems.Clear()
-            oRow.Selected = True
+            ' A row already selected keeps its details: selecting it again reloads nothing.
+            If Not oRow.Selected Then
+                oGrid.Item1.SelectedItems.Clear()
+                oRow.Selected = True
+            End If
             oRow.EnsureVisible()
             Exit For
         Next

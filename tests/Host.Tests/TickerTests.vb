@@ -197,11 +197,19 @@ Public Class TickerTests
         Dim oResponse As ListViewItem = Find(Of ListView)(moForm, "lvMyRequestResponses").Items(0)
         SelectRow(oResponse)
         Assert.Equal("35 each", Find(Of TextBox)(moForm, "txtMyRequestsRespTxt").Text)
-        DoubleClick(oResponse.ListView)
+        ' Opened first from the Chats tab, then from the response, the chat shows the user's own request, and
+        ' Back To Request selects it in My Requests.
+        Assert.True(WaitFor(Function() Row("lvConversations", oMine.SubItems(1).Text) IsNot Nothing))
+        SelectRow(Row("lvConversations", oMine.SubItems(1).Text))
+        DoubleClick(Find(Of ListView)(moForm, "lvConversations"))
         Dim oChat As ChatDialogVehicle = Application.OpenForms.OfType(Of ChatDialogVehicle).Single
-        ' It shows the user's own request, and Back To Request selects it in My Requests.
-        Assert.Equal({"Land Rover", "Defender", (Date.Now.Year + 1).ToString}, {"txtInput1", "txtInput2", "txtInput3"}.Select(Function(n) Find(Of TextBox)(oChat, n).Text))
-        BackToRequest(oChat, oMine)
+        For Each oOpen As Action In {Sub() Application.DoEvents(), Sub() DoubleClick(oResponse.ListView)}
+            oOpen()
+            Assert.Same(oChat, Application.OpenForms.OfType(Of ChatDialogVehicle).Single)
+            Assert.Equal({"Land Rover", "Defender", (Date.Now.Year + 1).ToString}, {"txtInput1", "txtInput2", "txtInput3"}.Select(Function(n) Find(Of TextBox)(oChat, n).Text))
+            BackToRequest(oChat, oMine)
+            SelectRow(oResponse)
+        Next
         Assert.Contains("Responding to your request:" & vbLf & "35 each", Find(Of Control)(oChat, "pnlTranscript").Controls.Cast(Of Control).SelectMany(Function(p) p.Controls.Cast(Of Control)).Select(Function(c) c.Text.Replace(vbCrLf, vbLf)))
         Assert.True(Find(Of LinkLabel)(oChat, "lblSrcDealer").Visible)
         Assert.True(WaitFor(Function() Not oMine.Font.Bold))
@@ -241,6 +249,10 @@ Public Class TickerTests
         Assert.False(Row("lvConversations", sConv).Font.Bold)
         Assert.Equal(0, Find(Of TabControl)(moForm, "tcTickerTabs").TabPages(2).ImageIndex)
         Assert.True(File.Exists(Path.Combine(moInstall.Data, "tickerviewed", "txmn_" & sConv & "_00000042")))
+        ' On the request already shown, Back To Request keeps its details; from another tab, it selects the request.
+        SelectRow(Row("lvRequests", oReq.Item1))
+        Find(Of Button)(oChat, "btnBackToReq").PerformClick()
+        Assert.Equal("Ford", Find(Of TextBox)(moForm, "txtReqInputMake").Text)
         BackToRequest(oChat, Row("lvRequests", oReq.Item1))
 
         Dim sFile As String = Path.Combine(moInstall.Home, "photo.bin")
