@@ -29,7 +29,7 @@ Module CTWebSvcHost
             oRequest.InputStream.CopyTo(oBody)
             Dim sHeaders = oRequest.Headers.AllKeys.Select(Function(k) k & ":" & oRequest.Headers(k)).ToArray
             Dim iStatus As Integer, sContentType As String = Nothing
-            Dim oOut As Byte() = oApp.Run(oRequest.HttpMethod, oRequest.Url.AbsolutePath.TrimStart("/"c), oRequest.Url.Query.TrimStart("?"c), sHeaders, oBody.ToArray, iStatus, sContentType)
+            Dim oOut As Byte() = oApp.Run(oRequest.LocalEndPoint.Port, oRequest.HttpMethod, oRequest.Url.AbsolutePath.TrimStart("/"c), oRequest.Url.Query.TrimStart("?"c), sHeaders, oBody.ToArray, iStatus, sContentType)
             oContext.Response.StatusCode = iStatus
             If sContentType IsNot Nothing Then oContext.Response.ContentType = sContentType
             oContext.Response.OutputStream.Write(oOut, 0, oOut.Length)
@@ -44,9 +44,9 @@ End Module
 Public Class AppHost
     Inherits MarshalByRefObject
 
-    Public Function Run(ByVal sVerb As String, ByVal sPage As String, ByVal sQuery As String, ByVal sHeaders() As String, ByVal oBody() As Byte, _
+    Public Function Run(ByVal iPort As Integer, ByVal sVerb As String, ByVal sPage As String, ByVal sQuery As String, ByVal sHeaders() As String, ByVal oBody() As Byte, _
                         ByRef iStatus As Integer, ByRef sContentType As String) As Byte()
-        Dim oRequest As New ListenerWorkerRequest(sVerb, sPage, sQuery, sHeaders, oBody)
+        Dim oRequest As New ListenerWorkerRequest(iPort, sVerb, sPage, sQuery, sHeaders, oBody)
         HttpRuntime.ProcessRequest(oRequest)
         oRequest.Done.WaitOne()
         iStatus = oRequest.Status
@@ -62,6 +62,7 @@ End Class
 Public Class ListenerWorkerRequest
     Inherits SimpleWorkerRequest
 
+    Private ReadOnly miPort As Integer
     Private ReadOnly msVerb As String
     Private ReadOnly moHeaders As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly moBody() As Byte
@@ -70,14 +71,20 @@ Public Class ListenerWorkerRequest
     Public Status As Integer = 200
     Public ContentType As String
 
-    Public Sub New(ByVal sVerb As String, ByVal sPage As String, ByVal sQuery As String, ByVal sHeaders() As String, ByVal oBody() As Byte)
+    Public Sub New(ByVal iPort As Integer, ByVal sVerb As String, ByVal sPage As String, ByVal sQuery As String, ByVal sHeaders() As String, ByVal oBody() As Byte)
         MyBase.New(sPage, sQuery, New IO.StringWriter)
+        miPort = iPort
         msVerb = sVerb
         moBody = oBody
         For Each sHeader In sHeaders
             moHeaders(sHeader.Substring(0, sHeader.IndexOf(":"c))) = sHeader.Substring(sHeader.IndexOf(":"c) + 1)
         Next
     End Sub
+
+    ''' <summary>The port listened on: ASP.NET builds the request's URL, and the WSDL's address, from it.</summary>
+    Public Overrides Function GetLocalPort() As Integer
+        Return miPort
+    End Function
 
     Public Overrides Function GetHttpVerbName() As String
         Return msVerb

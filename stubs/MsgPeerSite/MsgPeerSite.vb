@@ -139,8 +139,8 @@ Module MsgPeerSite
 
     ''' <summary>
     ''' The name a request goes by and its contents as sent, encrypted once: a file named like an id
-    ''' (three "_" parts: &lt;epoch ms&gt;_&lt;priority&gt;_&lt;seconds&gt;, or a chat's
-    ''' &lt;conversation&gt;_&lt;transmission&gt;) keeps its name; any other becomes &lt;epoch ms&gt;_1_3600.xml,
+    ''' (&lt;epoch ms&gt;_&lt;1..3&gt;_&lt;seconds&gt;, or a chat's &lt;conversation&gt;_&lt;transmission&gt;,
+    ''' its conversation &lt;epoch ms&gt;_&lt;...c&gt;) keeps its name; any other becomes &lt;epoch ms&gt;_1_3600.xml,
     ''' an hour to answer it.
     ''' </summary>
     Private Function ServedName(ByVal sFile As String, ByRef sContent As String) As String
@@ -148,7 +148,7 @@ Module MsgPeerSite
             Dim sName As String = moServed.FirstOrDefault(Function(kv) kv.Value = sFile).Key
             If sName Is Nothing Then
                 Dim sOwn As String = Path.GetFileNameWithoutExtension(sFile)
-                sName = If(sOwn.Split("_"c).Length = 3, sOwn, CStr(CLng((Date.UtcNow - New Date(1970, 1, 1)).TotalMilliseconds) + moServed.Count) & "_1_3600") & ".xml"
+                sName = If(Regex.IsMatch(sOwn, "^\d+_([1-3]_\d+|[^_]*[cC]_[^_]+)$"), sOwn, CStr(CLng((Date.UtcNow - New Date(1970, 1, 1)).TotalMilliseconds) + moServed.Count) & "_1_3600") & ".xml"
                 moServed(sName) = sFile
                 moSent(sName) = EncryptRequest(File.ReadAllText(sFile), Path.GetFileNameWithoutExtension(sName))
             End If

@@ -38,16 +38,16 @@ namespace OfficeAutomation
             {
                 using (ZipArchive zip = ZipFile.OpenRead(path))
                 {
-                    foreach (ZipArchiveEntry entry in zip.Entries.Where(e => e.FullName.EndsWith(".xml") && !e.FullName.StartsWith("docProps") && !e.FullName.Contains("_rels")))
+                    ZipArchiveEntry strings = zip.GetEntry("xl/sharedStrings.xml");
+                    List<string> shared = strings == null ? new List<string>() : Load(strings).Descendants().Where(e => e.Name.LocalName == "si").Select(Text).ToList();
+                    foreach (ZipArchiveEntry entry in zip.Entries.Where(e => e.FullName.EndsWith(".xml") && !e.FullName.StartsWith("docProps") && !e.FullName.Contains("_rels") && e != strings))
                     {
-                        using (Stream stream = entry.Open())
+                        bool sheet = entry.FullName.StartsWith("xl/worksheets/");
+                        // w:p (Word) and a:p (slides) hold a line each, as does each cell (c) of a sheet.
+                        foreach (XElement para in Load(entry).Descendants().Where(e => e.Name.LocalName == (sheet ? "c" : "p")))
                         {
-                            // w:p (Word), a:p (slides) and si/c (sheet strings and cells) hold a line each.
-                            foreach (XElement para in XDocument.Load(stream).Descendants().Where(e => e.Name.LocalName == "p" || e.Name.LocalName == "si"))
-                            {
-                                string text = string.Concat(para.Descendants().Where(e => e.Name.LocalName == "t").Select(e => e.Value));
-                                if (text.Trim().Length > 0) lines.Add(text);
-                            }
+                            string text = sheet ? CellText(para, shared) : Text(para);
+                            if (text.Trim().Length > 0) lines.Add(text);
                         }
                     }
                 }
@@ -65,6 +65,27 @@ namespace OfficeAutomation
                 }
             }
             File.WriteAllBytes(outputFile, builder.Build());
+        }
+
+        private static XDocument Load(ZipArchiveEntry entry)
+        {
+            using (Stream stream = entry.Open()) return XDocument.Load(stream);
+        }
+
+        private static string Text(XElement element)
+        {
+            return string.Concat(element.Descendants().Where(e => e.Name.LocalName == "t").Select(e => e.Value));
+        }
+
+        /// <summary>A cell as the sheet shows it: its shared string, its inline string, or its value.</summary>
+        private static string CellText(XElement cell, List<string> shared)
+        {
+            string type = (string)cell.Attribute("t");
+            string value = cell.Elements().Where(e => e.Name.LocalName == "v").Select(e => e.Value).FirstOrDefault() ?? "";
+            if (type == "s") return shared[int.Parse(value)];
+            if (type == "inlineStr") return Text(cell);
+            if (type == "b") return value == "1" ? "TRUE" : "FALSE";
+            return value;
         }
     }
 

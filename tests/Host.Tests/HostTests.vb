@@ -52,10 +52,10 @@ Public Class HostTests
 
     <Fact>
     Public Sub ExportPDFReturnsThePdfOfADocument()
-        ' A Word document (Word's ExportAsFixedFormat) and a workbook with text in two cells (Excel's, optional arguments missing).
+        ' A Word document (Word's ExportAsFixedFormat) and a workbook with a shared string, an inline string and a number (Excel's, optional arguments missing).
         For Each oDoc In {({"report.docx", "word/document.xml", "<w:document xmlns:w=""urn:w""><w:body><w:p><w:r><w:t>Quarterly report</w:t></w:r></w:p></w:body></w:document>"}, {"Quarterly report"}),
-                          ({"sheet.xlsx", "xl/sharedStrings.xml", "<sst xmlns=""urn:s""><si><t>Revenue</t></si><si><t>Costs</t></si></sst>", _
-                            "xl/worksheets/sheet1.xml", "<worksheet xmlns=""urn:s""><sheetData><row r=""1""><c r=""A1"" t=""s""><v>0</v></c><c r=""B1"" t=""s""><v>1</v></c></row></sheetData></worksheet>"}, {"Revenue", "Costs"})}
+                          ({"sheet.xlsx", "xl/sharedStrings.xml", "<sst xmlns=""urn:s""><si><t>Revenue</t></si></sst>", _
+                            "xl/worksheets/sheet1.xml", "<worksheet xmlns=""urn:s""><sheetData><row r=""1""><c r=""A1"" t=""s""><v>0</v></c><c r=""B1"" t=""inlineStr""><is><t>Net</t></is></c><c r=""C1""><v>4711</v></c></row></sheetData></worksheet>"}, {"Revenue", "Net", "4711"})}
             Dim sDoc As String = Path.Combine(moInstall.Home, oDoc.Item1(0))
             Using oZip = IO.Compression.ZipFile.Open(sDoc, IO.Compression.ZipArchiveMode.Create)
                 For i As Integer = 1 To oDoc.Item1.Length - 1 Step 2
