@@ -38,12 +38,20 @@ namespace CTRegCOM
 
                 sStep = "Registering COM objects";
                 Console.WriteLine(sStep);
-                RegisterCOMObj(1, ref sOutput, ref sErrors);
+                bSuccess = RegisterCOMObj(1, ref sOutput, ref sErrors);
+                if (!bSuccess || sErrors.Length > 0)
+                {
+                    Console.WriteLine("Error registering COM object CTOutProcCOMInst1.exe: " + sOutput + "; " + sErrors);
+                }
                 // The helpers assign sErrors only in their catch block, so a stale message would
                 // carry over to the next call unless cleared here.
                 sOutput = string.Empty;
                 sErrors = string.Empty;
-                RegisterCOMObj(2, ref sOutput, ref sErrors);
+                bSuccess = RegisterCOMObj(2, ref sOutput, ref sErrors);
+                if (!bSuccess || sErrors.Length > 0)
+                {
+                    Console.WriteLine("Error registering COM object CTOutProcCOMInst2.exe: " + sOutput + "; " + sErrors);
+                }
                 sOutput = string.Empty;
                 sErrors = string.Empty;
 

@@ -8,8 +8,10 @@ Public Class InstallerTests
         moInstall = oInstall
     End Sub
 
-    Private Shared Function Run(ByVal sExe As String, ByVal sArgs As String) As String
-        Dim oProcess As Process = Process.Start(New ProcessStartInfo("mono", sExe & " " & sArgs) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+    Private Shared Function Run(ByVal sExe As String, ByVal sArgs As String, Optional ByVal sHome As String = Nothing) As String
+        Dim oStart As New ProcessStartInfo("mono", sExe & " " & sArgs) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        If sHome IsNot Nothing Then oStart.EnvironmentVariables("CTSIPC_HOME") = sHome
+        Dim oProcess As Process = Process.Start(oStart)
         Dim sOutput As String = oProcess.StandardOutput.ReadToEnd()
         oProcess.WaitForExit()
         Return sOutput
@@ -56,5 +58,9 @@ Public Class InstallerTests
             Assert.Contains("CTSIPC_CliUsers permit", sGranted)
             Assert.Contains("Administrators permit", sGranted)
         Next
+        ' A home without the COM servers: both registrations are reported, and the run goes on.
+        sOutput = Run(Path.Combine(moInstall.Root, "011_CTRegCOM", "src", "bin", "Release", "net48", "CTRegCOM.exe"), "", Path.Combine(Path.GetTempPath(), "NoCTSIPCHome"))
+        Assert.Contains("Error registering COM object CTOutProcCOMInst2.exe", sOutput)
+        Assert.Contains("Setting initial access and launch permissions", sOutput)
     End Sub
 End Class
