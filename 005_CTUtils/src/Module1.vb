@@ -437,16 +437,28 @@ Module Module1
 
             'Register COM object
 
-            RegisterCOMObj(1, sTemp2, sTemp3)
+            sTemp3 = String.Empty
+            bTemp = RegisterCOMObj(1, sTemp2, sTemp3)
+            If Not bTemp Or sTemp3.Length > 0 Then
+                sTemp4 = "Error registering COM object CTOutProcCOMInst1.exe: " & sTemp2 & "; " & sTemp3
+                Console.WriteLine(sTemp4)
+                oLogWriter.WriteLine(sTemp4)
+                oLogWriter.Flush()
+            End If
             ' Later steps treat a non-empty sTemp3 as a failure, so sTemp2 and sTemp3 must be
             ' emptied after every call. A leftover message would make the next step look failed
-            ' even when it succeeded. These lines also discard the messages left by the extraction
-            ' calls above, which are never logged. RegisterCOMObj's result and messages are
-            ' dropped here and not logged.
+            ' even when it succeeded. The line before the first call discards the messages left
+            ' by the extraction calls above, which are never logged.
             sTemp2 = String.Empty
             sTemp3 = String.Empty
 
-            RegisterCOMObj(2, sTemp2, sTemp3)
+            bTemp = RegisterCOMObj(2, sTemp2, sTemp3)
+            If Not bTemp Or sTemp3.Length > 0 Then
+                sTemp4 = "Error registering COM object CTOutProcCOMInst2.exe: " & sTemp2 & "; " & sTemp3
+                Console.WriteLine(sTemp4)
+                oLogWriter.WriteLine(sTemp4)
+                oLogWriter.Flush()
+            End If
             sTemp2 = String.Empty
             sTemp3 = String.Empty
 
