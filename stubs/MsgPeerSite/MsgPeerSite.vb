@@ -196,16 +196,7 @@ Module MsgPeerSite
         Dim oResp As New XmlDocument
         oResp.LoadXml(sBody)
         Dim sReqID As String = oResp.SelectSingleNode("//Resp/ReqID").InnerText
-        Dim iTotal As Integer = CInt(Val(oResp.SelectSingleNode("//Resp/TotalChunks").InnerText))
-        Dim sContents As String = Nothing
-        SyncLock moChunks
-            If Not moChunks.ContainsKey(sReqID) Then moChunks(sReqID) = New SortedDictionary(Of Integer, String)
-            moChunks(sReqID)(CInt(Val(oResp.SelectSingleNode("//Resp/ChunkNum").InnerText))) = oResp.SelectSingleNode("//Resp/Contents").InnerText
-            If moChunks(sReqID).Count >= Math.Max(iTotal, 1) Then
-                sContents = String.Concat(moChunks(sReqID).Values)
-                moChunks.Remove(sReqID)
-            End If
-        End SyncLock
+        Dim sContents As String = JoinedChunks(sReqID, oResp.SelectSingleNode("//Resp"))
         If sContents IsNot Nothing Then
             Dim sPlain As String = Nothing, sErrors As String = Nothing
             If Not FileCryptUtil.AESDecryptStr(sContents, Convert.FromBase64String(oResp.SelectSingleNode("//Resp/KeyStr").InnerText), _
@@ -245,16 +236,23 @@ Module MsgPeerSite
         Dim oRout As New XmlDocument
         oRout.LoadXml(sBody)
         Dim sLevel As String = oRout.SelectSingleNode("//Rout/PLvl").InnerText
-        Dim iTotal As Integer = CInt(Val(oRout.SelectSingleNode("//Rout/TotalChunks").InnerText))
-        SyncLock moChunks
-            If Not moChunks.ContainsKey("routines/" & sLevel) Then moChunks("routines/" & sLevel) = New SortedDictionary(Of Integer, String)
-            Dim oParts = moChunks("routines/" & sLevel)
-            oParts(CInt(Val(oRout.SelectSingleNode("//Rout/ChunkNum").InnerText))) = oRout.SelectSingleNode("//Rout/Contents").InnerText
-            If oParts.Count >= Math.Max(iTotal, 1) Then
-                File.WriteAllText(Path.Combine(msFolder, "routines", sLevel & ".xml"), String.Concat(oParts.Values))
-                moChunks.Remove("routines/" & sLevel)
-            End If
-        End SyncLock
+        Dim sContents As String = JoinedChunks("routines/" & sLevel, oRout.SelectSingleNode("//Rout"))
+        If sContents IsNot Nothing Then File.WriteAllText(Path.Combine(msFolder, "routines", sLevel & ".xml"), sContents)
         Return "<AcRoutRet><Ret>true</Ret><Errs /></AcRoutRet>"
+    End Function
+
+    ''' <summary>
+    ''' Keeps the chunk (ChunkNum, Contents) under sKey; once all TotalChunks have come, returns them
+    ''' joined in order and forgets them, else Nothing.
+    ''' </summary>
+    Private Function JoinedChunks(ByVal sKey As String, ByVal oNode As XmlNode) As String
+        SyncLock moChunks
+            If Not moChunks.ContainsKey(sKey) Then moChunks(sKey) = New SortedDictionary(Of Integer, String)
+            Dim oParts As SortedDictionary(Of Integer, String) = moChunks(sKey)
+            oParts(CInt(Val(oNode("ChunkNum").InnerText))) = oNode("Contents").InnerText
+            If oParts.Count < Math.Max(CInt(Val(oNode("TotalChunks").InnerText)), 1) Then Return Nothing
+            moChunks.Remove(sKey)
+            Return String.Concat(oParts.Values)
+        End SyncLock
     End Function
 End Module
