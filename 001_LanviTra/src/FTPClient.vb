@@ -181,7 +181,7 @@ Public Class FTPClient
                                 If sFTPContents Is Nothing Then Exit Do
 
                                 sFTPContents = sFTPContents.Trim.ToLower
-                                If sFTPContents.EndsWith(sFileName.ToLower) Then
+                                If sFTPContents = sFileName.ToLower OrElse sFTPContents.EndsWith(" " & sFileName.ToLower) Then
                                     baseRet.ReturnCode = True
                                     sFTPContentsSplit = sFTPContents.Split(" ")
                                     For Each sFTPCurLine In sFTPContentsSplit
@@ -389,7 +389,7 @@ Public Class FTPClient
 
             ' ReturnValue is the local file's length in bytes, as a string, read after the streams
             ' above are closed.
-            If File.Exists(sLocalFilePath) Then
+            If result AndAlso File.Exists(sLocalFilePath) Then
                 baseRet.ReturnCode = True
                 Dim fInfo As New FileInfo(sLocalFilePath)
                 baseRet.ReturnValue = Convert.ToString(fInfo.Length)

@@ -9,5 +9,9 @@ Public Class FTPClientTests
         Assert.False(oRet.ReturnCode)
         Assert.NotEqual(String.Empty, oRet.Errors)
         Assert.False(File.Exists(oLocal))
+        ' A file left at the local path by an earlier run is not taken for a download.
+        File.WriteAllText(oLocal, "old")
+        Assert.False(New FTPClient(oSettings).DownloadFile("dir", "file.txt", oLocal).ReturnCode)
+        File.Delete(oLocal)
     End Sub
 End Class
