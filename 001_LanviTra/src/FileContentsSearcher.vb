@@ -240,6 +240,8 @@ Public Class FileContentsSearcher
             Dim sFilePath As String = String.Empty
 
             While bDone
+                ' Read the done flag before taking an entry, so an empty list seen afterwards is final.
+                Dim bListComplete As Boolean = Me.mbFileListComplete
                 SyncLock Me.moSearchFileListText
                     sFilePath = Me.moSearchFileListText.GetNextEntry()
                 End SyncLock
@@ -250,7 +252,7 @@ Public Class FileContentsSearcher
                         End SyncLock
                     End If
                 Else
-                    If Me.mbFileListComplete = True Then
+                    If bListComplete = True Then
                         bDone = False
                     Else
                         Threading.Thread.Sleep(50)
@@ -356,6 +358,8 @@ Public Class FileContentsSearcher
             Dim sExt As String = String.Empty
 
             While bDone
+                ' Read the done flag before taking an entry, so an empty list seen afterwards is final.
+                Dim bListComplete As Boolean = Me.mbDirListComplete
                 SyncLock Me.moSearchFileListDir
                     sFilePath = Me.moSearchFileListDir.GetNextEntry()
                 End SyncLock
@@ -387,7 +391,7 @@ Public Class FileContentsSearcher
                 Else
                     ' The folder list can be empty while ListDirs is still adding to it, so this
                     ' thread stops only after ListDirs reports done.
-                    If Me.mbDirListComplete = True Then
+                    If bListComplete = True Then
                         bDone = False
                     Else
                         Threading.Thread.Sleep(50)
@@ -484,7 +488,7 @@ Public Class FileContentsSearcher
             Using oStreamReader As StreamReader = New StreamReader(sPath)
                 While oStreamReader.EndOfStream = False
                     iReadLen = oStreamReader.ReadBlock(oBuffer, 0, oBuffer.Length)
-                    strCur = New String(oBuffer)
+                    strCur = New String(oBuffer, 0, iReadLen)
                     strCur = strCur.ToLower
                     If strCur.IndexOf(sSearchString) > -1 Then
                         Return True
