@@ -152,6 +152,8 @@ Public Class TickerNewReqStruct
             sErrorMsg = String.Empty
             If Not Common.EmailNotifySelf(moMsgPeerSettingsStruct, moMsgPeerSecureSettingsStruct, sSubject, sMsgBody, sErrorMsg) Then
                 moLogUtil.LogOutput(1, 5, "Error in EmailNotifySelf: " & sErrorMsg)
+            Else
+                EmailNotifySelf = True
             End If
 
         Catch ex As Exception
@@ -336,9 +338,10 @@ End Class
 <System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Explicit, CharSet:=System.Runtime.InteropServices.CharSet.Ansi)> _
 Public Structure STRRET_CSTR
     ''' <summary>
-    ''' This field has no FieldOffset of its own. The three fields below overlay the same bytes at
+    ''' This field sits at offset 0. The three fields below overlay the same bytes at
     ''' offset 4, right after this 4-byte type tag.
     ''' </summary>
+    <System.Runtime.InteropServices.FieldOffset(0)> _
     Public uType As Integer                 ' One of the STRRET values
 
     ''' <summary>
