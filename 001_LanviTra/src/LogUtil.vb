@@ -172,10 +172,12 @@ Public Class LogUtil
     ''' </summary>
     Public Shared ReadOnly Property Instance() As LogUtil
         Get
-            If moInstance Is Nothing Then
-                moInstance = New LogUtil
-            End If
-            Return moInstance
+            SyncLock GetType(LogUtil)
+                If moInstance Is Nothing Then
+                    moInstance = New LogUtil
+                End If
+                Return moInstance
+            End SyncLock
         End Get
     End Property
 
