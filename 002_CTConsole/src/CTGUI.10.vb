@@ -745,6 +745,8 @@ Partial Public Class CTGUI
                 ' Selecting index 0 raises the change handler, which loads the first remaining
                 ' entry. An empty list is left with no selection.
                 cbARSourceFile.Items.RemoveAt(cbARSourceFile.SelectedIndex)
+                mbARTabChanged = False
+                mbARSourceIndex = -1
                 If cbARSourceFile.Items.Count = 0 Then
                     cbARSourceFile.SelectedIndex = -1
                 Else
