@@ -32,6 +32,7 @@ Partial Public Class CTGUI
             'Job 1... create a code provider for jscript
             sProcessing = "Instantiating compilation objects"
             jsCodeProvider = New JScriptCodeProvider
+            bJustInst3JScriptProvider = True
             Dim iCodeCompiler As ICodeCompiler = jsCodeProvider.CreateCompiler
             Dim oParams As New CompilerParameters
             Dim i As Integer
@@ -680,7 +681,7 @@ Partial Public Class CTGUI
                 ' Only one parameter is kept selected at a time.
                 If lvTRParams.SelectedIndices.Count > 0 Then lvTRParams.Items(lvTRParams.SelectedIndices.Item(0)).Selected = False
                 lvTRParams.Items(lvTRParams.Items.Count - 1).Selected = True
-                mbTRInputParamIndex = (lvTRParams.Items.Count)
+                mbTRInputParamIndex = (lvTRParams.Items.Count - 1)
                 lvTRParams.EnsureVisible(lvTRParams.Items.Count - 1)
                 lvTRParams.Focus()
             End If
