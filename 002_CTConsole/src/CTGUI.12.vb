@@ -89,9 +89,9 @@ Partial Public Class CTGUI
                     End If
                 Next
 
-                ' The Cancel branch below does not reset mbTRSuppressParamSavePrompt. So after a
-                ' Cancel, the next selection change with pending edits comes here and puts the
-                ' selection back on mbTRInputParamIndex without prompting, then clears the flag.
+                ' The Cancel branch below resets mbTRSuppressParamSavePrompt once the selection is
+                ' restored. If the flag is still set here, the selection is put back on
+                ' mbTRInputParamIndex without prompting, then the flag is cleared.
                 lvTRParams.Items(mbTRInputParamIndex).Selected = True
                 mbTRNoOpChangeInProg = False
                 mbTRSuppressParamSavePrompt = False
@@ -128,6 +128,7 @@ Partial Public Class CTGUI
 
                     lvTRParams.Items(mbTRInputParamIndex).Selected = True
                     mbTRNoOpChangeInProg = False
+                    mbTRSuppressParamSavePrompt = False
                 End If
             End If
 
@@ -215,7 +216,7 @@ Partial Public Class CTGUI
                 TRRevertParamValue()
                 bValidated = True
             ElseIf vResp = DialogResult.Yes Then
-                If TRSaveParamValue(cbTRTestCases.Text, lvTRParams.SelectedIndices(0)) Then
+                If lvTRParams.SelectedIndices.Count > 0 AndAlso TRSaveParamValue(cbTRTestCases.Text, lvTRParams.SelectedIndices(0)) Then
                     bValidated = True
                 End If
             End If
@@ -290,8 +291,14 @@ Partial Public Class CTGUI
     ''' </summary>
     Private Sub moTRUtil_MessageOut(ByVal sMessage As String) Handles moTRUtil.MessageOut
 
+        txtTROutput.Invoke(New Action(Of String)(AddressOf TRShowTestOutput), sMessage)
+
+    End Sub
+
+    Private Sub TRShowTestOutput(ByVal sMessage As String)
+
         msTROutputStr = sMessage
-        txtTROutput.Invoke(New EventHandler(AddressOf TRUpdateTestOutput))
+        TRUpdateTestOutput(Me, EventArgs.Empty)
 
     End Sub
 
