@@ -211,6 +211,8 @@ Partial Public Class CTGUI
 		Dim sProgress As String = String.Empty
 		Dim bInvocationSucceeded As Boolean
 		Dim bReleaseSession As Boolean
+		Dim bSessionObtained As Boolean
+		Dim sSessionId As String = String.Empty
 
 		Try
 
@@ -221,7 +223,6 @@ Partial Public Class CTGUI
 			Dim oInputParamsAL As New ArrayList
 			Dim oErrorsAL As New ArrayList
 			Dim oWarningsAL As New ArrayList
-			Dim sSessionId As String = String.Empty
 			Dim sError As String = String.Empty
 			Dim oSB As New System.Text.StringBuilder
 			Dim iRejectCode As Integer
@@ -318,6 +319,7 @@ Partial Public Class CTGUI
 				Else
 					moTRUtil.AppendMsg(Common.DateTime3ToString(Now) + " THREAD " + oTRTestSessionStruct.ThreadNumber.ToString() + ", call to ObtainSession returns " +
 					 bInvocationSucceeded.ToString() + "; session id = " + sSessionId)
+					bSessionObtained = True
 
 					'If successfully obtained a new session, loop through
 					' the configured number of calls (if bObtainNewSession
@@ -372,7 +374,7 @@ Partial Public Class CTGUI
 								Try
 									' Only these three codes lead to a new session; any other
 									' first error code ends the calls. If the first entry cannot
-									' be converted to Integer, the empty Catch swallows the
+									' be converted to Integer, the Catch swallows the
 									' exception and the loop moves on to the next call number.
 									If CType(aErrorsUB(0), Integer) = 12001 Or _
 									 CType(aErrorsUB(0), Integer) = 12004 Or _
@@ -401,6 +403,10 @@ Partial Public Class CTGUI
 										Exit Do
 									End If
 								Catch oException As Exception
+									If sProgress = "Making call to ObtainSession" Then
+										moTRUtil.AppendMsg(Common.DateTime3ToString(Now) + " THREAD " + oTRTestSessionStruct.ThreadNumber.ToString() + ", error: " + sProgress + "; " + oException.Message)
+										Exit Do
+									End If
 								End Try
 							Else
 								'Exit if invocation failed but no errors were returned to evaluate
@@ -421,6 +427,7 @@ Partial Public Class CTGUI
 					'Release session after calls exhausted
 					sProgress = "Making call to ReleaseSession"
 					' This runs whether the calls ran out or the loop was left early.
+					bSessionObtained = False
 					oInst1CTSessionComp.ReleaseSession(sSessionId)
 					moTRUtil.AppendMsg(Common.DateTime3ToString(Now) + " THREAD " + oTRTestSessionStruct.ThreadNumber.ToString() + ", Session " + sSessionId + " released" + vbCrLf)
 
@@ -448,6 +455,12 @@ Partial Public Class CTGUI
 			moTRUtil.AppendMsg((Now().ToLocalTime()) + " Error in thread " + oTRTestSessionStruct.ThreadNumber.ToString() + ": " + sProgress + "; " + oException.Message)
 
 			If bReleaseSession = True Then
+				If bSessionObtained = True Then
+					Try
+						oInst1CTSessionComp.ReleaseSession(sSessionId)
+					Catch oReleaseException As Exception
+					End Try
+				End If
 				'***************************
 				' Make sure COM object releases by manually
 				' releasing it even though the GC should do it anyway
