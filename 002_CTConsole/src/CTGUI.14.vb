@@ -21,6 +21,7 @@ Partial Public Class CTGUI
     ''' </summary>
     Private Sub TRRunTestSessionOutProcInst2(ByVal oTRTestSessionStruct As TRTestSessionStruct)
         Dim lblnObtainSessionSucceeded As Boolean
+        Dim lblnSessionObtained As Boolean
         Dim loOutProcCOMInst2 As CTOutProcCOMInst2Lib.CTSessionComp2
         Dim lintObtainSessionRejectReason As Integer
         Dim lstrStage As String = String.Empty
@@ -163,6 +164,7 @@ Partial Public Class CTGUI
                         CStr(lblnObtainSessionSucceeded) & _
                         "; session id = " & lstrSessionId)
 
+                    lblnSessionObtained = True
                     ' lintCall starts at 1, so NumCalls of zero or less makes no calls but still
                     ' releases the session.
                     Do While lintCall <= oTRTestSessionStruct.NumCalls
@@ -291,6 +293,7 @@ Partial Public Class CTGUI
 
                     'Release the session
                     lstrStage = "Making call to ReleaseSession"
+                    lblnSessionObtained = False
                     ' After a successful ObtainSession inside the loop, this releases the most
                     ' recent session id.
                     loOutProcCOMInst2.ReleaseSession(lstrSessionId)
@@ -321,6 +324,13 @@ Partial Public Class CTGUI
                 oTRTestSessionStruct.ThreadNumber, TRUtil.ThreadStatus.Completed)
             moTRUtil.AppendMsg(Now.ToLocalTime & " Error in thread " & _
                 oTRTestSessionStruct.ThreadNumber & ": " & lstrStage & "; " & ex.Message)
+            If lblnOkayToDispose AndAlso lblnSessionObtained Then
+                Try
+                    loOutProcCOMInst2.ReleaseSession(lstrSessionId)
+                Catch lex As Exception
+                    'Unable to release the session.
+                End Try
+            End If
             If lblnOkayToDispose Then
                 'Release the COM object
                 Do
