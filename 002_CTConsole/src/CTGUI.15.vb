@@ -19,19 +19,21 @@ Partial Public Class CTGUI
         Dim sLocation As String = String.Empty
         Dim lReturn As Boolean
         Dim lRejectReason As Integer
+        Dim sSessionId As String = String.Empty
+        Dim oTRCommands As New SessionEntry
+        Dim bSessionObtained As Boolean
 
         Try
             Dim oReturnArray As New ArrayList
             Dim oErrorArray As New ArrayList
             Dim oWarningArray As New ArrayList
-            Dim sSessionId As String = String.Empty
             Dim sOneEntry As String = String.Empty
             Dim oStringBuilder As New StringBuilder
             Dim lNumCalls As Integer = 1
             Dim sRejectReason As String = String.Empty
             Dim sOneErrorDetail As String = String.Empty
-            Dim oTRCommands As New SessionEntry
             Dim bLoopAgain As Boolean
+            Dim bRetried As Boolean
             Dim oInputArray As New ArrayList
 
             ' BasicRoutineCall1 receives this list with three empty entries. The same list, and
@@ -98,12 +100,13 @@ Partial Public Class CTGUI
                 Else
 
                     moTRUtil.AppendMsg(Common.DateTime3ToString(Now) & " THREAD " & oTRTestSessionStruct.ThreadNumber & ", call to ObtainSession returns " & lReturn & "; session id = " & sSessionId)
+                    bSessionObtained = True
 
                     ' while the number of calls hasn't been exceeded
                     While lNumCalls <= oTRTestSessionStruct.NumCalls
-                        ' bLoopAgain is reset on every pass and only cleared after a new session
-                        ' has been obtained. That retry pass therefore does not use up a call
-                        ' number, so up to NumCalls successful-or-logged calls are still made.
+                        ' bLoopAgain is reset on every pass and only cleared after the first new
+                        ' session obtained for a call number. That retry pass therefore does not
+                        ' use up a call number; a second retry for the same call number does.
                         bLoopAgain = True
                         ' make the calls
                         sLocation = "Making call to BasicRoutineCall1"
@@ -175,7 +178,7 @@ Partial Public Class CTGUI
                                         Else
                                             moTRUtil.AppendMsg(Common.DateTime3ToString(Now) & " THREAD " & oTRTestSessionStruct.ThreadNumber & ", call to ObtainSession returns " & lReturn & "; session id = " & sSessionId)
                                         End If
-                                        bLoopAgain = False
+                                        bLoopAgain = bRetried
                                     Else
                                         ' otherwise, just break out of the loop and go on
                                         Exit While
@@ -190,11 +193,14 @@ Partial Public Class CTGUI
 
                         End If
 
-                        ' The call counter advances only on passes that did not obtain a
-                        ' replacement session.
+                        ' The call counter advances on every pass except the first one for a
+                        ' call number that obtained a replacement session.
                         If bLoopAgain Then
                             ' increment the number of calls
                             lNumCalls = lNumCalls + 1
+                            bRetried = False
+                        Else
+                            bRetried = True
                         End If
 
 
@@ -203,8 +209,9 @@ Partial Public Class CTGUI
                     ' release the session
                     sLocation = "Making call to ReleaseSession"
                     ' The session is released on every exit from the loop, including the Exit
-                    ' While paths. This line is skipped only when an exception reaches the outer
-                    ' Catch.
+                    ' While paths. When an exception reaches the outer Catch, the session is
+                    ' released there.
+                    bSessionObtained = False
                     oTRCommands.ReleaseSession(sSessionId)
                     moTRUtil.AppendMsg(Common.DateTime3ToString(Now) & " THREAD " & oTRTestSessionStruct.ThreadNumber & ", Session " & sSessionId & " released" & vbCrLf)
 
@@ -220,6 +227,7 @@ Partial Public Class CTGUI
 
             moTRUtil.UpdateThreadStatus(moTestThreadStatusHT, oTRTestSessionStruct.ThreadNumber, 1)
             moTRUtil.AppendMsg(Now.ToLocalTime() & " Error in thread " & oTRTestSessionStruct.ThreadNumber & ": " & sLocation & "; " & exc.Message)
+            If bSessionObtained Then oTRCommands.ReleaseSession(sSessionId)
 
         End Try
 
@@ -339,14 +347,14 @@ Partial Public Class CTGUI
                 For iCnt = lvServerStatProcesses.Items.Count - 1 To 0 Step -1
                     oItem = lvServerStatProcesses.Items(iCnt)
                     ' Column 1 holds the process id, the same text that is passed to
-                    ' GetProcessById when terminating. With zero padding to 5 places, "00099"
-                    ' sorts before "00123", whereas the plain strings "99" and "123" would sort
+                    ' GetProcessById when terminating. With zero padding to 10 places, "0000000099"
+                    ' sorts before "0000000123", whereas the plain strings "99" and "123" would sort
                     ' the other way.
                     lvServerStatProcesses.Items.RemoveAt(iCnt)
                     ' prepend any int values with leading zeroes so that they
                     ' will sort properly (only needs to be done for the primary column)
 
-                    oItem.SubItems(1).Text = Common.PrefixWithZeroes(oItem.SubItems(1).Text, 5)
+                    oItem.SubItems(1).Text = Common.PrefixWithZeroes(oItem.SubItems(1).Text, 10)
                     oTempList.Add(oItem)
                 Next
 
@@ -494,8 +502,12 @@ Partial Public Class CTGUI
             ' msRootDirectory must end with a path separator. A root of "X\" starts
             ' "X\Bin\CTRServerA.exe" for instance A, with the application name passed as the only
             ' argument.
-            Process.Start(msRootDirectory & "Bin" & Path.DirectorySeparatorChar & "CTRServer" & cbServerStatInstance.Text & ".exe", cbServerStatApp.Text)
-            MessageBox.Show("Process started - please toggle the drop-down selections to refresh the grid")
+            Try
+                Process.Start(msRootDirectory & "Bin" & Path.DirectorySeparatorChar & "CTRServer" & cbServerStatInstance.Text & ".exe", cbServerStatApp.Text)
+                MessageBox.Show("Process started - please toggle the drop-down selections to refresh the grid")
+            Catch exc As Exception
+                MessageBox.Show("Error starting process: " & exc.Message)
+            End Try
         End If
 
     End Sub
