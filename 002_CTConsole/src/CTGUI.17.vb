@@ -51,6 +51,7 @@ Partial Public Class CTGUI
             ' the new dialog.
             moPubRtAddRoutine = New PubRtAddRoutine(Me)
             moPubRtAddRoutine.ShowDialog()
+            moPubRtAddRoutine.Dispose()
         End If
 
 
@@ -96,6 +97,7 @@ Partial Public Class CTGUI
             msPubRtAddArgReturn = String.Empty
             moPubRtAddArg = New PubRtAddArg(Me)
             moPubRtAddArg.ShowDialog()
+            moPubRtAddArg.Dispose()
         End If
     End Sub
 
@@ -290,7 +292,9 @@ Partial Public Class CTGUI
             ' selection change takes the Else branch and does not save. The save happens on the
             ' event for the new selection.
             If (mbPubRtRoutineChanged Or mbPubRtArgChanged) And Not mbPubRtNoOpChangeInProg Then
-                PubRtSaveChanges(False, False, lsMessage)
+                If Not PubRtSaveChanges(False, False, lsMessage) Then
+                    MessageBox.Show(lsMessage)
+                End If
             End If
 
             cbPubRtRoutineStatus.Enabled = True
