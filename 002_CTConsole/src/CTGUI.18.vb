@@ -643,7 +643,9 @@ Partial Public Class CTGUI
             ' With bAcquireData False the current rows are only re-sorted, not fetched again.
             If bAcquireData Then
                 sHoldComments = "Getting list of published routines"
-                GetPublishedRoutines(oRoutineList, sIEMsg)
+                If Not GetPublishedRoutines(oRoutineList, sIEMsg) Then
+                    Throw New Exception(sIEMsg)
+                End If
                 For Each oRoutine In oRoutineList
                     oListItem = New ListViewItem(New String() {"", "", "", ""})
                     oListItem.SubItems(0).Text = oRoutine.Name
