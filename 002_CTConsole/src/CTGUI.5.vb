@@ -551,6 +551,7 @@ Partial Public Class CTGUI
                 If Not bWasError Then
                     'Remove the element from the combobox
                     cbSysSetApp.Items.RemoveAt(cbSysSetApp.SelectedIndex)
+                    mbSysSetTabChanged = False
 
                     ' RemoveAt leaves no app selected. Choosing index 0 then loads the first
                     ' remaining app.
@@ -763,6 +764,7 @@ Partial Public Class CTGUI
                             nmSysSetServerMaxConcurrSessions.Value = 0
                             nmSysSetSessionIdleThresh.Value = 0
                             nmSysSetServerLogRetention.Value = 0
+                            chkSysSetServerDesktop.Checked = False
 
                             'We have a match, load the app settings
                             oList2 = oNode2.ChildNodes
