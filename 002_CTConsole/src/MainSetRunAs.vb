@@ -69,10 +69,10 @@ Public Class MainSetRunAs
                 sLocation = "Making sure password fields match each other"
                 Dim sDomain As String = txtDomain.Text.Trim
                 Dim sUser As String = txtUser.Text.Trim
-                ' Both passwords are trimmed before comparing and before use, so leading or
-                ' trailing spaces never become part of the password that is stored.
-                Dim sPassword As String = txtPassword.Text.Trim
-                Dim sPassword2 As String = txtPassword2.Text.Trim
+                ' Both passwords are compared and used exactly as typed, so leading or
+                ' trailing spaces stay part of the password that is stored.
+                Dim sPassword As String = txtPassword.Text
+                Dim sPassword2 As String = txtPassword2.Text
                 Dim soutmessage As String = String.Empty
                 Dim sErrMessage As String = String.Empty
                 If sUser.Length = 0 Then
@@ -109,7 +109,7 @@ Public Class MainSetRunAs
                             'create user first 
                             sLocation = "Creating local user " & sUser
                             txtOutput.Text = txtOutput.Text & sLocation & vbCrLf
-                            ' The new account is created with the trimmed password, which is the
+                            ' The new account is created with the entered password, which is the
                             ' same one later given to the components.
                             If LanviTra.Common.CreateLocalUser(sUser, sPassword, soutmessage, sErrMessage) = False Then
                                 Throw New System.Exception(sErrMessage)
