@@ -841,6 +841,7 @@ Friend Class Utils
                 sProcessingInfo = "Saving changes to the XML document"
                 oXMLDoc.Save(sConfigFilePath)
             End If
+            Return True
 
         Catch ex As Exception
             sErrors = "Error attempting to remove test case node from config file: " _
@@ -995,12 +996,12 @@ Friend Class Utils
                 Exit Function
             End If
 
-            sErrors = "Removing selected node from document"
+            sProcessingInfo = "Removing selected node from document"
             ' The node is detached before insertion, so it is never used as its own reference
             ' point in the inserts below.
             oXMLNode.RemoveChild(oSelectedNode)
 
-            sErrors = "Inserting node in at specified position"
+            sProcessingInfo = "Inserting node in at specified position"
             If iPositionChange = MovePositionEnum.First Then
                 ' FirstChild and LastChild can be whitespace text nodes here, but the param still
                 ' ends up first or last among the elements. When it is the only param, it is
@@ -1999,12 +2000,13 @@ Friend Class Utils
             oProcess = Process.Start(oProcInfo)
             oProcess.WaitForExit()
             sReturn = oProcess.StandardOutput.ReadToEnd
+            If oProcess.ExitCode <> 0 Then Throw New Exception(sReturn)
 
             '4.  Start CTDsktpInteract.exe
             sProcessingInfo = "Starting CTDsktpInteract process"
             ' The task fires only at logon, so the helper is also started now for the current
             ' session.
-            StartDsktpInteractProcess(sErrMsg)
+            If StartDsktpInteractProcess(sErrMsg) = False Then Throw New Exception(sErrMsg)
 
             Return True
         Catch ex As Exception
