@@ -54,7 +54,7 @@ Friend Class InProgRequestsAccessor
                 End SyncLock
             Else 'need a lock
                 SyncLock (Me)
-                    moInProgressRequestsHT.Add(oVal.RequestID, oVal)
+                    moInProgressRequestsHT(oVal.RequestID) = oVal
                 End SyncLock
             End If
         Catch ex As Exception
@@ -78,7 +78,7 @@ Friend Class InProgRequestsAccessor
         End Try
     End Sub '[RemoveInProgressRequest]
 
-    Private Shared moInstance As InProgRequestsAccessor
+    Private Shared moInstance As New InProgRequestsAccessor
     Private moInProgressRequestsHT As New Hashtable
 End Class 'InProgRequestsAccessor
 
@@ -120,11 +120,11 @@ Friend Class InProgResponsesAccessor
     ''' </summary>
     Friend Sub AddInProgressResponse(ByVal sVal As String)
         Try
-            If Not moInProgRespList.Contains(sVal) Then
-                SyncLock (Me)
+            SyncLock (Me)
+                If Not moInProgRespList.Contains(sVal) Then
                     moInProgRespList.Add(sVal)
-                End SyncLock
-            End If
+                End If
+            End SyncLock
         Catch ex As Exception
             'dont care
         End Try
@@ -443,7 +443,7 @@ Public Class LogUtil
         End Try
     End Sub
 
-    Private Shared moInstance As LogUtil
+    Private Shared moInstance As New LogUtil
     Private miLogLevel As Integer = 1
     Private msRootDataDirectory As String
     Private msBaseDirectoryName As String
