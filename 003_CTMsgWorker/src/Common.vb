@@ -272,6 +272,7 @@ Friend Class Common
                                         sReqContent = String.Empty
                                         bReqIsValid = False
                                         bIsChatReq = False
+                                        sRequestWriteDir = String.Empty
                                         sPrivacyLevel = "pub"
                                         For iInd = 0 To iIndBegin - 1
                                             oNode = oReqInfoNodes(iInd)
@@ -326,6 +327,9 @@ Friend Class Common
                                                         If sReqParts(3) = "1" Then
                                                             bReqIsValid = True
                                                         End If
+                                                    End If
+                                                    If sRequestWriteDir.Length = 0 Then
+                                                        Throw New Exception("Request file name has an unexpected number of fields")
                                                     End If
 
                                                     If bReqIsValid Then
@@ -625,7 +629,7 @@ Friend Class Common
                     sEstProcSecs = sDelimStr(2)
                     arDelimStr2 = sEstProcSecs.Split(CChar("."))
                     sEstProcSecs = arDelimStr2(0)
-                    dt1970 = New DateTime(1970, 1, 1, 0, 0, 0)
+                    dt1970 = New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)
                     dt1970 = dt1970.ToUniversalTime()
                     ' Once the value exceeds 3, the last three digits are dropped. This reads the
                     ' first field as milliseconds and turns it into whole seconds.
