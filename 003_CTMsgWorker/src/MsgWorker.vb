@@ -787,9 +787,9 @@ Public Class MsgWorker
                                 oRespAssign.ResponseWebPage = sResponseIDs
                                 oRespAssign.PostResponseTimeout = moMsgPeerSettingsStruct.RespPushTimeout
                                 oRespAssign.CreateArchiveFile = True
-                                ThreadPool.QueueUserWorkItem(AddressOf PostRequestResponse, oRespAssign)
                                 bRespInProg = True
                                 moInProgResponsesAccessor.AddInProgressResponse(sReqFileName.ToUpper())
+                                ThreadPool.QueueUserWorkItem(AddressOf PostRequestResponse, oRespAssign)
                             End If
 
                             ' The request is in progress with no response and its assumed failure
@@ -1211,6 +1211,7 @@ Public Class MsgWorker
             While iFileNumber <= iFileTotal
 
                 bFilesProcessed = False
+                bDeserializationOccurred = False
 
                 If bSingleFileExists = False Then
 
