@@ -46,9 +46,11 @@ Public Class ClientLogUtil
 
     Public Shared ReadOnly Property Instance() As ClientLogUtil
         Get
-            If (moInstance Is Nothing) Then
-                moInstance = New ClientLogUtil
-            End If
+            SyncLock GetType(ClientLogUtil)
+                If (moInstance Is Nothing) Then
+                    moInstance = New ClientLogUtil
+                End If
+            End SyncLock
             Return moInstance
         End Get
     End Property
@@ -224,7 +226,7 @@ Public Class ClientLogUtil
             End SyncLock
 
         Catch ex4 As Exception
-
+            LogUtil.LogOutputGeneric(String.Concat("Error logging client message: ", sProc, "; ", ex4.Message))
         End Try
 
     End Sub
