@@ -1560,6 +1560,7 @@ Public Class SessionEntry
 
             sTemp = "" 'Used to hold things like file names 
 
+            If oErrorsAL Is Nothing Then oErrorsAL = New ArrayList
             If sRoutine Is Nothing Then sRoutine = ""
             If sRoutine.Length = 0 Then
                 'We need a routine to call
@@ -1684,14 +1685,19 @@ Public Class SessionEntry
             '  either have a FALSE meaning that there was a problem with the
             '  transaction being committed or a TRUE meaning that the transaction
             '  was committed successfully.
-            BasicRoutineCall1 = _
-                            hwHostWorker.BasicRoutineCall1(sSessionID, _
-                                                           sRoutine, _
-                                                           oInputAL, _
-                                                           oReqOriginAL, _
-                                                           oOutputAL, _
-                                                           oErrorsAL, _
-                                                           oWarningsAL)
+            Try
+                BasicRoutineCall1 = _
+                                hwHostWorker.BasicRoutineCall1(sSessionID, _
+                                                               sRoutine, _
+                                                               oInputAL, _
+                                                               oReqOriginAL, _
+                                                               oOutputAL, _
+                                                               oErrorsAL, _
+                                                               oWarningsAL)
+            Catch exCall As Exception
+                If bSingleCallSession Then ReleaseSession(sSessionID)
+                Throw
+            End Try
 
             If bSingleCallSession Then
                 sStep = "This is a single-call session, so attempting to release the session since we are done with the remote call"
