@@ -696,14 +696,15 @@ Public Class HostWorker
                     Dim dLastInvocationUTC As Date = dLastInvocation.ToUniversalTime
                     dLastInvocation = Date.Now
                     dLastInvocationUTC = dLastInvocation.ToUniversalTime
-                    oSession.LastInvocation = dLastInvocationUTC
                     SyncLock moHostContext.SessionHT
-                        ' Assigning through the indexer adds the entry when it is missing, so if
-                        ' the session was released while the routine ran, this write-back puts it
-                        ' back into the table. oSession is also set for a session that was found
-                        ' but is expiring, and that entry gets its LastInvocation refreshed here
-                        ' as well.
-                        moHostContext.SessionHT(sSessionID) = oSession
+                        ' The entry is written back only while the session is still in the table
+                        ' and neither it nor the table entry is expiring, so a session released or
+                        ' marked expiring while the routine ran is left as it is.
+                        If moHostContext.SessionHT.ContainsKey(sSessionID) AndAlso oSession.Expiring = False AndAlso _
+                           CType(moHostContext.SessionHT.Item(sSessionID), SessionContext).Expiring = False Then
+                            oSession.LastInvocation = dLastInvocationUTC
+                            moHostContext.SessionHT(sSessionID) = oSession
+                        End If
                     End SyncLock
                     'Update last server invocation timestamp
                     sMsg = "Updating the server latest invocation time"
