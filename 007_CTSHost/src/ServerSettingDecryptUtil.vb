@@ -107,6 +107,7 @@ Friend Class ServerSettingDecryptUtil
                     ' Replaces the encrypted elements inside oFragmentDoc with their
                     ' plaintext.
                     exml.DecryptDocument()
+                    rsaKey.Dispose()
                     'Replace the original encrypted node with the decrypted one in the original XML document
                     sFailStep = "Replacing the decrypted portion of the XML document"
                     ' oNode is the instance element here. ImportNode is required because a
@@ -174,7 +175,7 @@ Friend Class ServerSettingDecryptUtil
                                         Next
                                         ' A setting element without a SettingVal child is
                                         ' stored as an empty string.
-                                        If Not bFoundValNode Then
+                                        If Not bFoundValNode AndAlso Not oSettingsHT.ContainsKey(oSHChild.Name.ToUpper) Then
                                             oSettingsHT.Add(oSHChild.Name.ToUpper, String.Empty)
                                         End If
                                     End If
