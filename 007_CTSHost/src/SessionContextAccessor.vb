@@ -72,7 +72,7 @@ Public Class SessionContextAccessor
     Public ReadOnly Property SessionID() As String
         Get
             ' Callers get an empty string rather than Nothing.
-            If moSessionContext.SessionID Is Nothing Then
+            If moSessionContext Is Nothing OrElse moSessionContext.SessionID Is Nothing Then
                 Return String.Empty
             Else
                 Return moSessionContext.SessionID
@@ -91,7 +91,7 @@ Public Class SessionContextAccessor
     ''' ------------------------------------------------------------------------
     Public Function GetSessionContextItems() As Hashtable
 
-        If (moSessionContext.Items Is Nothing) Then
+        If (moSessionContext Is Nothing OrElse moSessionContext.Items Is Nothing) Then
             ' --- If this occurs, it means something is wrong
             Return New Hashtable()
         End If
