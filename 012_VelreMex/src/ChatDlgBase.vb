@@ -262,7 +262,9 @@ Public Class ChatDlgBase
                 ' The new controls must be created and added on the thread that owns
                 ' pnlTranscript.
                 Dim d As New PostNextChatToTranscriptCallback(AddressOf PostNextChatToTranscript)
-                Me.Invoke(d, New Object() {pnlTranscript, sMsgText, dTxmnTime, sTxmnSuffix, bOutbound, sErrors})
+                Dim oArgs As Object() = New Object() {pnlTranscript, sMsgText, dTxmnTime, sTxmnSuffix, bOutbound, sErrors}
+                Me.Invoke(d, oArgs)
+                sErrors = CStr(oArgs(5))
             Else
                 sProcessStep = "Declaring varaibales"
                 Dim pnlTurnMsg As New Panel
