@@ -291,7 +291,7 @@ Public Class DealerReqDialog
             End If
 
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message)
         End Try
 
     End Sub
