@@ -207,6 +207,7 @@ Partial Public Class CTGUI
 	Private Sub TRRunTestSessionOutProcInst1(oTRTestSessionStruct As TRTestSessionStruct)
 
 		Dim bObtainNewSession As Boolean
+		Dim bRetried As Boolean
 		Dim oInst1CTSessionComp As CTOutProcCOMInst1Lib.CTSessionComp1
 		Dim sProgress As String = String.Empty
 		Dim bInvocationSucceeded As Boolean
@@ -397,7 +398,7 @@ Partial Public Class CTGUI
 										Else
 											moTRUtil.AppendMsg(Common.DateTime3ToString(Now) + " THREAD " + oTRTestSessionStruct.ThreadNumber.ToString() + ", call to ObtainSession returns " +
 											 bInvocationSucceeded.ToString() + "; session id = " + sSessionId)
-											bObtainNewSession = False
+											bObtainNewSession = bRetried
 										End If
 									Else
 										Exit Do
@@ -417,9 +418,12 @@ Partial Public Class CTGUI
 						' The count only advances when no new session was obtained, so after a
 						' renewal the same call number is repeated on the new session. For
 						' example, if call 3 fails with 12001 and ObtainSession succeeds, call 3
-						' runs again.
+						' runs again. A second renewal for the same call number uses it up.
 						If bObtainNewSession = True Then
 							iCallCount += 1
+							bRetried = False
+						Else
+							bRetried = True
 						End If
 
 					Loop

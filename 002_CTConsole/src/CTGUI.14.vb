@@ -28,6 +28,7 @@ Partial Public Class CTGUI
         Dim lblnSucceeded As Boolean
         Dim lblnOkayToDispose As Boolean
         Dim lblnIncrementCall As Boolean
+        Dim lblnRetried As Boolean
         Dim lintCall As Integer
         Dim larOutputParams As ArrayList
         Dim larErrorParams As ArrayList
@@ -267,8 +268,9 @@ Partial Public Class CTGUI
                                                 CStr(lblnObtainSessionSucceeded) & _
                                                 "; session id = " & lstrSessionId)
                                             ' The same call number is repeated on the new session
-                                            ' instead of counting the failed call.
-                                            lblnIncrementCall = False
+                                            ' instead of counting the failed call, once per
+                                            ' call number.
+                                            lblnIncrementCall = lblnRetried
                                         End If
                                     Else
                                         ''don't attempt to obtain a new session for unrecoverable
@@ -288,6 +290,9 @@ Partial Public Class CTGUI
                         ''Increases lintCall by one
                         If lblnIncrementCall Then
                             lintCall += 1
+                            lblnRetried = False
+                        Else
+                            lblnRetried = True
                         End If
                     Loop
 
