@@ -131,7 +131,7 @@ Partial Public Class CTGUI
                                     ' Column 0 is the same for every row because it is built from
                                     ' the instance name, not from the file.
                                     lvItem.SubItems(0).Text = sAppNameToProcess
-                                    lvItem.SubItems(1).Text = PrefixWithZeroes(sTempName, 5)
+                                    lvItem.SubItems(1).Text = PrefixWithZeroes(sTempName, 10)
 
                                     ' Codes 1 to 3 map to the same names as the three task
                                     ' folders. Any other value shows "unknown".
