@@ -467,6 +467,8 @@ Public Class ServerContextAccessor
            Try
                If Not Common.EmailNotifySelf(moMsgPeerSettingsStruct, moMsgPeerSecureSettingsStruct, sSubject, sMsgBody, sErrors) Then
                    moLogUtil.LogOutput(Constants.LogLevel.Errors, 5, "Error in EmailNotifySelf: " & sErrors)
+               Else
+                   EmailNotifySelf = True
                End If
            Catch ex As Exception
                moLogUtil.LogOutput(Constants.LogLevel.Errors, 5, "Error in EmailNotifySelf: " & ex.Message)

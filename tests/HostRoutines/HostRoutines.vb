@@ -27,7 +27,7 @@ Public Class Probe
         oCall.OutputArgs.Add("pool=" & CStr(oServer.GetPooledObject("POOL1", oSession.SessionID)))
         oCall.OutputArgs.Add("started=" & CStr(oSession.GetSessionContextItems()("Started")))
         oCall.OutputArgs.Add("greeting=" & oServer.GetLogicSetting("Greeting"))
-        oServer.EmailNotifySelf("probe", "sent by " & oSession.SessionID)
+        oCall.OutputArgs.Add("mailed=" & CStr(oServer.EmailNotifySelf("probe", "sent by " & oSession.SessionID)))
         Return True
     End Function
 End Class
