@@ -119,6 +119,7 @@ Public Class FileCryptUtil
 
             sFileContents = "Decrypting encrypted XML doc"
             oEncryptedData.DecryptDocument()
+            oKey.Dispose()
 
             sFileContents = "Replacing the decrypted portion of the XML document"
             ' Assumes the encrypted content is the first child of Configuration. ImportNode is
@@ -923,6 +924,7 @@ SaveSetting:
 					' Each EncryptedData is replaced in place by its plain element. This throws
 					' when the key cannot decrypt it.
 					oEncryptedXml.DecryptDocument()
+					rsaDecryptKey.Dispose()
 
 					sErrLoc = "Replacing the decrypted portion of the XML document"
 					' The decrypted copy is put back into the loaded document so that the scan
@@ -1189,6 +1191,7 @@ SaveSetting:
 
 					sErrLoc = "Decrypting encrypted XML doc"
 					oEncryptedXml.DecryptDocument()
+					rsaDecryptKey.Dispose()
 
 					sErrLoc = "Replacing the decrypted portion of the XML document"
 					oInstancesNode.ReplaceChild(oXMLDoc.ImportNode(oInstXmlDoc.DocumentElement, True), oXmlNode)

@@ -84,6 +84,7 @@ Friend Class FileCryptUtil
 
 			sErrLoc = "Decrypting encrypted XML doc"
 			oEncryptedXml.DecryptDocument()
+			rsaDecryptKey.Dispose()
 
 			sErrLoc = "Replacing the decrypted portion of the XML document"
 			' Because PreserveWhitespace is left off for this document, no whitespace nodes are
