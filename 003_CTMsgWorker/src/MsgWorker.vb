@@ -1072,9 +1072,9 @@ Public Class MsgWorker
 
                     sProcessStatusMsg = String.Concat("Making call to BasicRoutineCall1 for request ", oRequestAssignment.RequestID)
                     bCallSucceeded = moSessionEntry.BasicRoutineCall1(sSessionID, oRoutineStruct.Inst, oRoutineStruct.App, oRoutineStruct.Routine, oRoutineStruct.InputArgs, alClientInfo, alReturnVals, alReturnTypes, alSkipEncrypt)
-                    ' This check reads alReturnTypes, not alReturnVals as in the first attempt. On
-                    ' 12001, 12004 or 12005 the call is repeated with an empty session ID. If the
-                    ' first type is not numeric, CInt throws, the catch swallows it, and the first
+                    ' This check reads alReturnTypes, the list the call fills with its errors, as the
+                    ' first attempt does. On 12001, 12004 or 12005 the call is repeated with an empty
+                    ' session ID. If the first error is not numeric, CInt throws, the catch swallows it, and the first
                     ' call's result is the one written.
                     If bCallSucceeded = False AndAlso alReturnTypes.Count > 0 Then
                         Try
