@@ -291,14 +291,7 @@ Partial Public Class CTGUI
     ''' </summary>
     Private Sub moTRUtil_MessageOut(ByVal sMessage As String) Handles moTRUtil.MessageOut
 
-        txtTROutput.Invoke(New Action(Of String)(AddressOf TRShowTestOutput), sMessage)
-
-    End Sub
-
-    Private Sub TRShowTestOutput(ByVal sMessage As String)
-
-        msTROutputStr = sMessage
-        TRUpdateTestOutput(Me, EventArgs.Empty)
+        txtTROutput.Invoke(New Action(Of String)(AddressOf TRUpdateTestOutput), sMessage)
 
     End Sub
 
@@ -720,15 +713,15 @@ Partial Public Class CTGUI
 
     End Sub
 
-    Private Sub TRUpdateTestOutput(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub TRUpdateTestOutput(ByVal sMessage As String)
         Try
             ' Each message is flushed at once, so the results file is complete up to the last
             ' message even if the run stops early.
-            moTestResultStreamWriter.WriteLine(msTROutputStr)
+            moTestResultStreamWriter.WriteLine(sMessage)
             moTestResultStreamWriter.Flush()
 
             If mbTRWriteOutputToConsole Then
-                txtTROutput.Text = txtTROutput.Text & Chr(13) & Chr(10) & msTROutputStr
+                txtTROutput.Text = txtTROutput.Text & Chr(13) & Chr(10) & sMessage
                 txtTROutput.Select(txtTROutput.Text.Length, 0)
                 txtTROutput.ScrollToCaret()
             End If

@@ -295,7 +295,6 @@ Partial Public Class CTGUI
     Private mbTRTestCaseIndex As Integer
     Private mbTRInputParamIndex As Integer
     Private mbTRSuppressParamSavePrompt As Boolean
-    Private msTROutputStr As String
     ''' <summary>
     ''' A Hashtable holds untyped keys and values, so reads need a cast, and a missing key returns
     ''' Nothing instead of throwing. It allows many concurrent readers with a single writer, but
