@@ -48,15 +48,9 @@ Friend Class InProgRequestsAccessor
     ''' </summary>
     Friend Sub SetInProgressRequest(ByVal oVal As Common.InProgRequestStruct)
         Try
-            If moInProgressRequestsHT.ContainsKey(oVal.RequestID) Then
-                SyncLock (Me) 'if key is already present - simply update it
-                    moInProgressRequestsHT(oVal.RequestID) = oVal
-                End SyncLock
-            Else 'need a lock
-                SyncLock (Me)
-                    moInProgressRequestsHT(oVal.RequestID) = oVal
-                End SyncLock
-            End If
+            SyncLock (Me)
+                moInProgressRequestsHT(oVal.RequestID) = oVal
+            End SyncLock
         Catch ex As Exception
             'dont care
         End Try
