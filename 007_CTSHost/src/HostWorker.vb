@@ -698,10 +698,9 @@ Public Class HostWorker
                     dLastInvocationUTC = dLastInvocation.ToUniversalTime
                     SyncLock moHostContext.SessionHT
                         ' The entry is written back only while the session is still in the table
-                        ' and neither it nor the table entry is expiring, so a session released or
-                        ' marked expiring while the routine ran is left as it is.
-                        If moHostContext.SessionHT.ContainsKey(sSessionID) AndAlso oSession.Expiring = False AndAlso _
-                           CType(moHostContext.SessionHT.Item(sSessionID), SessionContext).Expiring = False Then
+                        ' and not expiring (oSession is the table's own object), so a session
+                        ' released or marked expiring while the routine ran is left as it is.
+                        If moHostContext.SessionHT.ContainsKey(sSessionID) AndAlso oSession.Expiring = False Then
                             oSession.LastInvocation = dLastInvocationUTC
                             moHostContext.SessionHT(sSessionID) = oSession
                         End If
