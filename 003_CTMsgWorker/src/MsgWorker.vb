@@ -1074,8 +1074,8 @@ Public Class MsgWorker
                     bCallSucceeded = moSessionEntry.BasicRoutineCall1(sSessionID, oRoutineStruct.Inst, oRoutineStruct.App, oRoutineStruct.Routine, oRoutineStruct.InputArgs, alClientInfo, alReturnVals, alReturnTypes, alSkipEncrypt)
                     ' This check reads alReturnTypes, the list the call fills with its errors, as the
                     ' first attempt does. On 12001, 12004 or 12005 the call is repeated with an empty
-                    ' session ID. If the first error is not numeric, CInt throws, the catch swallows it, and the first
-                    ' call's result is the one written.
+                    ' session ID. If the first error is not numeric, CInt throws, the catch swallows
+                    ' it, and the first call's result is the one written.
                     If bCallSucceeded = False AndAlso alReturnTypes.Count > 0 Then
                         Try
                             If CInt(alReturnTypes(0)) = 12001 Or CInt(alReturnTypes(0)) = 12004 Or CInt(alReturnTypes(0)) = 12005 Then
