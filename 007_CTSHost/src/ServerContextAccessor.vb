@@ -53,12 +53,13 @@ Public Class ServerContextAccessor
            Return sReturn
        End Function
        ''' <summary>
-       ''' A null key changes nothing. The key is stored exactly as given, and the lock on the
-       ''' ServerContext instance serializes writers.
+       ''' A null key changes nothing. The key is stored upper-cased, as GetLogicSetting looks it
+       ''' up, and the lock on the ServerContext instance serializes writers. True once stored.
        ''' </summary>
        Public Function SetLogicSetting(ByVal sKey As String, ByVal sValue As String) As Boolean
            'set the setting
            If sKey Is Nothing Then Exit Function
+           sKey = sKey.ToUpper
            Try
                SyncLock moServerContext
                    If moServerContext.LogicSettings.ContainsKey(sKey) Then
@@ -67,6 +68,7 @@ Public Class ServerContextAccessor
                        moServerContext.LogicSettings.Add(sKey, sValue)
                    End If
                End SyncLock
+               Return True
            Catch ex As Exception
 
            End Try
@@ -88,12 +90,13 @@ Public Class ServerContextAccessor
            Return sReturn
        End Function
        ''' <summary>
-       ''' Same rules as SetLogicSetting: a null key is ignored, the key is stored as given, and
-       ''' writers lock on the ServerContext instance.
+       ''' Same rules as SetLogicSetting: a null key is ignored, the key is stored upper-cased,
+       ''' writers lock on the ServerContext instance, and True means stored.
        ''' </summary>
        Public Function SetServerSetting(ByVal sKey As String, ByVal sValue As String) As Boolean
            'set the setting
            If sKey Is Nothing Then Exit Function
+           sKey = sKey.ToUpper
            Try
                SyncLock moServerContext
                    If moServerContext.ServerSettings.ContainsKey(sKey) Then
@@ -102,6 +105,7 @@ Public Class ServerContextAccessor
                        moServerContext.ServerSettings.Add(sKey, sValue)
                    End If
                End SyncLock
+               Return True
            Catch ex As Exception
 
            End Try
@@ -354,6 +358,7 @@ Public Class ServerContextAccessor
                SyncLock moServerContext.PooledObjects
                    If moServerContext.PooledObjects.ContainsKey(sPoolName) Then
                        moServerContext.PooledObjects.Remove(sPoolName)
+                       Return True
                    Else
                        moLogUtil.LogOutput(Constants.LogLevel.Warnings, 3, _
                         "ServerContextAccessor.ClearNamedObjectPool(): Pool " & sPoolName & _

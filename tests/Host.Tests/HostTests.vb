@@ -114,7 +114,7 @@ Public Class HostTests
         Dim oOutputs As ArrayList = Nothing, oErrors As ArrayList = Nothing
         Assert.True(moEntry.ObtainSession(sSessionID, "Inst2", "App1", iReject), "reject " & iReject)
         Assert.True(CallRoutine(sSessionID, "Inst2", "PROBE", oOutputs, oErrors))
-        Assert.Equal({"Hello", "World", "pool=pooled1", "started=yes", "greeting=hi", "mailed=True", "Hello", "World"}, oOutputs.Cast(Of String))
+        Assert.Equal({"Hello", "World", "pool=pooled1", "started=yes", "greeting=hi", "set=TruecalmTruelow", "cleared=True", "mailed=True", "Hello", "World"}, oOutputs.Cast(Of String))
         moEntry.ReleaseSession(sSessionID)
         ' The routine's notification reaches the message peer's notify page.
         Dim sNotify As String = Path.Combine(moInstall.PeerFolder, "notify")

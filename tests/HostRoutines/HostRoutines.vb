@@ -20,13 +20,15 @@ Public Class SessionMarker
     End Function
 End Class
 
-''' <summary>Reports what the server gives a routine: pooled object, session item, logic setting; sends a notification.</summary>
+''' <summary>Reports what the server gives a routine: pooled object, session item, settings, a cleared pool; sends a notification.</summary>
 Public Class Probe
     Implements IBasicRoutineRun1
     Public Function RunRoutine(ByVal oServer As ServerContextAccessor, ByVal oSession As SessionContextAccessor, ByVal oCall As CallParamsAccessor) As Boolean Implements IBasicRoutineRun1.RunRoutine
         oCall.OutputArgs.Add("pool=" & CStr(oServer.GetPooledObject("POOL1", oSession.SessionID)))
         oCall.OutputArgs.Add("started=" & CStr(oSession.GetSessionContextItems()("Started")))
         oCall.OutputArgs.Add("greeting=" & oServer.GetLogicSetting("Greeting"))
+        oCall.OutputArgs.Add("set=" & CStr(oServer.SetLogicSetting("Mood", "calm")) & oServer.GetLogicSetting("Mood") & CStr(oServer.SetServerSetting("Tone", "low")) & oServer.GetServerSetting("Tone"))
+        oCall.OutputArgs.Add("cleared=" & CStr(oServer.SetPooledObjects("SCRATCH", New ArrayList(Enumerable.Repeat("x", oServer.ServerConcurrentClientLimit).ToList)) = LanviTra.Constants.SetPooledObjectsReturn.Success AndAlso oServer.ClearNamedObjectPool("Scratch")))
         oCall.OutputArgs.Add("mailed=" & CStr(oServer.EmailNotifySelf("probe", "sent by " & oSession.SessionID)))
         Return True
     End Function
