@@ -465,29 +465,33 @@ Partial Public Class CTGUI
                 If bOKToChange Then
                     mbServerSetAppIndex = cbServerSetApp.SelectedIndex
                     cbServerSetSetting.Items.Clear()
-                    Dim alSettingList As New ArrayList
-                    sCurrStep = "Getting list of settings for app " & cbServerSetApp.Text
-                    alSettingList = Utils.GetSettingNamesFromConfig("ServerSettings.config", cbServerSetInstance.Text, cbServerSetApp.Text, sErrMsg)
-                    If sErrMsg.Length > 0 Then
-                        Throw New System.Exception(sErrMsg)
-                    End If
-                    If alSettingList.Count > 0 Then
-                        Dim sSettingName As String
-                        alSettingList.Sort(New SimpleStringComparer(False))
-                        For Each sSettingName In alSettingList
-                            cbServerSetSetting.Items.Add(sSettingName)
-                        Next
-                        ' Selecting the first setting runs the setting handler, which loads its
-                        ' value. mbServerSetNoPromptSave is still set at this point, so no second
-                        ' prompt appears.
-                        cbServerSetSetting.SelectedIndex = 0
-                    Else
-                        'There are no settings, so clear the settings combo and the settings value text
-                        cbServerSetSetting.Text = String.Empty
-                        txtServerSetValue.Text = String.Empty
-                    End If
-                    mbServerSetNoPromptSave = False
-                    mbServerSetNoSetDataChangedFlag = False
+                    Try
+                        Dim alSettingList As New ArrayList
+                        sCurrStep = "Getting list of settings for app " & cbServerSetApp.Text
+                        alSettingList = Utils.GetSettingNamesFromConfig("ServerSettings.config", cbServerSetInstance.Text, cbServerSetApp.Text, sErrMsg)
+                        If sErrMsg.Length > 0 Then
+                            Throw New System.Exception(sErrMsg)
+                        End If
+                        If alSettingList.Count > 0 Then
+                            Dim sSettingName As String
+                            alSettingList.Sort(New SimpleStringComparer(False))
+                            For Each sSettingName In alSettingList
+                                cbServerSetSetting.Items.Add(sSettingName)
+                            Next
+                            ' Selecting the first setting runs the setting handler, which loads its
+                            ' value. mbServerSetNoPromptSave is still set at this point, so no second
+                            ' prompt appears.
+                            cbServerSetSetting.SelectedIndex = 0
+                        Else
+                            'There are no settings, so clear the settings combo and the settings value text
+                            cbServerSetSetting.Text = String.Empty
+                            txtServerSetValue.Text = String.Empty
+                        End If
+                        mbServerSetNoPromptSave = False
+                        mbServerSetNoSetDataChangedFlag = False
+                    Catch ex As Exception
+                        MessageBox.Show("Error selecting settings from ServerSettings.config; " & sCurrStep & "; " & ex.Message)
+                    End Try
                 End If
             End If
         End If
@@ -646,7 +650,8 @@ Partial Public Class CTGUI
                     MessageBox.Show("Error completing delete operation: " & sErrMsg)
                 Else
                     ' The combo entry is removed only after the file delete has succeeded, so the
-                    ' list keeps matching the file.
+                    ' list keeps matching the file. An unsaved edit belonged to the deleted setting.
+                    mbServerSetTabChanged = False
                     cbServerSetSetting.Items.RemoveAt(cbServerSetSetting.SelectedIndex)
                     If cbServerSetSetting.Items.Count > 0 Then
                         ' Selecting the first remaining setting runs the setting handler, which

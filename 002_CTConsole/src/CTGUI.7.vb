@@ -249,37 +249,41 @@ Partial Public Class CTGUI
                 REM clear out existing items
                 cbLogicSetSetting.Items.Clear()
 
-                REM ----------------------------------------------------------------
-                REM get list of settings
-                REM ----------------------------------------------------------------
-                oSettingListStr = New ArrayList
-                sCurrentAction = "Getting list of settings for app " & cbLogicSetApp.Text
-                oSettingListStr = Utils.GetSettingNamesFromConfig("LogicSettings.config", _
-                                                cbLogicSetInstance.Text, cbLogicSetApp.Text, sBadSettingStr)
-                If sBadSettingStr.Length > 0 Then
-                    Throw New Exception(sBadSettingStr)
-                End If
+                Try
+                    REM ----------------------------------------------------------------
+                    REM get list of settings
+                    REM ----------------------------------------------------------------
+                    oSettingListStr = New ArrayList
+                    sCurrentAction = "Getting list of settings for app " & cbLogicSetApp.Text
+                    oSettingListStr = Utils.GetSettingNamesFromConfig("LogicSettings.config", _
+                                                    cbLogicSetInstance.Text, cbLogicSetApp.Text, sBadSettingStr)
+                    If sBadSettingStr.Length > 0 Then
+                        Throw New Exception(sBadSettingStr)
+                    End If
 
-                REM if zero settings, we return nothing
-                If oSettingListStr.Count > 0 Then
-                    REM sort list and then add items, finally selecting the first
-                    REM one in the list
-                    oSettingListStr.Sort(New SimpleStringComparer(False))
+                    REM if zero settings, we return nothing
+                    If oSettingListStr.Count > 0 Then
+                        REM sort list and then add items, finally selecting the first
+                        REM one in the list
+                        oSettingListStr.Sort(New SimpleStringComparer(False))
 
-                    For Each sSettingName In oSettingListStr
-                        cbLogicSetSetting.Items.Add(sSettingName)
-                    Next
+                        For Each sSettingName In oSettingListStr
+                            cbLogicSetSetting.Items.Add(sSettingName)
+                        Next
 
-                    cbLogicSetSetting.SelectedIndex = 0
-                Else
-                    cbLogicSetSetting.Text = String.Empty
-                    txtLogicSetValue.Text = String.Empty
-                End If
+                        cbLogicSetSetting.SelectedIndex = 0
+                    Else
+                        cbLogicSetSetting.Text = String.Empty
+                        txtLogicSetValue.Text = String.Empty
+                    End If
 
 
-                REM reset flags
-                mbLogicSetNoPromptSave = False
-                mbLogicSetNoSetDataChangedFlag = False
+                    REM reset flags
+                    mbLogicSetNoPromptSave = False
+                    mbLogicSetNoSetDataChangedFlag = False
+                Catch ex As Exception
+                    MessageBox.Show("Error selecting settings from LogicSettings.config; " & sCurrentAction & "; " & ex.Message)
+                End Try
 
             End If
         End If
@@ -482,7 +486,9 @@ Partial Public Class CTGUI
                     MessageBox.Show("Error completing delete operation: " & sBadStr)
                 Else
                     ' Removing the selected item and then picking index 0 re-enters the
-                    ' setting handler, which loads the first remaining setting's value.
+                    ' setting handler, which loads the first remaining setting's value. An
+                    ' unsaved edit belonged to the deleted setting, so there is nothing to save.
+                    mbLogicSetTabChanged = False
                     cbLogicSetSetting.Items.RemoveAt(cbLogicSetSetting.SelectedIndex)
                     REM note: this will trigger updates to the app settings controls
                     If cbLogicSetSetting.Items.Count > 0 Then

@@ -166,6 +166,35 @@ Public Class ConsoleTests
         End Using
     End Function
 
+    ''' <summary>
+    ''' Deletes the first of two settings while its value is edited: the edit goes with it, and no
+    ''' prompt offers to save it; the second setting is shown, then deleted too.
+    ''' </summary>
+    Private Sub DeleteEditedSetting(ByVal sTab As String, ByVal sName As String, ByVal sNext As String, ByVal sNextValue As String)
+        AddAndSetSetting(sTab, sNext, sNextValue)
+        Find(Of ComboBox)("cb" & sTab & "Setting").SelectedItem = sName
+        Find(Of TextBox)("txt" & sTab & "Value").Text = "edited"
+        Assert.DoesNotContain(Press("btn" & sTab & "DeleteSetting", DialogScript.Answer("Yes"), DialogScript.Answer("OK")), Function(s) s.Contains("Save Changes?"))
+        Assert.Equal(sNextValue, Find(Of TextBox)("txt" & sTab & "Value").Text)
+        Press("btn" & sTab & "DeleteSetting", DialogScript.Answer("Yes"), DialogScript.Answer("OK"))
+    End Sub
+
+    ''' <summary>Picks the app again while the tab's config file is unreadable; gives the dialogs that came.</summary>
+    Private Function PickAppWithBrokenConfig(ByVal sTab As String, ByVal sConfig As String) As List(Of String)
+        Dim sFile As String = Path.Combine(moInstall.Data, "Config", sConfig & ".config"), sKept As String = File.ReadAllText(sFile)
+        Dim oApp As ComboBox = Find(Of ComboBox)("cb" & sTab & "App")
+        File.WriteAllText(sFile, "<broken")
+        Try
+            Using oScript As New DialogScript(moForm)
+                oApp.SelectedIndex = -1
+                oApp.SelectedIndex = 0
+                Return oScript.Seen
+            End Using
+        Finally
+            File.WriteAllText(sFile, sKept)
+        End Try
+    End Function
+
     <Fact>
     Public Sub ServerSettingsAreKeptEncrypted()
         AddAndSetSetting("ServerSet", "DbPassword", "s3cret!")
@@ -173,8 +202,9 @@ Public Class ConsoleTests
         Assert.Contains("DbPassword", sFile)
         Assert.DoesNotContain("s3cret!", sFile)
         Assert.Equal("s3cret!", ReloadedValue("ServerSet", "DbPassword"))
-        Press("btnServerSetDeleteSetting", DialogScript.Answer("Yes"), DialogScript.Answer("OK"))
+        DeleteEditedSetting("ServerSet", "DbPassword", "DbUser", "sa")
         Assert.DoesNotContain("DbPassword", File.ReadAllText(Path.Combine(moInstall.Data, "Config", "ServerSettings.config")))
+        Assert.Contains(PickAppWithBrokenConfig("ServerSet", "ServerSettings"), Function(s) s.Contains("Error selecting settings from ServerSettings.config"))
     End Sub
 
     <Fact>
@@ -182,8 +212,9 @@ Public Class ConsoleTests
         AddAndSetSetting("LogicSet", "Colour", "blue")
         Assert.Equal("blue", Config("LogicSettings").SelectSingleNode("//Instances/Inst1/App1/Colour").InnerText.Trim)
         Assert.Equal("blue", ReloadedValue("LogicSet", "Colour"))
-        Press("btnLogicSetDeleteSetting", DialogScript.Answer("Yes"), DialogScript.Answer("OK"))
+        DeleteEditedSetting("LogicSet", "Colour", "Shade", "dark")
         Assert.Null(Config("LogicSettings").SelectSingleNode("//Instances/Inst1/App1/Colour"))
+        Assert.Contains(PickAppWithBrokenConfig("LogicSet", "LogicSettings"), Function(s) s.Contains("Error selecting settings from LogicSettings.config"))
     End Sub
 
     <Fact>
