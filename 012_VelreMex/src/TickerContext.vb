@@ -405,10 +405,10 @@ Friend Class TickerContext
 
                 'always get the time for secondary sort
                 sItem1 = x.SubItems(TickerContext.RequestColsEnum.ReqTime).Text
-                ' Times must match this exact pattern in the invariant culture. If parsing
-                ' fails, dTime1 keeps its default minimum value and sItem1 keeps the raw time
-                ' text, because the column read below is skipped.
-                dTime1 = DateTime.ParseExact(sItem1, "M/d/yyyy h:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture)
+                ' Times must match this exact pattern in the current culture, as the rows
+                ' format them. If parsing fails, dTime1 keeps its default minimum value and
+                ' sItem1 keeps the raw time text, because the column read below is skipped.
+                dTime1 = DateTime.ParseExact(sItem1, "M/d/yyyy h:mm:ss tt", System.Globalization.CultureInfo.CurrentCulture)
 
                 ' For the time column both strings are blanked so the time comparison below
                 ' decides.
@@ -426,7 +426,7 @@ Friend Class TickerContext
 
                 'always get the time for secondary sort
                 sItem2 = y.SubItems(TickerContext.RequestColsEnum.ReqTime).Text
-                dTime2 = DateTime.ParseExact(sItem2, "M/d/yyyy h:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture)
+                dTime2 = DateTime.ParseExact(sItem2, "M/d/yyyy h:mm:ss tt", System.Globalization.CultureInfo.CurrentCulture)
 
                 If miColumn <> TickerContext.RequestColsEnum.ReqTime Then
                     sItem2 = y.SubItems(miColumn).Text

@@ -31,9 +31,10 @@ Public Class TickerGUIVehicle
 
         Function Compare(ByVal x As System.Windows.Forms.ListViewItem, ByVal y As System.Windows.Forms.ListViewItem) As Integer Implements System.Collections.Generic.IComparer(Of System.Windows.Forms.ListViewItem).Compare
             Dim oDate1, oDate2 As DateTime
-            ' This pattern must match the "{0:M/d/yyyy h:mm:ss tt}" format used when rows are
-            ' filled. Text that does not parse throws, and the exception is swallowed. The date
-            ' then stays at DateTime.MinValue, and the text key keeps the raw time text.
+            ' This pattern, in the current culture, must match the "{0:M/d/yyyy h:mm:ss tt}"
+            ' format used when rows are filled. Text that does not parse throws, and the
+            ' exception is swallowed. The date then stays at DateTime.MinValue, and the text
+            ' key keeps the raw time text.
             Dim oDateFormat As String = "M/d/yyyy h:mm:ss tt"
             Dim sSort1 As String = String.Empty
             Dim sSort2 As String = String.Empty
@@ -45,7 +46,7 @@ Public Class TickerGUIVehicle
                 If sSort1.Length = 0 Then
                     oDate1 = New DateTime(2099, 12, 31)
                 Else
-                    oDate1 = DateTime.ParseExact(sSort1, oDateFormat, CultureInfo.InvariantCulture)
+                    oDate1 = DateTime.ParseExact(sSort1, oDateFormat, CultureInfo.CurrentCulture)
                 End If
                 ' Sorting by time compares dates only, so the text keys are cleared.
                 If miColumn = ManRequestColsEnum.ReqTime Then
@@ -62,7 +63,7 @@ Public Class TickerGUIVehicle
                 If sSort2.Length = 0 Then
                     oDate2 = New DateTime(2099, 12, 31)
                 Else
-                    oDate2 = DateTime.ParseExact(sSort2, oDateFormat, CultureInfo.InvariantCulture)
+                    oDate2 = DateTime.ParseExact(sSort2, oDateFormat, CultureInfo.CurrentCulture)
                 End If
                 If miColumn = ManRequestColsEnum.ReqTime Then
                     sSort2 = String.Empty
@@ -1624,7 +1625,7 @@ Public Class TickerGUIVehicle
                                 If Utils.LoadRequestStructFromFile(sRouteReqID, oRequestStruct, False, oRespStruct, Me.msRootDataDirectory, sErrs) = True Then
 
                                     sStep = "Loading chat transcript details from file system"
-                                    oNewConvTxmnList.Clear()
+                                    oNewConvTxmnList = New List(Of String)
                                     If oConvTxmnListHT.Item(oRequestStruct.ConversationID) Is Nothing = False Then
                                         oNewConvTxmnList = CType(oConvTxmnListHT.Item(oRequestStruct.ConversationID), List(Of String))
                                     End If

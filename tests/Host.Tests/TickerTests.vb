@@ -227,6 +227,27 @@ Public Class TickerTests
         End Using
         oChat.Close()
         Assert.Empty(Application.OpenForms.OfType(Of ChatDialogVehicle))
+
+        ' My Requests lists the newest first, also where the date separator and AM/PM are not the
+        ' invariant ones. Each of the two requests is written last in turn.
+        ExitTicker(moForm)
+        Dim oRequest As Byte() = File.ReadAllBytes(Path.Combine(moInstall.Data, "outq", "man_req", sReqID & ".xml"))
+        Dim oCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            For Each sNewest As String In {sReqID & "b", sReqID}
+                Threading.Thread.Sleep(1100)
+                File.WriteAllBytes(Path.Combine(moInstall.Data, "outq", "man_req", sNewest & ".xml"), oRequest)
+                Using oAgain As New TickerGUIVehicle
+                    Assert.Equal(sNewest, Find(Of ListView)(oAgain, "lvMyRequests").Items(0).Text)
+                    oAgain.Show()
+                    ExitTicker(oAgain)
+                End Using
+            Next
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = oCulture
+            File.Delete(Path.Combine(moInstall.Data, "outq", "man_req", sReqID & "b.xml"))
+        End Try
     End Sub
 
     <Fact>
