@@ -231,13 +231,14 @@ Public Class TickerTests
         ' My Requests lists the newest first, also where the date separator and AM/PM are not the
         ' invariant ones. Each of the two requests is written last in turn.
         ExitTicker(moForm)
-        Dim oRequest As Byte() = File.ReadAllBytes(Path.Combine(moInstall.Data, "outq", "man_req", sReqID & ".xml"))
+        Dim sManReq As String = Path.Combine(moInstall.Data, "outq", "man_req")
+        Dim oRequest As Byte() = File.ReadAllBytes(Path.Combine(sManReq, sReqID & ".xml"))
         Dim oCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
         Try
             For Each sNewest As String In {sReqID & "b", sReqID}
                 Threading.Thread.Sleep(1100)
-                File.WriteAllBytes(Path.Combine(moInstall.Data, "outq", "man_req", sNewest & ".xml"), oRequest)
+                File.WriteAllBytes(Path.Combine(sManReq, sNewest & ".xml"), oRequest)
                 Using oAgain As New TickerGUIVehicle
                     Assert.Equal(sNewest, Find(Of ListView)(oAgain, "lvMyRequests").Items(0).Text)
                     oAgain.Show()
@@ -246,7 +247,7 @@ Public Class TickerTests
             Next
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = oCulture
-            File.Delete(Path.Combine(moInstall.Data, "outq", "man_req", sReqID & "b.xml"))
+            File.Delete(Path.Combine(sManReq, sReqID & "b.xml"))
         End Try
     End Sub
 
