@@ -137,8 +137,12 @@ Public Class TickerTests
         ExitTicker(moForm)
         Dim oAgain As New TickerGUIVehicle
         oAgain.Show()
-        Assert.True(WaitFor(Function() Find(Of ListView)(oAgain, "lvRequests").Items.Count >= 2))
-        Assert.False(Find(Of ListView)(oAgain, "lvRequests").Items.Cast(Of ListViewItem).First(Function(r) r.SubItems(1).Text = oWeb.Item1).Font.Bold)
+        Dim oWebAgain As ListViewItem = Nothing
+        Assert.True(WaitFor(Function()
+                                oWebAgain = Find(Of ListView)(oAgain, "lvRequests").Items.Cast(Of ListViewItem).FirstOrDefault(Function(r) r.SubItems(1).Text = oWeb.Item1)
+                                Return oWebAgain IsNot Nothing
+                            End Function))
+        Assert.False(oWebAgain.Font.Bold)
         ExitTicker(oAgain)
     End Sub
 
@@ -293,7 +297,15 @@ Public Class TickerTests
         ' Published as the console stores it, upper-cased; the request names it in its own case.
         If oDoc.SelectSingleNode("//Routines/RECORDPARTSEARCH") Is Nothing Then
             oDoc.DocumentElement("Routines").AppendChild(oDoc.ImportNode(New Xml.XmlDocument With {.InnerXml = "<RECORDPARTSEARCH><InArgs><InArg><Name>Make</Name></InArg></InArgs></RECORDPARTSEARCH>"}.DocumentElement, True))
-            oDoc.Save(Path.Combine(moInstall.Data, "Config", "PublishRoutines.config"))
+            ' A ticker's poll may be reading it for an earlier request in the meantime.
+            Assert.True(WaitFor(Function()
+                                    Try
+                                        oDoc.Save(Path.Combine(moInstall.Data, "Config", "PublishRoutines.config"))
+                                        Return True
+                                    Catch ex As IOException
+                                        Return False
+                                    End Try
+                                End Function))
         End If
         DropRequest("RecordPartSearch", 2, "1700000000006_66c", "web", "shopper", {"Saab"})
         Assert.True(WaitFor(Function() Directory.GetFiles(PeerFile("notify")).Any(Function(f) File.ReadAllText(f).Contains("Make=Saab;"))))
