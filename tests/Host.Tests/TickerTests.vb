@@ -292,15 +292,15 @@ Public Class TickerTests
 
     <Fact>
     Public Sub NewRequestsRunTheScriptAndExitEndsTheWindow()
-        Dim oDoc As New Xml.XmlDocument
-        oDoc.Load(Path.Combine(moInstall.Data, "Config", "PublishRoutines.config"))
+        Dim oDoc As New Xml.XmlDocument, sPublished As String = Path.Combine(moInstall.Data, "Config", "PublishRoutines.config")
+        oDoc.Load(sPublished)
         ' Published as the console stores it, upper-cased; the request names it in its own case.
         If oDoc.SelectSingleNode("//Routines/RECORDPARTSEARCH") Is Nothing Then
             oDoc.DocumentElement("Routines").AppendChild(oDoc.ImportNode(New Xml.XmlDocument With {.InnerXml = "<RECORDPARTSEARCH><InArgs><InArg><Name>Make</Name></InArg></InArgs></RECORDPARTSEARCH>"}.DocumentElement, True))
             ' A ticker's poll may be reading it for an earlier request in the meantime.
             Assert.True(WaitFor(Function()
                                     Try
-                                        oDoc.Save(Path.Combine(moInstall.Data, "Config", "PublishRoutines.config"))
+                                        oDoc.Save(sPublished)
                                         Return True
                                     Catch ex As IOException
                                         Return False
